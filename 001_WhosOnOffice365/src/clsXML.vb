@@ -263,7 +263,7 @@ L0:
             Case vbDate : Return Date.MinValue
             Case vbBoolean : Return False
             Case vbObject
-            Case vbError
+            Case VariantType.Error
         End Select
 
         Return ""
@@ -310,7 +310,7 @@ L0:
                 ' True is written as -1, and CBool("-1") reads it back as True.
                 If Data = True Then Data = -1 Else Exit Sub
             ' These are written even when zero.
-            Case vbSingle, vbDouble, vbObject, vbError
+            Case vbSingle, vbDouble, vbObject, VariantType.Error
 
         End Select
 
