@@ -135,7 +135,7 @@ namespace WhosOnFastviewer
                     return new FastviewerConnection() { Success = false, StatusMessage = session.StatusMsg, StatusCode = session.GetStatusCode() };
                 }
 
-                // Role 0 adds the master, and the call at 135 with role 1 adds the client. The
+                // Role 0 adds the master, and the call below with role 1 adds the client. The
                 // master must succeed before the client is added.
                 master = _fastviewer.AddParticipant(session.SessionID, 0, _operatorName, string.Empty, string.Empty, string.Empty, string.Empty, chatUID);
                 if (master.GetStatusCode() != StatusCode.Success)
@@ -143,7 +143,7 @@ namespace WhosOnFastviewer
                     return FastviewerConnection.ConnectionError(master.GetStatusCode(), "Add master participant failed: " + master.StatusMsg);
                 }
 
-                client = _fastviewer.AddParticipant(session.SessionID, 1, _operatorName, string.Empty, string.Empty, string.Empty, string.Empty, chatUID);
+                client = _fastviewer.AddParticipant(session.SessionID, 1, visitorName, string.Empty, string.Empty, string.Empty, string.Empty, chatUID);
                 if (client.GetStatusCode() != StatusCode.Success)
                 {
                     return FastviewerConnection.ConnectionError(client.GetStatusCode(), "Add client participant failed: " + client.StatusMsg);

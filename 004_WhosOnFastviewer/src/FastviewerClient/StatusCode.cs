@@ -15,6 +15,10 @@ namespace WhosOnFastviewer.FastviewerClient
         /// </summary>
         NoError=0,
         /// <summary>
+        /// Same as NoError; the name the calling code compares against.
+        /// </summary>
+        Success = 0,
+        /// <summary>
         /// Usually means that something is either wrong with the License passed to createSession() call or the server is not valid (e.g. tampered with).
         /// </summary>
         UnknownError = 100,
