@@ -40,6 +40,25 @@ Public Class clsXML
         End Set
     End Property
 
+    ''' <summary>
+    ''' Compact output: no line terminator, and so no indentation either. False restores the line
+    ''' feed.
+    ''' </summary>
+    Public Property EmitSmall As Boolean
+        Get
+            Return XMLTerminator.Length = 0
+        End Get
+        Set(ByVal Value As Boolean)
+            XMLTerminator = If(Value, "", Chr(10))
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' When True, Append writes the empty strings, zeros and False that it otherwise skips as
+    ''' blank tags, which Extract reads back as the same empty values.
+    ''' </summary>
+    Public Property EmitBlankTags As Boolean
+
     Public Property XML As String
         Get
             Return XMLString
@@ -206,11 +225,12 @@ L0:
             Case vbString
                 Compound = UDecode(Data)
                 If InStr(1, Compound, "&") > 0 Then
-                    Compound = Replace(Compound, "&amp;", "&")
                     Compound = Replace(Compound, "&apos;", "'")
                     Compound = Replace(Compound, "&quot;", Chr(34))
                     Compound = Replace(Compound, "&lt;", "<")
                     Compound = Replace(Compound, "&gt;", ">")
+                    ' "&amp;" goes last so an escaped entity such as "&amp;lt;" is not decoded twice.
+                    Compound = Replace(Compound, "&amp;", "&")
                 End If
                 ' Control characters were written as "#" markers without "&", so they survive
                 ' the setter's tab and line feed stripping.
@@ -228,17 +248,17 @@ L0:
             Case vbDouble : Return CDbl(Data)
 
             ' A space means a time part follows the date.
-            Case vbDate : If InStr(1, Data, " ") > 0 Then Return DateValue(Data) & TimeValue(Data) Else Return DateValue(Data)
+            Case vbDate : If InStr(1, Data, " ") > 0 Then Return DateValue(Data).Add(TimeValue(Data).TimeOfDay) Else Return DateValue(Data)
             Case vbBoolean : Return CBool(Data)
             ' Other types are unescaped but get no Unicode decoding and no "#1A;" handling.
             Case Else
                 Compound = Data
 
-                Compound = Replace(Compound, "&amp;", "&")
                 Compound = Replace(Compound, "&apos;", "'")
                 Compound = Replace(Compound, "&quot;", Chr(34))
                 Compound = Replace(Compound, "&lt;", "<")
                 Compound = Replace(Compound, "&gt;", ">")
+                Compound = Replace(Compound, "&amp;", "&")
                 Compound = Replace(Compound, "#xD;", vbCr)
                 Compound = Replace(Compound, "#xA;", vbLf)
                 Return Replace(Compound, "#x9;", vbTab)
@@ -271,8 +291,8 @@ L0:
     End Function
 
     ''' <summary>
-    ''' Empty strings, zero integers and False are not written. A later Extract then gets the
-    ''' same empty values from NullVar.
+    ''' Empty strings, zero integers and False are not written unless EmitBlankTags is set. A
+    ''' later Extract then gets the same empty values from NullVar.
     ''' </summary>
     Public Sub Append(Data As Object, Name As String)
 
@@ -298,17 +318,26 @@ L0:
                     ' Encoding comes after escaping, so the entities end up inside the hex
                     ' form.
                     Data = UEncode(Data)
-                Else
+                ElseIf Not EmitBlankTags Then
                     Exit Sub
                 End If
             Case vbDate
                 ' This is the format the date branch of XPVar reads back.
                 Data = Format(Data, "yyyy-MM-dd HH:mm:ss")
             Case vbInteger, vbLong, vbCurrency
-                If Data = 0 Then Exit Sub
+                If Data = 0 Then
+                    If Not EmitBlankTags Then Exit Sub
+                    Data = ""
+                End If
             Case vbBoolean
                 ' True is written as -1, and CBool("-1") reads it back as True.
-                If Data = True Then Data = -1 Else Exit Sub
+                If Data = True Then
+                    Data = -1
+                ElseIf EmitBlankTags Then
+                    Data = ""
+                Else
+                    Exit Sub
+                End If
             ' These are written even when zero.
             Case vbSingle, vbDouble, vbObject, VariantType.Error
 
@@ -486,14 +515,14 @@ L0:
 
     End Function
 
+    ''' <summary>
+    ''' Passwords use the core's encryptor, so the text is the same one the client saves elsewhere.
+    ''' </summary>
     Private Function DecryptString(value As String) As String
-        Return ""
+        Return New clsEncryptor().DecryptString(value)
     End Function
 
     Private Function EncryptString(value As String) As String
-        Return ""
+        Return New clsEncryptor().EncryptString(value)
     End Function
-
-    Private Sub SystemError(FromProc As String)
-    End Sub
 End Class
