@@ -1,0 +1,159 @@
+// One certificate or key the certificate selector lists or opens: where it came from (type, store, password) and what it holds.
+namespace WebSocketClient {
+  using System;
+  using System.Globalization;
+  using System.IO;
+  using System.Security.Cryptography.X509Certificates;
+  using System.Text;
+  using System.Text.RegularExpressions;
+
+  internal sealed class CertificateEntry {
+    private int storeType;
+    private readonly byte[] store;
+    private readonly string password;
+    private string subject = "", issuer = "", expiry = "", thumbprint = "", keyText = "";
+    private byte[] encoded = new byte[0];
+
+    /// <summary>
+    /// A certificate from a store listing, given as the Base64 text the backend reported.
+    /// </summary>
+    internal CertificateEntry(int storeType, byte[] store, string password, byte[] encoded) {
+      this.storeType = storeType;
+      this.store = store;
+      this.password = password;
+      Describe(CertificateBackend.ReadCertificate(encoded));
+    }
+
+    internal CertificateEntry(string certificateFile) : this(8, CertificateTextHelper.nG(certificateFile), "", "*") {
+    }
+
+    internal CertificateEntry(byte[] certificateData) : this(9, certificateData, "", "*") {
+    }
+
+    internal CertificateEntry(int storeType, string path, string password, string subject) : this(storeType, CertificateTextHelper.nG(path), password, subject) {
+    }
+
+    /// <summary>
+    /// Opens a store, file or pasted data of the given type. Types 9 and 10 hold the data itself,
+    /// the others a store name or path. Subject "*" takes the first certificate. Type 99 looks at
+    /// the file and becomes PPK (14), PEM (6) or PFX (2).
+    /// </summary>
+    internal CertificateEntry(int storeType, byte[] store, string password, string subject) {
+      this.store = store;
+      this.password = password;
+      string path = CertificateTextHelper.nB(store);
+      if (storeType == 99) {
+        string text = File.ReadAllText(path);
+        storeType = text.StartsWith("PuTTY-User-Key-File-") ? 14 : text.Contains("-----BEGIN ") ? 6 : 2;
+      }
+      this.storeType = storeType;
+      switch (storeType) {
+        case 0: case 1: case 2: {
+          foreach (X509Certificate2 cert in CertificateBackend.Open(storeType, store, password)) {
+            if (subject == "*" || CertificateTextHelper.y(subject, cert.Subject)) {
+              Describe(cert);
+              return;
+            }
+          }
+          throw new InvalidDataException("No certificate matches " + subject + ".");
+        }
+        case 6: ReadPem(File.ReadAllText(path)); break;
+        case 8: Describe(CertificateBackend.ReadCertificate(File.ReadAllBytes(path))); break;
+        case 9: Describe(CertificateBackend.ReadCertificate(store)); break;
+        case 10: ReadSshPublicKey(path); break;
+        case 13: ReadSshPublicKey(File.ReadAllText(path)); break;
+        case 14: ReadPpk(File.ReadAllText(path)); break;
+        default: throw new NotSupportedException("Store type " + storeType + " cannot be opened here.");
+      }
+    }
+
+    internal int b() { return storeType; }
+    internal byte[] H() { return store; }
+    internal string X() { return password; }
+    internal string Dc() { return subject; }
+    internal string Dp() { return issuer; }
+    internal string De() { return expiry; }
+    internal string oY() { return thumbprint; }
+    /// <summary>
+    /// The private key as text; empty for certificates and public keys.
+    /// </summary>
+    internal string DA() { return keyText; }
+    /// <summary>
+    /// The public part as text: a certificate's Base64 encoding, a PEM file's certificate and
+    /// public key blocks, or an SSH key in OpenSSH form.
+    /// </summary>
+    internal byte[] Do() { return encoded; }
+
+    private void Describe(X509Certificate2 cert) {
+      subject = cert.Subject;
+      issuer = cert.Issuer;
+      expiry = cert.NotAfter.ToString("dd-MMM-yyyy HH:mm:ss", CultureInfo.InvariantCulture);
+      thumbprint = cert.Thumbprint;
+      encoded = CertificateBackend.Encode(cert);
+    }
+
+    /// <summary>
+    /// Private key blocks are kept as the key text and the other blocks as the public part; the
+    /// first certificate names the entry. An encrypted key stays as it is: net48 has no PEM
+    /// decryption, so its password travels with the entry.
+    /// </summary>
+    private void ReadPem(string text) {
+      MatchCollection blocks = Regex.Matches(text, "-----BEGIN ([A-Z0-9 ]+)-----.*?-----END \\1-----", RegexOptions.Singleline);
+      if (blocks.Count == 0) throw new InvalidDataException("The file holds no PEM data.");
+      string publicText = "";
+      foreach (Match block in blocks) {
+        if (block.Groups[1].Value.EndsWith("PRIVATE KEY")) {
+          keyText += (keyText.Length > 0 ? "\r\n" : "") + block.Value;
+          continue;
+        }
+        if (block.Groups[1].Value == "CERTIFICATE" && subject.Length == 0) {
+          Describe(CertificateBackend.ReadCertificate(Encoding.ASCII.GetBytes(block.Value)));
+        }
+        publicText += (publicText.Length > 0 ? "\r\n" : "") + block.Value;
+      }
+      encoded = CertificateTextHelper.nG(publicText);
+    }
+
+    /// <summary>
+    /// OpenSSH form: "algorithm Base64-key [comment]", where the decoded key begins with the
+    /// algorithm name again as a length-prefixed string.
+    /// </summary>
+    private void ReadSshPublicKey(string text) {
+      string line = text.Trim();
+      string[] parts = line.Split(new char[] { ' ', '\t' }, 3, StringSplitOptions.RemoveEmptyEntries);
+      if (parts.Length < 2 || SshKeyAlgorithm(parts[1]) != parts[0]) throw new InvalidDataException("The data is not an SSH public key.");
+      encoded = CertificateTextHelper.nG(line);
+    }
+
+    private static string SshKeyAlgorithm(string base64) {
+      try {
+        byte[] key = Convert.FromBase64String(base64);
+        int length = key[0] << 24 | key[1] << 16 | key[2] << 8 | key[3];
+        return length > 0 && length <= key.Length - 4 ? Encoding.ASCII.GetString(key, 4, length) : null;
+      } catch (Exception ex) when (ex is FormatException || ex is IndexOutOfRangeException) {
+        return null;
+      }
+    }
+
+    /// <summary>
+    /// The whole PuTTY file is the key text; its public lines become the OpenSSH form of the key.
+    /// A password-protected key is not opened: PuTTY's newer files derive their key with Argon2,
+    /// which net48 lacks, so the password travels with the entry.
+    /// </summary>
+    private void ReadPpk(string text) {
+      string[] lines = text.Replace("\r", "").Split('\n');
+      Match header = Regex.Match(lines[0], "^PuTTY-User-Key-File-\\d+: (\\S+)");
+      if (!header.Success) throw new InvalidDataException("The file is not a PuTTY key.");
+      string comment = "", publicKey = "";
+      for (int i = 1; i < lines.Length; i++) {
+        if (lines[i].StartsWith("Comment: ")) comment = lines[i].Substring(9);
+        if (lines[i].StartsWith("Public-Lines: ")) {
+          int count = int.Parse(lines[i].Substring(14), CultureInfo.InvariantCulture);
+          publicKey = string.Join("", lines, i + 1, Math.Min(count, lines.Length - i - 1));
+        }
+      }
+      keyText = text.Trim();
+      encoded = CertificateTextHelper.nG((header.Groups[1].Value + " " + publicKey + " " + comment).Trim());
+    }
+  }
+}
