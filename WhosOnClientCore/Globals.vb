@@ -45,9 +45,10 @@ Public Module Globals
     ''' <summary>Marks link and e-mail entries of ExtractTextBlocksURLsAndEmails; the caller strips these 10 characters.</summary>
     Public Const LinkPrefix As String = "{{link//}}"
 
-    ''' <summary>Reports an internal error of the core.</summary>
+    ''' <summary>Reports an internal error of the core; the client gets it as clsServer.RunTimeError.</summary>
     Public Sub SystemError(ByVal ProcName As String, Optional ByRef ErrDesc As String = "")
         Trace.WriteLine(ProcName & ": " & ErrDesc)
+        If ThisServer IsNot Nothing Then ThisServer.ReportRunTimeError(ProcName & ": " & ErrDesc)
     End Sub
 
     ' A URL that ends a sentence keeps the sentence's punctuation out of the link.
