@@ -915,7 +915,7 @@ Public Class ChatLineControl
             Text = Text.Replace(Chr(13), "")
             Dim lines() As String = Text.Split(Chr(10))
             For Each Line As String In lines
-                formattedText = New System.Windows.Media.FormattedText(Line, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(MyTheme.ChatFontFamily, FontStyles.Normal, MyTheme.ChatFontWeight, FontStretches.Normal), MyTheme.ChatFontSize, Brushes.Black, New NumberSubstitution(), 1)
+                formattedText = New System.Windows.Media.FormattedText(Line, System.Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(MyTheme.ChatFontFamily, FontStyles.Normal, MyTheme.ChatFontWeight, FontStretches.Normal), MyTheme.ChatFontSize, Brushes.Black, New NumberSubstitution(), 1)
                 If formattedText.Width > maxwidth Then maxwidth = formattedText.Width
             Next
             Return maxwidth
@@ -1332,7 +1332,7 @@ Public Class ChatLineControl
         Dim MainWindow As MainWindow = Globals.ApplicationMainWindow
         Dim ThisText As String = ChatLine.Text
         ' Markdown is reduced to plain text so its syntax is not read aloud.
-        If ChatLine.IsMarkDown = True Then ThisText = Markdig.Markdown.ToPlainText(ThisText, Nothing, Nothing)
+        If ChatLine.IsMarkDown = True Then ThisText = Markdig.Markdown.ToPlainText(ThisText)
         MainWindow.SpeakText(ThisText)
     End Sub
 

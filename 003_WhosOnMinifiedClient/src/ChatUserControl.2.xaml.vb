@@ -56,7 +56,7 @@ Partial Public Class ChatUserControl
             ' suggestion is still waiting on the timer.
             If txtChat.Text.Length > 0 Then Exit Sub
             If AutoTextTimer.IsEnabled Then Exit Sub
-            If WhosOnIs19Server() Then
+            If WhosOnIs19Server Then
                 FillAutoTextFromServerSuggestion()
             Else
                 ' Canned-response matching runs on a thread-pool task. That path only sets

@@ -285,7 +285,7 @@ Partial Public Class ChatUserControl
         FirePropertyChanged("InLineInitials")
         FirePropertyChanged("InLineIcon")
         FirePropertyChanged("InLineIconExists")
-        FirePropertyChanged("InLineIconNotExists")
+        FirePropertyChanged("InLineNotIconExists")
         FirePropertyChanged("InLineStatusColor")
     End Sub
 

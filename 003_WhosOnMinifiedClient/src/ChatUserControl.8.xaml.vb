@@ -13,28 +13,6 @@ Imports WhosOnClientCore
 Partial Public Class ChatUserControl
     Inherits UserControl
 
-    Friend WithEvents BorderName As Border
-    Friend WithEvents GridTop As Grid
-    Friend WithEvents VisitorStatusCircle As Ellipse
-    Friend WithEvents lblSite As TextBlock
-    Friend WithEvents btnStatus As Button
-    Friend WithEvents btnSoftClose As Button
-    Friend WithEvents btnClose As Button
-    Friend WithEvents btnRecover As Button
-    Friend WithEvents btnTransfer As Button
-    Friend WithEvents btnRequestMonitor As Button
-    Friend WithEvents btnAquire As Button
-    Friend WithEvents btnEmail As Button
-    Friend WithEvents btnPhone As Button
-    Friend WithEvents btnCobrowse As Button
-    Friend WithEvents btnVideo As Button
-    Friend WithEvents btnVideoStop As Button
-    Friend WithEvents btnRemote As Button
-    Friend WithEvents btnRemoteMeeting As Button
-    Friend WithEvents btnTicket As Button
-    Friend WithEvents btnSave As Button
-    Friend WithEvents btnSaveCRM As ToggleButton
-
 #Region " Previous chats"
 
     Private Sub ListPreviousChats_PreviewMouseLeftButtonDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
@@ -568,7 +546,7 @@ Partial Public Class ChatUserControl
 #If Not Debug Then
         Try
 #End If
-            PopupPayment.IsOpen = Not PopupFields.IsOpen
+            PopupPayment.IsOpen = Not PopupPayment.IsOpen
 
             ' Closes the other popups so that only one is open at a time.
             If PopupPayment.IsOpen Then

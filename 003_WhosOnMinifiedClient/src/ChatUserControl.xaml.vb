@@ -9,7 +9,7 @@ Partial Public Class ChatUserControl
 
     Private WithEvents TransferView As ChatTransferControl
     Private WithEvents SearchChat As SearchInputControl
-    Private PreviousChatSelectedChatUID As String = ""
+    Friend PreviousChatSelectedChatUID As String = ""
     Private PreviousChatView As New PreviousChatControl
     Private CannedResponsesSelect As New CannedResponsesControl
     Private Sub BtnLoadMore_Click(sender As Object, e As RoutedEventArgs) Handles btnLoadMore.Click
@@ -260,7 +260,7 @@ Partial Public Class ChatUserControl
                 ' When a field token matches, every "<FieldName>" is removed, ignoring case. If
                 ' nothing is left, the field's prompt is used as the request text. Only the field
                 ' request is sent; no message, link or file goes with it.
-                Dim callfield = Fields(Text)
+                Dim callfield = FindInlineOnDemandField(Text)
                 If callfield IsNot Nothing Then
                     Text = Replace(Text, "<" & callfield.FieldName & ">", "", 1, -1, CompareMethod.Text).Trim()
                     If Text.Length = 0 Then

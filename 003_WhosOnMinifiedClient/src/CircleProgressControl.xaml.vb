@@ -177,6 +177,14 @@ Public Class CircleProgressControl : Implements INotifyPropertyChanged
             FirePropertyChanged("IndicatorColor")
         End Set
     End Property
+    ''' <summary>
+    ''' The name SiteControl uses: shows the indicator, pointing down when True.
+    ''' </summary>
+    Public WriteOnly Property IsDown As Boolean
+        Set(value As Boolean)
+            IndicatorShow(value) = True
+        End Set
+    End Property
     Public ReadOnly Property IndicatorColor As SolidColorBrush
         Get
             If blnIndicatorDown Then Return Globals.MyTheme.RedBrush

@@ -322,7 +322,7 @@ Public Class CobrowseWindow
 
         'Get a list of our visitors
         Dim Visitor As Linq.JToken = ListJSON("visitors").Where(Function(J As Linq.JToken)
-                                                                    Return J("is_online").Value(Of Boolean)
+                                                                    Return J("is_online").ToObject(Of Boolean)
                                                                 End Function).FirstOrDefault
 
         'The first active visitor will do.

@@ -100,7 +100,7 @@ Partial Public Class MainWindow
             ' list views and creates new ones.
             MissedChatsListView = New MissedChatsControl
             ClosedChatsListView = New ChattingVisitorsControl
-            OperatorsListView = New OperatorsListControl(WhosOn)
+            OperatorsListView = New OperatorsControl(WhosOn)
             SitesListView = New SitesControl
             SiteView = New SiteControl
             SettingsMenu = New SettingsMenuControl
@@ -162,7 +162,7 @@ Partial Public Class MainWindow
                                       ' SelfHostedAuthorized it finishes the login with
                                       ' ConnectCompleteLogin; otherwise it runs a full Connect
                                       ' with the same details.
-                                      If WhosOn.OpenIdStatus = OpenIdState.SelfHostedAuthorized Then
+                                      If WhosOn.OpenIdStatus = WhosOnClientCore.Globals.OpenIdState.SelfHostedAuthorized Then
                                           Return WhosOn.ConnectCompleteLogin(WhosOnServer, WhosOnAuthString, WhosOnUser, WhosOnPass, WhosOnName, WhosOnDept)
 
                                       Else

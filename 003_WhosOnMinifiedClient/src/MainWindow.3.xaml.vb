@@ -286,7 +286,7 @@ Partial Public Class MainWindow
         WebviewLoader.ContinueWith(AddressOf FinishBrowserLoad, TaskScheduler.FromCurrentSynchronizationContext())
     End Sub
 
-    Private Sub FinishBrowserLoad()
+    Private Sub FinishBrowserLoad(LoadTask As Task)
         Try
             ' Page alert, confirm and prompt calls do not show the default WebView2 dialogs.
             ' WebView2 raises ScriptDialogOpening for them instead.

@@ -84,7 +84,7 @@ Partial Public Class MainWindow
         Try
             ' WhosOn is reassigned on every visit, not just on creation, so a kept view always
             ' uses the current client.
-            If OptionsView Is Nothing Then OptionsView = New OptionsViewContainer
+            If OptionsView Is Nothing Then OptionsView = New OptionsControl
             OptionsView.WhosOn = WhosOn
             OptionsView.Refresh()
             BorderListView.Visibility = Visibility.Hidden

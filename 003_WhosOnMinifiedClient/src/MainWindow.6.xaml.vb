@@ -454,7 +454,7 @@ Partial Public Class MainWindow
 	Public Sub UpdateMissedChats()
 		Try
 			If Not MissedChatsListView Is Nothing Then MissedChatsListView.Update()
-			FirePropertyChanged("TabMissedChatsVisibity")
+			FirePropertyChanged("TabMissedChatsVisibility")
 			FirePropertyChanged("MissedChatsCircleVisibility")
 			FirePropertyChanged("MissedChatsCircleFill")
 		Catch
@@ -470,7 +470,7 @@ Partial Public Class MainWindow
 			If Not MissedChatsListView Is Nothing AndAlso Not ThisMissedChat Is Nothing Then
 				MissedChatsListView.UpdateSingleMissedChat(ThisMissedChat)
 			End If
-			FirePropertyChanged("TabMissedChatsVisibity")
+			FirePropertyChanged("TabMissedChatsVisibility")
 			FirePropertyChanged("MissedChatsCircleVisibility")
 			FirePropertyChanged("MissedChatsCircleFill")
 		Catch
@@ -485,7 +485,7 @@ Partial Public Class MainWindow
 			If Not MissedChatsListView Is Nothing AndAlso Not String.IsNullOrEmpty(ChatUID) Then
 				MissedChatsListView.UpdateDeletedChat(ChatUID)
 			End If
-			FirePropertyChanged("TabMissedChatsVisibity")
+			FirePropertyChanged("TabMissedChatsVisibility")
 			FirePropertyChanged("MissedChatsCircleVisibility")
 			FirePropertyChanged("MissedChatsCircleFill")
 		Catch

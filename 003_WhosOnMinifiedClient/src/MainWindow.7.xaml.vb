@@ -500,7 +500,7 @@ Partial Public Class MainWindow
             If SelectedSite IsNot Nothing Then SiteView.UpdateChatDeleted(e)
             If MissedChatsListView IsNot Nothing Then
                 MissedChatsListView.UpdateDeletedChat(e)
-                FirePropertyChanged("TabMissedChatsVisibity")
+                FirePropertyChanged("TabMissedChatsVisibility")
                 FirePropertyChanged("MissedChatsCircleVisibility")
                 FirePropertyChanged("MissedChatsCircleFill")
             End If

@@ -405,7 +405,7 @@ Partial Public Class MainWindow
         Try
             If OperatorsListView IsNot Nothing Then
                 ' A missing file returns False and leaves the list as it is.
-                If IsolatedStorage.Contains(OperatorsListView.OperatorsXMLFileName) Then
+                If IsolatedStorage.FileExists(OperatorsListView.OperatorsXMLFileName) Then
                     OperatorsListView.OperatorsXML = IsolatedStorage.ReadText(OperatorsListView.OperatorsXMLFileName)
                     Return True
                 End If

@@ -1071,7 +1071,7 @@ Partial Public Class OptionsControl
                         Theme = "<!--WhosOn Client Blue Theme Customizations-->" & vbNewLine
                     End If
                 Case clsTheme.ThemeStyle.PSL
-                    Theme = My.Settings.CustomThemePsl
+                    Theme = My.Settings.CustomThemeQuarovio
                     If Theme.Length = 0 Then
                         Theme = "<!--WhosOn Client PSL Theme Customizations-->" & vbNewLine
                     End If
@@ -1104,7 +1104,7 @@ Partial Public Class OptionsControl
                 Case clsTheme.ThemeStyle.Blue
                     My.Settings.CustomThemeBlue = Theme
                 Case clsTheme.ThemeStyle.PSL
-                    My.Settings.CustomThemePsl = Theme
+                    My.Settings.CustomThemeQuarovio = Theme
             End Select
         Catch
         End Try
@@ -1123,7 +1123,7 @@ Partial Public Class OptionsControl
                         My.Settings.CustomThemeBlue = ""
                         Globals.MyTheme.SetBlueTheme()
                     Case clsTheme.ThemeStyle.PSL
-                        My.Settings.CustomThemePsl = ""
+                        My.Settings.CustomThemeQuarovio = ""
                         Globals.MyTheme.SetPSLTheme()
                 End Select
                 ' The picker is refreshed from the resource that is in effect after the reset.
@@ -1161,7 +1161,7 @@ Partial Public Class OptionsControl
                     End If
                 Case clsTheme.ThemeStyle.PSL
                     SaveThemeDialog.FileName = "WhosOnPSLTheme"
-                    Theme = My.Settings.CustomThemePsl
+                    Theme = My.Settings.CustomThemeQuarovio
                     If Theme.Length = 0 Then
                         Theme = "<!--WhosOn Client PSL Theme Customizations-->" & vbNewLine
                     End If
@@ -1203,7 +1203,7 @@ Partial Public Class OptionsControl
                                 My.Settings.CustomThemeBlue = Theme
                                 Globals.MyTheme.SetBlueTheme()
                             Case clsTheme.ThemeStyle.PSL
-                                My.Settings.CustomThemePsl = Theme
+                                My.Settings.CustomThemeQuarovio = Theme
                                 Globals.MyTheme.SetPSLTheme()
                         End Select
                     End If

@@ -1061,3 +1061,15 @@ Partial Friend NotInheritable Class Settings
         End Set
     End Property
 End Class
+
+' My.Settings: the class above sits at the root namespace, so the accessor hands on to its Default.
+Namespace My
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As Global.WhosOnMinifiedClient.Settings
+            Get
+                Return Global.WhosOnMinifiedClient.Settings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

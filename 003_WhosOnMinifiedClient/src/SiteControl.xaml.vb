@@ -456,7 +456,7 @@ Public Class SiteControl : Implements INotifyPropertyChanged
 
                     NewItem = New ComboBoxItem
                     NewItem.FontFamily = MyTheme.SymbolFontFamilyLight
-                    NewItem.Content = MyTheme.Item(ThisRating.Text)
+                    NewItem.Content = MyTheme.RatingText(ThisRating.Text)
                     NewItem.Foreground = MyTheme.RatingBrush
                     NewItem.Tag = ThisRating.Text
                     NewItem.ToolTip = ThisRating.JustStats

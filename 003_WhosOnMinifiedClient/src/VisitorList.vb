@@ -41,6 +41,8 @@ Public Class clsVisitorListView
     Private blnNameBold As Boolean
     Private blnNewPage As Boolean
     Private blnDontFlash As Boolean
+    ''' <summary>True picks the list template, False the card one (clsVisitorTemplateSelector); nothing sets it yet.</summary>
+    Public Property ListView As Boolean
 
     Private PageChangeTimer As DispatcherTimer
     Public Event PropertyChanged(sender As Object, e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
@@ -235,9 +237,9 @@ Public Class clsVisitorListView
     Public ReadOnly Property PageBackground() As SolidColorBrush
         Get
             If blnPageChanged Then
-                Return WhosOnClientCore.MyTheme.SeparatorLight
+                Return Globals.MyTheme.SeparatorLight
             Else
-                Return WhosOnClientCore.MyTheme.Transparent
+                Return Globals.MyTheme.Transparent
             End If
         End Get
     End Property
@@ -743,7 +745,7 @@ Public Class clsFlexGridVisitorsCellFactory
                 bdr.Padding = New Thickness(3, 3, 3, 3)
                 ' Group rows are fixed at 28 units high with 3-unit padding on every side.
                 oGroupRow.Height = 28
-                oGroupRow.Background = WhosOnClientCore.MyTheme.ChatBackground
+                oGroupRow.Background = Globals.MyTheme.ChatBackground
                 oGroupRow.CellStyle.FontWeight = FontWeights.Bold
             End If
         Catch

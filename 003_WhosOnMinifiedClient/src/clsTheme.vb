@@ -16,6 +16,8 @@ Public Class clsTheme
         QUAROVIO
         Purple
         Green
+        ' The name OptionsControl (another version) gives the QUAROVIO theme.
+        PSL = QUAROVIO
     End Enum
 
     Public PurpleBrush As New SolidColorBrush(Colors.Purple)
@@ -466,6 +468,13 @@ Public Class clsTheme
         ' Must stay last. It copies the fields into the resources, and anything assigned after it
         ' would not reach them.
         SetThemeResources()
+    End Sub
+
+    ''' <summary>
+    ''' The name OptionsControl uses for SetQUAROVIOTheme.
+    ''' </summary>
+    Public Sub SetPSLTheme()
+        SetQUAROVIOTheme()
     End Sub
 
     ''' <summary>

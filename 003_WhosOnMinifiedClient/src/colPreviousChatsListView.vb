@@ -39,7 +39,7 @@ Public Class colPreviousChatsListView : Inherits ObjectModel.ObservableCollectio
             Me.Clear()
 
             With pListOfChats
-                For Each item In .Dictionary
+                For Each item As KeyValuePair(Of String, clsPreviousChat) In .Dictionary
                     If Me(item.Value) Then UpdateChat(item.Value, "")
                 Next
 
@@ -72,7 +72,7 @@ Public Class colPreviousChatsListView : Inherits ObjectModel.ObservableCollectio
     ''' Every filter that is set must hold. An empty filter string means "no filter". Any
     ''' exception excludes the chat.
     ''' </summary>
-    Default Private ReadOnly Property IncludeChat(ThisPreviousChat As clsPreviousChat) As Boolean
+    Default Friend ReadOnly Property IncludeChat(ThisPreviousChat As clsPreviousChat) As Boolean
         Get
             Try
                 Dim Status As String = ""
@@ -221,7 +221,7 @@ Public Class colPreviousChatsListView : Inherits ObjectModel.ObservableCollectio
         Try
             Me.Clear()
 
-            For Each item In pListOfChatsSearched
+            For Each item As clsPreviousChat In pListOfChatsSearched
                 UpdateChat(item)
             Next
 
@@ -243,7 +243,7 @@ Public Class colPreviousChatsListView : Inherits ObjectModel.ObservableCollectio
             Me.Clear()
 
             With pListOfChats
-                For Each item In .Dictionary
+                For Each item As KeyValuePair(Of String, clsPreviousChat) In .Dictionary
                     UpdateChat(item.Value)
                 Next
 

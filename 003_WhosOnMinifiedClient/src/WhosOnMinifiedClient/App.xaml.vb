@@ -2,7 +2,6 @@ Imports System.Runtime.InteropServices
 Imports System.Windows
 
 
-Namespace WhosOnMinifiedClient
 ''' <summary>
 ''' Allows a single running copy, using a named mutex.
 ''' </summary>
@@ -83,4 +82,3 @@ Public Class App
         End Try
     End Sub
 End Class
-End Namespace
