@@ -28,7 +28,18 @@ Public Class clsChat
     Public Property IsTransferredOut As Boolean
     Public Property IsFinishedByVisitor As Boolean
     Public Property IsVisitorTyping As Boolean
+    Private mIsOperatorTyping As Boolean
+    ''' <summary>Set by the client while the operator types; a change goes to the chat server, so the visitor or the other operator sees it.</summary>
     Public Property IsOperatorTyping As Boolean
+        Get
+            Return mIsOperatorTyping
+        End Get
+        Set(value As Boolean)
+            If value = mIsOperatorTyping Then Return
+            mIsOperatorTyping = value
+            If MyServer IsNot Nothing Then MyServer.SendOperatorTyping(Me)
+        End Set
+    End Property
     Public Property IsOtherOperatorTyping As Boolean
     ''' <summary>An operator took the chat (False for a chat that was missed).</summary>
     Public Property HasStartedChatting As Boolean

@@ -30,6 +30,8 @@ Public Class clsChatLine
     Public Property Whispered As Boolean
     ''' <summary>Set by core once the visitor has entered the TwoFactorCode in the chat.</summary>
     Public Property IsEmailValidated As Boolean
+    ''' <summary>The server's number of the line (0 for lines made here); a line already held is not added twice.</summary>
+    Friend Property LineID As Integer
 
     Public Sub New(Dated As Date)
         Me.Dated = Dated

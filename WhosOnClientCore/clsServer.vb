@@ -19,6 +19,8 @@
 ' - Pushes of this file: MyUser, OperatorList, Operator, OperatorLeft, Users, User, Departments, Skills, Sites, Site,
 '   Message, ErrorMessage, SessionClosed (Reason; the server then closes the socket).
 ' - Another concern adds its commands with Send/Request and its pushes to PushHandlers in its Register…Handlers.
+' - Chats (clsServer.Chats.vb; ChatUID, "^" & connection for an operator chat): GetVisitDetail, Invite, VisitorContact, BlockVisitor, StartChat, StartMonitor, RequestMonitor, AquireChat*, RecoverChat*, ChatMessage, ChatLink, ChatRead, ChatTyping, ChatTags, ChatTranslation, ChatWrapUp, ChatEvent, SendFile*, UploadFile, RequestFile*, RequestField*, TwoFactor*, SendTranscript, GetOperatorChatLines, Transfer*, EndChat, SoftCloseChat, LeaveChat, MissedChatResponse, GetVideoChatServer*, StartVideoChat*, EndVideoChat, GetRemoteSessionServer*, CallBackStart* (* request);
+'   pushes Visitors, Visitor, VisitorLeft, VisitorsLeft, VisitDetail, Chats, Chat, ChatRemoved, ChatRequest, Notification, Line, ListenLine, LineValidated, Typing, Preview, Read, Survey, ChatVisitDetail, UploadComplete, OperatorChatLines, MissedChats, MissedChat, MissedChatRemoved.
 Partial Public Class clsServer
 
     ''' <summary>Operator status values, as compared with MyConnectedUser.MyStatus, clsConnectedUser.Status and OperatorStatus.</summary>

@@ -10,7 +10,8 @@ Module Program
         End If
         Dim Server As New clsChatServer(If(Args.Length > 1, Args(1), Nothing))
         Server.Start(Port)
-        Console.WriteLine("Chat-server stand-in on 127.0.0.1:" & Server.Port.ToString & "; console commands: close USERNAME, site SITEKEY SETTING VALUE.")
+        AddHandler Server.VisitorNotice, AddressOf Console.WriteLine
+        Console.WriteLine("Chat-server stand-in on 127.0.0.1:" & Server.Port.ToString & "; console commands: close USERNAME, site SITEKEY SETTING VALUE, visitor ... (see the README).")
         ' The console stands for the server's administrator; with no console input it just serves.
         Do
             Dim Line As String = Console.ReadLine
@@ -23,6 +24,8 @@ Module Program
                 Server.CloseSession(Words(1))
             ElseIf Words.Length = 4 AndAlso Words(0) = "site" Then
                 Server.SetSiteSetting(Words(1), Words(2), Words(3))
+            ElseIf Words.Length > 0 AndAlso Words(0) = "visitor" Then
+                Console.WriteLine(Server.VisitorCommand(Line))
             ElseIf Words.Length > 0 Then
                 Console.WriteLine("Unknown command.")
             End If
