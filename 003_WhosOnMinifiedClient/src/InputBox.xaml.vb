@@ -33,7 +33,8 @@ Public Class InputBox
     End Get
   End Property
 
-  Private Sub btnDialogOk_Click(sender As Object, e As RoutedEventArgs) Handles btnDialogOk.Click
+  ' Wired by the XAML's Click only: run twice, the second DialogResult threw on the closed window.
+  Private Sub btnDialogOk_Click(sender As Object, e As RoutedEventArgs)
     ' This closes a window shown with ShowDialog, which then returns True.
     DialogResult = True
   End Sub

@@ -32,6 +32,8 @@ Partial Public Class MainWindow
                 ' until the handler is removed. A failure to subscribe is ignored so the window
                 ' still builds.
                 AddHandler Microsoft.Win32.SystemEvents.SessionSwitch, AddressOf SessionSwitch
+                ' Raised on a worker thread, so NetworkChanged runs on the window's own.
+                AddHandler System.Net.NetworkInformation.NetworkChange.NetworkAddressChanged, Sub(s, e) Dispatcher.BeginInvoke(Sub() NetworkChanged(s, e))
             Catch
             End Try
 

@@ -239,6 +239,10 @@ Partial Public Class MainWindow
             SiteView.WhosOn = WhosOn
             NewsView.WhosOn = WhosOn
             PanelNews.Content = NewsView
+            ' The server's first lists came before these views had it, so they are drawn now.
+            UpdateChattingVisitors(Nothing)
+            UpdateMissedChats()
+            UpdateSites()
             ShowStatus()
             ' Idle time for auto-away and auto-logout is counted from login. Both share
             ' AutoAwayTimer.

@@ -37,7 +37,8 @@ Public Class SitesControl
 
     Public Sub UpdateSite(ByVal ThisSite As clsSite)
         Try
-            If ListSites.ItemsSource Is Nothing Then
+            ' A site the server has just added is not in the list taken by Update.
+            If ListSites.ItemsSource Is Nothing OrElse Not ListSites.Items.Contains(ThisSite) Then
                 Update()
             Else
                 ListSites.Items.Refresh()

@@ -74,6 +74,8 @@ Public Class VideoChat
 
     Private Function SetUrl(ByVal UrL As String)
         Me.URL = UrL
+        ' StartSession comes before Loaded, which starts the load too; the control waits for its window.
+        If BrowserLoaded Is Nothing Then BrowserLoaded = BrowserVideo.EnsureCoreWebView2Async(WebView2Environment)
         BrowserLoaded.ContinueWith(Sub() Application.Current.Dispatcher.BeginInvoke(Sub() BrowserVideo.Source = New Uri(UrL)))
     End Function
     Public ReadOnly Property SessionActive As Boolean
@@ -110,6 +112,8 @@ Public Class VideoChat
             blnLoaded = False
             lblLoading.Text = e.WebErrorStatus.ToString
         End If
+        FirePropertyChanged("BrowserVisibility")
+        FirePropertyChanged("LoadingVisibility")
     End Sub
 
     Private Sub BrowserVideo_PermissionRequested(sender As Object, e As CoreWebView2PermissionRequestedEventArgs)

@@ -662,7 +662,8 @@ Public Class VisitDetailControl
         End Try
     End Sub
 
-    Private Sub btnInvite_Click(sender As Object, e As RoutedEventArgs) Handles btnInvite.Click
+    ' Wired by the XAML's Click only: a Handles clause as well sent each invite twice.
+    Private Sub btnInvite_Click(sender As Object, e As RoutedEventArgs)
         Try
 
             If ThisVisitor Is Nothing Then Return
