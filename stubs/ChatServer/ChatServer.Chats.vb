@@ -539,6 +539,27 @@ Partial Public Class clsChatServer
         C.SoftClosed = Soft
         If C.FinishedAt = Date.MinValue OrElse Soft Then C.FinishedAt = Now
         Publish(C)
+        If Not Soft Then ArchiveLiveChat(C)
+    End Sub
+
+    ' A closed or missed chat becomes a previous chat of its site (ChatServer.History.vb).
+    Private Sub ArchiveLiveChat(ByVal C As clsChatState)
+        Dim Owner As clsSession = If(C.Owner, C.LastOwner)
+        Dim X As clsXML = NewPayload()
+        X.Append(If(C.StartedAt = Date.MinValue, C.RequestedAt, C.StartedAt), "StartDate")
+        X.Append(C.FinishedAt, "EndDate")
+        X.Append(C.Visitor.Name, "VisitorName")
+        X.Append(If(Owner Is Nothing, "", Owner.Account.FullName), "TakenByUser")
+        X.Append(C.Department, "TakenByDept")
+        X.Append(CInt(If(C.StartedAt = Date.MinValue, C.FinishedAt, C.StartedAt).Subtract(C.RequestedAt).TotalSeconds), "WaitedForSeconds")
+        X.Append(If(C.StartedAt = Date.MinValue, 0, CInt(C.FinishedAt.Subtract(C.StartedAt).TotalSeconds)), "ChattedForSeconds")
+        X.Append(C.Missed, "Missed")
+        X.Append(C.WrapUpValue, "WrapUpValue")
+        X.Append(C.Visitor.Name, "Username")
+        X.Append(C.Visitor.IP, "IPAddress")
+        Dim Tags As String = String.Concat(C.Tags.Select(Function(T) PayloadOf("Tag", T)))
+        Dim Lines As String = String.Concat(C.Lines.Select(Function(L) Block("Line", LiveLinePayload(C, L))))
+        ArchiveChat(C.Visitor.SiteKey, C.ChatUID, X.GetXML & Block("Tags", Tags), Lines)
     End Sub
 
     ' Nobody took the chat: the visitor is told, every operator gets the missed chat and a notification.
@@ -549,6 +570,7 @@ Partial Public Class clsChatServer
         Publish(C)
         If PlayedVisitors.ContainsKey(C.Visitor.Number) Then Tell(C.Visitor, "Sorry, nobody is free to chat now. We will answer you as soon as we can.")
         MissedLiveChats(C.ChatUID) = C
+        ArchiveLiveChat(C)
         PushAll("MissedChat", MissedPayload(C))
         PushAll("Notification", NotificationPayload(clsEventNotification.ePopupType.MissedChat, C.ChatUID, C.Visitor.Name, SiteNameOf(C.Visitor.SiteKey), ""))
     End Sub

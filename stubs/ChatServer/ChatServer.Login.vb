@@ -74,6 +74,8 @@ Partial Public Class clsChatServer
         Do
         Loop Until String.IsNullOrEmpty(Reader.ReadLine)
         Dim Target As String = RequestLine.Split(" "c)(1)
+        ' The documents and the visit-list web service share the port (ChatServer.History.vb).
+        If ServeHistoryPage(S, Target) Then Return
         Dim Head As String = "HTTP/1.1 200 OK"
         If Target.StartsWith("/openid?state=") Then
             Dim Token As String = Target.Substring(14)
