@@ -21,6 +21,10 @@
 ' - Another concern adds its commands with Send/Request and its pushes to PushHandlers in its Register…Handlers.
 ' - Chats (clsServer.Chats.vb; ChatUID, "^" & connection for an operator chat): GetVisitDetail, Invite, VisitorContact, BlockVisitor, StartChat, StartMonitor, RequestMonitor, AquireChat*, RecoverChat*, ChatMessage, ChatLink, ChatRead, ChatTyping, ChatTags, ChatTranslation, ChatWrapUp, ChatEvent, SendFile*, UploadFile, RequestFile*, RequestField*, TwoFactor*, SendTranscript, GetOperatorChatLines, Transfer*, EndChat, SoftCloseChat, LeaveChat, MissedChatResponse, GetVideoChatServer*, StartVideoChat*, EndVideoChat, GetRemoteSessionServer*, CallBackStart* (* request);
 '   pushes Visitors, Visitor, VisitorLeft, VisitorsLeft, VisitDetail, Chats, Chat, ChatRemoved, ChatRequest, Notification, Line, ListenLine, LineValidated, Typing, Preview, Read, Survey, ChatVisitDetail, UploadComplete, OperatorChatLines, MissedChats, MissedChat, MissedChatRemoved.
+' - History (clsServer.History.vb): PreviousChats*, PreviousChat*, VisitorChats*, DeleteChats, ChatSearch*, PreviousChatTranscript, Ticket, CannedResponses*,
+'   CannedResponseAdd/Update/Delete*, DocumentSave/Info/Pin/Delete/Get*, DaySummary*, MonthSummary*, ReportResults*, VisitList*, VisitListDetail*, News*,
+'   OperatorOptions, SuperAdmin, ServerStatus*, ServerLog*; pushes PreviousChat, ChatsDeleted, CannedResponses, Documents, Reports, WebServices,
+'   ServerStatus, ServerLog. Documents and the visit-list web service are plain HTTP GETs on the addresses the server hands over (the stand-in's port).
 Partial Public Class clsServer
 
     ''' <summary>Operator status values, as compared with MyConnectedUser.MyStatus, clsConnectedUser.Status and OperatorStatus.</summary>
