@@ -54,19 +54,6 @@ Public Class ServerHistoryTests
         Return C
     End Function
 
-    ' Polls for at most five seconds; the model may change under the poll, which then just tries again.
-    Private Shared Function Eventually(Condition As Func(Of Boolean)) As Boolean
-        Dim Limit As Date = Now.AddSeconds(5)
-        Do
-            Try
-                If Condition() Then Return True
-            Catch
-            End Try
-            If Now > Limit Then Return False
-            Thread.Sleep(20)
-        Loop
-    End Function
-
     ' The event (EventText, or one starting with it and containing Part) seen at least Times times.
     Private Function Saw(C As clsServer, EventText As String, Optional Times As Integer = 1, Optional Part As String = Nothing) As Boolean
         Return Eventually(Function() Seen(C).Where(Function(E) If(Part Is Nothing, E = EventText, E.StartsWith(EventText) AndAlso E.Contains(Part))).Count >= Times)

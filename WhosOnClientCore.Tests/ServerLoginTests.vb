@@ -58,19 +58,6 @@ Public Class ServerLoginTests
         Return C
     End Function
 
-    ' Polls for at most five seconds; the model may change under the poll, which then just tries again.
-    Private Shared Function Eventually(Condition As Func(Of Boolean)) As Boolean
-        Dim Limit As Date = Now.AddSeconds(5)
-        Do
-            Try
-                If Condition() Then Return True
-            Catch
-            End Try
-            If Now > Limit Then Return False
-            Thread.Sleep(20)
-        Loop
-    End Function
-
     Private Function Saw(C As clsServer, EventText As String) As Boolean
         Return Eventually(Function() Seen(C).Contains(EventText))
     End Function
