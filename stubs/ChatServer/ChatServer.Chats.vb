@@ -799,10 +799,11 @@ Partial Public Class clsChatServer
         Push(T, "Line", OperatorLinePayload(L, T, S))
     End Sub
 
+    ' A link inside a text (WithText) reaches the chat with that text's ChatMessage, so only a bare link is a line of its own.
     Private Function ChatLink(ByVal S As clsSession, ByVal P As String) As String
         Dim C As clsChatState = OwnChat(S, P)
         Dim URL As String = ValueOf(Of String)(P, "URL")
-        If C IsNot Nothing Then AddLine(C, New clsLineState With {.Kind = "link", .Text = URL, .FileURL = URL, .Name = S.DisplayName, .ByOperator = True}, S)
+        If C IsNot Nothing AndAlso Not ValueOf(Of Boolean)(P, "WithText") Then AddLine(C, New clsLineState With {.Kind = "link", .Text = URL, .FileURL = URL, .Name = S.DisplayName, .ByOperator = True}, S)
         Return Nothing
     End Function
 
