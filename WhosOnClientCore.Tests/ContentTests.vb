@@ -61,9 +61,7 @@ Public Class ContentTests
         Assert.Equal(0, Loaded.ResponseFromID("4").SentCount)
 
         Dim S As New clsChatSuggestions
-        S.Add("two" & vbCrLf & "lines \n")
-        S.Add("plain")
-        Assert.True(S.Changed)
+        S.Items.AddRange({"two" & vbCrLf & "lines \n", "plain"})
         Dim Again As New clsChatSuggestions With {.Storage = S.Storage}
         Assert.Equal({"two" & vbLf & "lines \n", "plain"}, Again.Items)
         Again.Clear()

@@ -20,13 +20,6 @@ Public Class clsChatSuggestions
         End Set
     End Property
 
-    ''' <summary>Adds a suggestion unless it is already known.</summary>
-    Public Sub Add(Text As String)
-        If Text.Length = 0 OrElse Items.Contains(Text) Then Exit Sub
-        Items.Add(Text)
-        Changed = True
-    End Sub
-
     ''' <summary>Forgets every suggestion (the client has deleted the stored file).</summary>
     Public Sub Clear()
         Items.Clear()
