@@ -194,7 +194,8 @@ Public Class colPreviousChatsListView : Inherits ObjectModel.ObservableCollectio
                     Return True
 
                 Else
-                    Return False
+                    ' An untagged chat passes only the "no tags" entry, whose tag is "".
+                    Return ForTags.Contains("")
 
                 End If
 
