@@ -5,5 +5,6 @@ Public Enum WhosOnStatuses
     BeRightBack = 2
     ' Busy: takes no new chats.
     DoNotDisturb = 1
-    Offline = 4
+    ' Away: a connected operator's status list (ShowStatus, ListBoxStatus) ends at Away; Offline is not among it.
+    Offline = 3
 End Enum
