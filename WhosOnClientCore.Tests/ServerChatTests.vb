@@ -1,25 +1,10 @@
 ' Tests of clsServer's visitors and live chats against the chat-server stand-in on a free loopback port, the visitor played through the stand-in.
 Imports System.Collections.Concurrent
-Imports System.Threading
 Imports Xunit
 
 <Collection("Globals.ThisServer")>
 Public Class ServerChatTests
-    Implements IDisposable
-
-    Private ReadOnly Stand As New ChatServer.clsChatServer
-    Private ReadOnly Seen As New Dictionary(Of clsServer, ConcurrentQueue(Of String))
-
-    Public Sub New()
-        Stand.Start(0)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each C As clsServer In Seen.Keys
-            C.Disconnect(True)
-        Next
-        Stand.Dispose()
-    End Sub
+    Inherits StandInTests
 
     ' A logged-in operator (password USERNAME-pass) whose events are recorded as "Event:detail"; ready once the last initial list is in.
     Private Function LogIn(UserName As String) As clsServer
@@ -43,31 +28,9 @@ Public Class ServerChatTests
         AddHandler C.VisitorUpdated, Sub(s, e) Q.Enqueue("Visitor:" & e.UserName)
         AddHandler C.VisitorDetailUpdated, Sub(s, e) Q.Enqueue("Detail:" & e.UserName)
         AddHandler C.VisitorRemoved, Sub(s, e) Q.Enqueue("VisitorRemoved:" & e.VisitorKey)
-        Assert.True(C.Connect("127.0.0.1:" & Stand.Port.ToString, "", UserName, UserName & "-pass", "", ""), C.LastErrorText)
+        Assert.True(C.Connect(Address, "", UserName, UserName & "-pass", "", ""), C.LastErrorText)
         Assert.True(Saw(C, "MissedChatsUpdated"))
         Return C
-    End Function
-
-    Private Function Saw(C As clsServer, EventText As String) As Boolean
-        Return Eventually(Function() Seen(C).Contains(EventText))
-    End Function
-
-    Private Shared Function ChatOf(C As clsServer, Key As String) As clsChattingVisitor
-        Dim CV As clsChattingVisitor = Nothing
-        Assert.True(Eventually(Function()
-                                   CV = C.ChattingVisitors(Key)
-                                   Return CV IsNot Nothing
-                               End Function))
-        Return CV
-    End Function
-
-    Private Shared Function OperatorNamed(C As clsServer, UserName As String) As clsConnectedUser
-        Dim U As clsConnectedUser = Nothing
-        Assert.True(Eventually(Function()
-                                   U = C.ConnectedUsers.ConnectedUserFromUserName(UserName)
-                                   Return U IsNot Nothing
-                               End Function))
-        Return U
     End Function
 
     ' A visitor on the shop who asks for a chat; returns the ChatUID.

@@ -2,28 +2,14 @@
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Text
-Imports System.Threading
 Imports Xunit
 
 <Collection("Globals.ThisServer")>
 Public Class ServerHistoryTests
-    Implements IDisposable
+    Inherits StandInTests
 
-    ' The stand-in, seeded from its chatserver-data.xml; its seed dates are moved so that the seed day is today.
-    Private ReadOnly Stand As New ChatServer.clsChatServer
-    Private ReadOnly Seen As New Dictionary(Of clsServer, ConcurrentQueue(Of String))
+    ' The stand-in's seed dates are moved so that the seed day is today.
     Private ReadOnly Today As Date = Date.Today
-
-    Public Sub New()
-        Stand.Start(0)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each C As clsServer In Seen.Keys
-            C.Disconnect(True)
-        Next
-        Stand.Dispose()
-    End Sub
 
     ' A logged-in clsServer whose events are recorded as "Event" or "Event:argument".
     Private Function LogIn(UserName As String, Password As String) As clsServer
@@ -48,15 +34,10 @@ Public Class ServerHistoryTests
         AddHandler C.ServerStatusReceived, Sub(s, e) Q.Enqueue("ServerStatusReceived")
         AddHandler C.ServerLogInitialReceived, Sub(s, e) Q.Enqueue("ServerLogInitialReceived:" & e)
         AddHandler C.ServerLogReceived, Sub(s, e) Q.Enqueue("ServerLogReceived:" & e)
-        Assert.True(C.Connect("127.0.0.1:" & Stand.Port.ToString, "", UserName, Password, "", ""), C.LastErrorText)
+        Assert.True(C.Connect(Address, "", UserName, Password, "", ""), C.LastErrorText)
         ' The canned responses are the last of the login's data.
         Assert.True(Saw(C, "ChatCannedResponsesReceived"))
         Return C
-    End Function
-
-    ' The event (EventText, or one starting with it and containing Part) seen at least Times times.
-    Private Function Saw(C As clsServer, EventText As String, Optional Times As Integer = 1, Optional Part As String = Nothing) As Boolean
-        Return Eventually(Function() Seen(C).Where(Function(E) If(Part Is Nothing, E = EventText, E.StartsWith(EventText) AndAlso E.Contains(Part))).Count >= Times)
     End Function
 
     ' A chat that closes at the stand-in: its summary and lines as the chats side hands them over.
@@ -91,11 +72,7 @@ Public Class ServerHistoryTests
         ' A live chat at the stand-in, taken, talked and ended by Ann, becomes a previous chat.
         Dim V As ChatServer.clsPlayedVisitor = Stand.VisitorArrive("1", "Nina Cole")
         Dim UID As String = Stand.VisitorChat(V.Number)
-        Dim CV As clsChattingVisitor = Nothing
-        Assert.True(Eventually(Function()
-                                   CV = Ann.ChattingVisitors(UID)
-                                   Return CV IsNot Nothing
-                               End Function))
+        Dim CV As clsChattingVisitor = ChatOf(Ann, UID)
         Ann.StartChat(CV)
         Assert.True(Eventually(Function() CV.TalkingToMe))
         Stand.VisitorSay(V.Number, "Can I pay by invoice?")

@@ -1,32 +1,10 @@
 ' Tests of clsServer's login, status, operators, sites and session end, against the chat-server stand-in on a free loopback port.
 Imports System.Collections.Concurrent
-Imports System.Threading
 Imports Xunit
 
 <Collection("Globals.ThisServer")>
 Public Class ServerLoginTests
-    Implements IDisposable
-
-    ' The stand-in, seeded from its chatserver-data.xml (copied beside the tests).
-    Private ReadOnly Stand As New ChatServer.clsChatServer
-    Private ReadOnly Seen As New Dictionary(Of clsServer, ConcurrentQueue(Of String))
-
-    Public Sub New()
-        Stand.Start(0)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each C As clsServer In Seen.Keys
-            C.Disconnect(True)
-        Next
-        Stand.Dispose()
-    End Sub
-
-    Private ReadOnly Property Address As String
-        Get
-            Return "127.0.0.1:" & Stand.Port.ToString
-        End Get
-    End Property
+    Inherits StandInTests
 
     ' A clsServer whose events are recorded as "Event" or "Event:argument".
     Private Function NewClient() As clsServer
@@ -56,19 +34,6 @@ Public Class ServerLoginTests
         ' On a SynchronizationContext the initial lists are posted; the operator list comes last.
         Assert.True(Saw(C, "ConnectedUsersUpdated"))
         Return C
-    End Function
-
-    Private Function Saw(C As clsServer, EventText As String) As Boolean
-        Return Eventually(Function() Seen(C).Contains(EventText))
-    End Function
-
-    Private Shared Function OperatorNamed(C As clsServer, UserName As String) As clsConnectedUser
-        Dim U As clsConnectedUser = Nothing
-        Assert.True(Eventually(Function()
-                                   U = C.ConnectedUsers.ConnectedUserFromUserName(UserName)
-                                   Return U IsNot Nothing
-                               End Function))
-        Return U
     End Function
 
     <Fact>

@@ -9,9 +9,7 @@ Public Class ChattingVisitors
     ''' <summary>The chat with this key; Nothing when absent.</summary>
     Default Public ReadOnly Property Item(ChatUID As String) As clsChattingVisitor
         Get
-            Dim CV As clsChattingVisitor = Nothing
-            If ChatUID IsNot Nothing Then Dictionary.TryGetValue(ChatUID, CV)
-            Return CV
+            Return Dictionary.ValueOrNothing(ChatUID)
         End Get
     End Property
 

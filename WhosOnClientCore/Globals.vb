@@ -1,4 +1,5 @@
 ' The core's shared state and helpers.
+Imports System.Globalization
 Imports System.Runtime.CompilerServices
 Imports System.Text.RegularExpressions
 
@@ -18,7 +19,7 @@ Public Module Globals
     ''' <summary>The connection; set by clsServer.New.</summary>
     Public ThisServer As clsServer
 
-    ''' <summary>Encrypts saved passwords; the same algorithm and key as the client's own clsEncryptor.</summary>
+    ''' <summary>Encrypts saved passwords; the client's StringEncrypt is another clsEncryptor, so both read the same ones.</summary>
     Public ReadOnly StringEncryptor As New clsEncryptor
 
     ''' <summary>Display texts; the same object as the Shared clsServer.TextStrings.</summary>
@@ -138,6 +139,24 @@ Public Module Globals
             Next
         End If
         Return String.Join(", ", Parts)
+    End Function
+
+    ''' <summary>The value under Key; Nothing when Key is Nothing or absent (the keyed lists' lookups).</summary>
+    <Extension()>
+    Friend Function ValueOrNothing(Of TKey, TValue)(ByVal D As Dictionary(Of TKey, TValue), ByVal Key As TKey) As TValue
+        Dim V As TValue = Nothing
+        If Key IsNot Nothing Then D.TryGetValue(Key, V)
+        Return V
+    End Function
+
+    ''' <summary>The name of a language code in that language's own tongue, or the code itself when it is no known culture.</summary>
+    Friend Function NativeLanguageName(ByVal Code As String) As String
+        If Code.Length = 0 Then Return ""
+        Try
+            Return CultureInfo.GetCultureInfo(Code).NativeName
+        Catch ex As CultureNotFoundException
+            Return Code
+        End Try
     End Function
 
     ''' <summary>True when a chat came through no particular channel or the ordinary website channel.</summary>

@@ -1,5 +1,4 @@
 ' A chat: its lines, surveys, wrap-up and state (clsChattingVisitor.Chat, clsPreviousChat.Chat).
-Imports System.Globalization
 Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -87,12 +86,7 @@ Public Class clsChat
     ''' <summary>The name of Language in that language's own tongue, or the code itself when it is no known culture.</summary>
     Public ReadOnly Property LanguageName As String
         Get
-            If Language.Length = 0 Then Return ""
-            Try
-                Return CultureInfo.GetCultureInfo(Language).NativeName
-            Catch ex As CultureNotFoundException
-                Return Language
-            End Try
+            Return NativeLanguageName(Language)
         End Get
     End Property
 

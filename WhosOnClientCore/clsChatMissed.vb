@@ -35,13 +35,13 @@ Public Class clsChatMissed
 
     Public ReadOnly Property DepartmentAndSkills As String
         Get
-            Return JoinNonEmpty(Department, Skills)
+            Return clsPreviousChat.JoinNonEmpty(Department, Skills)
         End Get
     End Property
 
     Public ReadOnly Property CountryAndCity As String
         Get
-            Return JoinNonEmpty(CountryName, City)
+            Return clsPreviousChat.JoinNonEmpty(CountryName, City)
         End Get
     End Property
 
@@ -58,11 +58,4 @@ Public Class clsChatMissed
             Return IsCallbackWaiting AndAlso CallbackTime <= Now
         End Get
     End Property
-
-    ''' <summary>"A, B", or whichever of the two is not empty (as clsPreviousChat shows them).</summary>
-    Private Shared Function JoinNonEmpty(A As String, B As String) As String
-        If A.Length = 0 Then Return B
-        If B.Length = 0 Then Return A
-        Return A & ", " & B
-    End Function
 End Class

@@ -1,5 +1,4 @@
 ' This operator: identity, status, rights and the options the administrator set (clsServer.MyConnectedUser).
-Imports System.Globalization
 
 Public Class clsConnectedMyUser
     Public Property MyConnection As Integer
@@ -57,12 +56,7 @@ Public Class clsConnectedMyUser
     ''' <summary>The name of MyLanguage in that language's own tongue, or the code itself when it is no known culture.</summary>
     Public ReadOnly Property LanguageName As String
         Get
-            If MyLanguage.Length = 0 Then Return ""
-            Try
-                Return CultureInfo.GetCultureInfo(MyLanguage).NativeName
-            Catch ex As CultureNotFoundException
-                Return MyLanguage
-            End Try
+            Return NativeLanguageName(MyLanguage)
         End Get
     End Property
 End Class

@@ -121,7 +121,8 @@ Public Class clsPreviousChat
         Return Text.Split(","c).Select(Function(N) N.Trim).Where(Function(N) N.Length > 0).ToList
     End Function
 
-    Private Shared Function JoinNonEmpty(A As String, B As String) As String
+    ''' <summary>"A, B", or whichever of the two is not empty (clsChatMissed shows its fields the same way).</summary>
+    Friend Shared Function JoinNonEmpty(A As String, B As String) As String
         If A.Length = 0 Then Return B
         If B.Length = 0 Then Return A
         Return A & ", " & B

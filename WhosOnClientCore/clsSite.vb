@@ -151,9 +151,7 @@ Public Class clsSite
 
     ''' <summary>The visit list held for the day of D; Nothing when none has been received.</summary>
     Public Function VisitListForDate(D As Date) As clsVisitListForDate
-        Dim L As clsVisitListForDate = Nothing
-        If VisitLists.TryGetValue(D.Date, L) Then Return L
-        Return Nothing
+        Return VisitLists.ValueOrNothing(D.Date)
     End Function
 
     ''' <summary>The totals held for the day of D; Nothing when none have been received.</summary>

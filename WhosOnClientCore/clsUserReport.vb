@@ -52,8 +52,6 @@ Public Class clsUserReport
 
     ''' <summary>The cached results for the site, Nothing before any arrived.</summary>
     Public Function ResultsForSiteKey(SiteKey As String) As clsUserReportResultSet
-        Dim R As clsUserReportResultSet = Nothing
-        If SiteKey IsNot Nothing AndAlso Results.TryGetValue(SiteKey, R) Then Return R
-        Return Nothing
+        Return Results.ValueOrNothing(SiteKey)
     End Function
 End Class

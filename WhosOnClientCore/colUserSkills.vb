@@ -14,9 +14,7 @@ Public Class colUserSkills
 
     ''' <summary>The skill with this ID, Nothing when unknown.</summary>
     Public Function SkillFromID(ByVal ID As String) As clsSkill
-        Dim S As clsSkill = Nothing
-        If ID IsNot Nothing Then Dictionary.TryGetValue(ID, S)
-        Return S
+        Return Dictionary.ValueOrNothing(ID)
     End Function
 
     ''' <summary>Adds a skill and links it with its parent and with children that came before it; a skill with a known ID is replaced in the tree.</summary>

@@ -12,9 +12,7 @@ Public Class dctConnectedUserDepartments
 
     ''' <summary>The department of this name (case-insensitive), Nothing when unknown.</summary>
     Public Function DepartmentForName(ByVal Name As String) As clsConnectedUserDepartment
-        Dim D As clsConnectedUserDepartment = Nothing
-        If Name IsNot Nothing Then Dictionary.TryGetValue(Name, D)
-        Return D
+        Return Dictionary.ValueOrNothing(Name)
     End Function
 
     ''' <summary>Adds the department, or replaces the one of the same name.</summary>

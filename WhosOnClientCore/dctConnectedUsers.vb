@@ -4,9 +4,7 @@ Public Class dctConnectedUsers
 
     ''' <summary>The operator on this connection, Nothing when not connected.</summary>
     Public Function ConnectedUserFromConnection(ByVal Connection As Integer) As clsConnectedUser
-        Dim U As clsConnectedUser = Nothing
-        Dictionary.TryGetValue(Connection, U)
-        Return U
+        Return Dictionary.ValueOrNothing(Connection)
     End Function
 
     ''' <summary>The operator with this display name (case-insensitive), Nothing when none.</summary>
@@ -24,8 +22,7 @@ Public Class dctConnectedUsers
         Get
             If Globals.ThisServer Is Nothing Then Return False
             For Each U As clsConnectedUser In Dictionary.Values
-                ' Operator-to-operator chats are kept under "^" and the other operator's connection.
-                Dim CV As clsChattingVisitor = Globals.ThisServer.ChattingVisitors("^" & U.Connection.ToString)
+                Dim CV As clsChattingVisitor = Globals.ThisServer.ChattingVisitors(ChattingVisitors.OperatorKeyPrefix & U.Connection.ToString)
                 If CV IsNot Nothing AndAlso CV.Chat.IsWaitingForResponse Then Return True
             Next
             Return False

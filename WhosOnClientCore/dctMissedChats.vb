@@ -17,9 +17,7 @@ Public Class dctMissedChats
 
     ''' <summary>Nothing when absent.</summary>
     Public Function MissedChatFromChatUID(ChatUID As String) As clsChatMissed
-        Dim MC As clsChatMissed = Nothing
-        If ChatUID IsNot Nothing Then Dictionary.TryGetValue(ChatUID, MC)
-        Return MC
+        Return Dictionary.ValueOrNothing(ChatUID)
     End Function
 
     ''' <summary>Some missed chat nobody has started to answer yet.</summary>

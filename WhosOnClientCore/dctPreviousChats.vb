@@ -10,9 +10,7 @@ Public Class dctPreviousChats
 
     Default Public ReadOnly Property Item(ChatUID As String) As clsPreviousChat
         Get
-            Dim PC As clsPreviousChat = Nothing
-            If ChatUID IsNot Nothing AndAlso Dictionary.TryGetValue(ChatUID, PC) Then Return PC
-            Return Nothing
+            Return Dictionary.ValueOrNothing(ChatUID)
         End Get
     End Property
 

@@ -5,9 +5,7 @@ Public Class dctSites
     ''' <summary>The site with this key; Nothing when absent.</summary>
     Default Public ReadOnly Property Item(SiteKey As String) As clsSite
         Get
-            Dim S As clsSite = Nothing
-            If SiteKey IsNot Nothing AndAlso Dictionary.TryGetValue(SiteKey, S) Then Return S
-            Return Nothing
+            Return Dictionary.ValueOrNothing(SiteKey)
         End Get
     End Property
 

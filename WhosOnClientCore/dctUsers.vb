@@ -4,8 +4,6 @@ Public Class dctUsers
 
     ''' <summary>The account with this login name (case-insensitive), Nothing when unknown.</summary>
     Public Function UserForUsername(ByVal UserName As String) As clsUser
-        Dim U As clsUser = Nothing
-        If UserName IsNot Nothing Then Dictionary.TryGetValue(UserName, U)
-        Return U
+        Return Dictionary.ValueOrNothing(UserName)
     End Function
 End Class

@@ -5,9 +5,7 @@ Public Class dctVisitors
     ''' <summary>The visitor with this GridKey; Nothing when absent.</summary>
     Default Public ReadOnly Property Item(Key As String) As clsVisitor
         Get
-            Dim V As clsVisitor = Nothing
-            If Key IsNot Nothing AndAlso Dictionary.TryGetValue(Key, V) Then Return V
-            Return Nothing
+            Return Dictionary.ValueOrNothing(Key)
         End Get
     End Property
 
