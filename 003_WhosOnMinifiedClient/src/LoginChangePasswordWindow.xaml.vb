@@ -2,7 +2,7 @@
 Imports WhosOnClientCore
 
 ''' <summary>
-''' The checks are those of the options' password change (OptionsControl.btnChangePassword_Click).
+''' The checks are those of the options' password change (OptionsControl.PasswordChangeProblem).
 ''' </summary>
 Public Class LoginChangePasswordWindow
     Public WhosOn As clsServer
@@ -21,20 +21,9 @@ Public Class LoginChangePasswordWindow
 
     Private Sub btnOK_Click(sender As Object, e As RoutedEventArgs) Handles btnOK.Click
         Try
-            If txtCurrentPassword.Password <> WhosOn.WhosOnServerPassword Then
-                lblMessage.Text = TextString("lblOptionsPasswordInvalid", "Invalid current password")
-                Exit Sub
-            End If
-            If txtNewPassword.Password <> txtNewPassword2.Password Then
-                lblMessage.Text = TextString("lblOptionsPasswordNoMatch", "New passwords do not match")
-                Exit Sub
-            End If
-            If txtNewPassword.Password.Trim.Length = 0 Then
-                lblMessage.Text = TextString("lblOptionsPasswordBlank", "New password cannot be blank")
-                Exit Sub
-            End If
-            If txtNewPassword.Password.Contains(":") Or txtNewPassword.Password.Contains(vbTab) Then
-                lblMessage.Text = TextString("lblOptionsPasswordInvalidChar", "Password contains invalid characters")
+            Dim Problem As String = OptionsControl.PasswordChangeProblem(txtCurrentPassword.Password, txtNewPassword.Password, txtNewPassword2.Password, WhosOn.WhosOnServerPassword)
+            If Problem.Length > 0 Then
+                lblMessage.Text = Problem
                 Exit Sub
             End If
             WhosOn.OperatorChangePassword(txtCurrentPassword.Password, txtNewPassword.Password)

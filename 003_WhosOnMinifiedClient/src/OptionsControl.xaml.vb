@@ -1282,29 +1282,38 @@ Partial Public Class OptionsControl
         FillMyCannedResponses()
     End Sub
 
+    ''' <summary>
+    ''' The checks before a password change goes to the server, shared with LoginChangePasswordWindow:
+    ''' the message for the first that fails, "" when all pass.
+    ''' </summary>
+    Friend Shared Function PasswordChangeProblem(ByVal CurrentPassword As String, ByVal NewPassword As String, ByVal NewPassword2 As String, ByVal SessionPassword As String) As String
+        ' The current password is checked against the one this client used for its session
+        ' before the server is asked.
+        If CurrentPassword <> SessionPassword Then
+            Return TextString("lblOptionsPasswordInvalid", "Invalid current password", "", "", "")
+        End If
+        If NewPassword <> NewPassword2 Then
+            Return TextString("lblOptionsPasswordNoMatch", "New passwords do not match", "", "", "")
+        End If
+        ' A new password made only of whitespace is refused. Any other password is sent as
+        ' typed, without trimming.
+        If NewPassword.Trim.Length = 0 Then
+            Return TextString("lblOptionsPasswordBlank", "New password cannot be blank", "", "", "")
+        End If
+        ' Passwords containing ":" or a tab character are refused before they reach the
+        ' server.
+        If NewPassword.Contains(":") Or NewPassword.Contains(vbTab) Then
+            Return TextString("lblOptionsPasswordInvalidChar", "Password contains invalid characters", "", "", "")
+        End If
+        Return ""
+    End Function
+
     Private Sub btnChangePassword_Click(sender As Object, e As RoutedEventArgs)
         Try
 
-            ' The current password is checked against the one this client used for its session
-            ' before the server is asked.
-            If txtCurrentPassword.Password <> WhosOn.WhosOnServerPassword Then
-                AskForConfirmation(TextString("lblTabOptionsChangePassword", "Change Password", "", "", ""), TextString("lblOptionsPasswordInvalid", "Invalid current password", "", "", ""), False)
-                Exit Sub
-            End If
-            If txtNewPassword.Password <> txtNewPassword2.Password Then
-                AskForConfirmation(TextString("lblTabOptionsChangePassword", "Change Password", "", "", ""), TextString("lblOptionsPasswordNoMatch", "New passwords do not match", "", "", ""), False)
-                Exit Sub
-            End If
-            ' A new password made only of whitespace is refused. Any other password is sent as
-            ' typed, without trimming.
-            If txtNewPassword.Password.Trim.Length = 0 Then
-                AskForConfirmation(TextString("lblTabOptionsChangePassword", "Change Password", "", "", ""), TextString("lblOptionsPasswordBlank", "New password cannot be blank", "", "", ""), False)
-                Exit Sub
-            End If
-            ' Passwords containing ":" or a tab character are refused before they reach the
-            ' server.
-            If txtNewPassword.Password.Contains(":") Or txtNewPassword.Password.Contains(vbTab) Then
-                AskForConfirmation(TextString("lblTabOptionsChangePassword", "Change Password", "", "", ""), TextString("lblOptionsPasswordInvalidChar", "Password contains invalid characters", "", "", ""), False)
+            Dim Problem As String = PasswordChangeProblem(txtCurrentPassword.Password, txtNewPassword.Password, txtNewPassword2.Password, WhosOn.WhosOnServerPassword)
+            If Problem.Length > 0 Then
+                AskForConfirmation(TextString("lblTabOptionsChangePassword", "Change Password", "", "", ""), Problem, False)
                 Exit Sub
             End If
             WhosOn.OperatorChangePassword(txtCurrentPassword.Password, txtNewPassword.Password)
