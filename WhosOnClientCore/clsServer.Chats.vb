@@ -270,18 +270,24 @@ Partial Public Class clsServer
         Dim CV As clsChattingVisitor = Nothing
         SyncLock AllChats
             If Not AllChats.TryGetValue(Key, CV) Then Return
-            If Not (CV.Chat.IsClosed AndAlso CV.HasTalkedToMe) Then
-                AllChats.Remove(Key)
-                UnreadChats.Remove(CV.Chat)
-            End If
         End SyncLock
-        ChattingVisitors.RemoveChat(Key)
         If CV.Chat.IsClosed AndAlso CV.HasTalkedToMe Then
+            ChattingVisitors.RemoveChat(Key)
             ClosedChats.Dictionary(Key) = CV
         Else
-            CV.IsRemoved = True
+            DropChat(Key, CV)
         End If
         RaiseEvent ChattingVisitorRemoved(Me, CV.Connection)
+    End Sub
+
+    ' Forgets a chat that left this operator's view.
+    Private Sub DropChat(ByVal Key As String, ByVal CV As clsChattingVisitor)
+        ChattingVisitors.RemoveChat(Key)
+        SyncLock AllChats
+            AllChats.Remove(Key)
+            UnreadChats.Remove(CV.Chat)
+        End SyncLock
+        CV.IsRemoved = True
     End Sub
 
     Private Sub OnChatRequest(ByVal X As clsXML)
@@ -413,15 +419,6 @@ Partial Public Class clsServer
             X.Append(NamesAndValues(i + 1), CStr(NamesAndValues(i)))
         Next
         Return X
-    End Function
-
-    ' A request about a chat: its reply, or Nothing when refused (the refusal goes to the message bar).
-    Private Function Ask(ByVal Command As String, ByVal X As clsXML) As clsXML
-        Dim Reply As clsXML = Request(Command, X)
-        Dim Err As String = ReplyError(Reply)
-        If Err.Length = 0 Then Return Reply
-        RaiseOnUiThread(Sub() RaiseEvent UserErrorMessageReceived(Me, Err))
-        Return Nothing
     End Function
 
     ' The operator's own line, added at once because the client redraws right after sending; a monitor's line is a whisper.
@@ -619,12 +616,7 @@ Partial Public Class clsServer
         If CV Is Nothing Then Return
         Send("LeaveChat", ChatPayload(CV))
         If Not CV.IsOtherOperator Then Return
-        ChattingVisitors.RemoveChat(CV.ChatUID)
-        SyncLock AllChats
-            AllChats.Remove(CV.ChatUID)
-            UnreadChats.Remove(CV.Chat)
-        End SyncLock
-        CV.IsRemoved = True
+        DropChat(CV.ChatUID, CV)
         RaiseOnUiThread(Sub() RaiseEvent ChattingVisitorRemoved(Me, CV.Connection))
     End Sub
 
@@ -672,13 +664,7 @@ Partial Public Class clsServer
     End Function
 
     Private Sub OnMissedChats(ByVal X As clsXML)
-        Dim Listed As New HashSet(Of String)
-        For Each Payload As String In Items(X, "MissedChat")
-            Listed.Add(UpdateMissedChat(Payload).ChatUID)
-        Next
-        For Each Gone As String In MissedChats.Dictionary.Keys.Where(Function(K) Not Listed.Contains(K)).ToList
-            MissedChats.Dictionary.Remove(Gone)
-        Next
+        ReplaceAll(MissedChats.Dictionary, X, "MissedChat", Function(P) UpdateMissedChat(P).ChatUID)
         RaiseEvent MissedChatsUpdated(Me, EventArgs.Empty)
     End Sub
 
@@ -721,16 +707,10 @@ Partial Public Class clsServer
 
 #Region "Video, remote session, call back"
 
-    Private Shared Function SiteKeyPayload(ByVal Site As clsSite) As clsXML
-        Dim X As clsXML = NewPayload()
-        X.Append(Site.SiteKey, "SiteKey")
-        Return X
-    End Function
-
     ''' <summary>Fills Site.VideoChatSessionServer; blocking. False with Site.VideoChatSessionError.</summary>
     Public Function GetVideoChatServer(ByVal Site As clsSite) As Boolean
         If Site Is Nothing Then Return False
-        Dim Reply As clsXML = Request("GetVideoChatServer", SiteKeyPayload(Site))
+        Dim Reply As clsXML = Request("GetVideoChatServer", SitePayload(Site))
         Site.VideoChatSessionError = ReplyError(Reply)
         If Site.VideoChatSessionError.Length > 0 Then Return False
         ReadInto(Site, Reply.XML)
@@ -753,7 +733,7 @@ Partial Public Class clsServer
     ''' <summary>Fills Site.RemoteControlSessionServer and …Serial; blocking. False with Site.RemoteControlSessionError.</summary>
     Public Function GetRemoteSessionServer(ByVal Site As clsSite) As Boolean
         If Site Is Nothing Then Return False
-        Dim Reply As clsXML = Request("GetRemoteSessionServer", SiteKeyPayload(Site))
+        Dim Reply As clsXML = Request("GetRemoteSessionServer", SitePayload(Site))
         Site.RemoteControlSessionError = ReplyError(Reply)
         If Site.RemoteControlSessionError.Length > 0 Then Return False
         ReadInto(Site, Reply.XML)
@@ -763,7 +743,7 @@ Partial Public Class clsServer
     ''' <summary>Has the server phone the visitor and say SayText (sites with call back); blocking. True when the call started.</summary>
     Public Function CallBackStart(ByVal Site As clsSite, ByVal ChatUID As String, ByVal PhoneNumber As String, ByVal SayText As String) As Boolean
         If Site Is Nothing Then Return False
-        Dim X As clsXML = SiteKeyPayload(Site)
+        Dim X As clsXML = SitePayload(Site)
         X.Append(If(ChatUID, ""), "ChatUID")
         X.Append(If(PhoneNumber, ""), "PhoneNumber")
         X.Append(If(SayText, ""), "SayText")

@@ -270,13 +270,8 @@ Partial Public Class clsServer
 
     ''' <summary>Loads the canned responses (blocking: the client reads them right after); ChatCannedResponsesReceived follows.</summary>
     Public Sub GetCannedResponses()
-        Dim Reply As clsXML = Request("CannedResponses", Nothing)
-        Dim Err As String = ReplyError(Reply)
-        If Err.Length > 0 Then
-            RaiseOnUiThread(Sub() RaiseEvent UserErrorMessageReceived(Me, Err))
-            Return
-        End If
-        ApplyCannedResponses(Reply)
+        Dim Reply As clsXML = Ask("CannedResponses", Nothing)
+        If Reply IsNot Nothing Then ApplyCannedResponses(Reply)
     End Sub
 
     ' The listed responses replace the held ones; a response of a known ID is updated in place (its sent count stays).
@@ -310,26 +305,22 @@ Partial Public Class clsServer
 
     ''' <summary>Stores a new response of my own; its new ID (&gt; 0), also set on CR, which joins CannedResponses. -1 when refused.</summary>
     Public Function CannedResponseAddOnServer(ByVal CR As clsCannedResponse) As Integer
-        Dim Reply As clsXML = Request("CannedResponseAdd", CannedPayload(CR))
-        Dim Err As String = ReplyError(Reply)
-        If Err.Length > 0 Then
-            RaiseOnUiThread(Sub() RaiseEvent UserErrorMessageReceived(Me, Err))
-            Return -1
-        End If
+        Dim Reply As clsXML = Ask("CannedResponseAdd", CannedPayload(CR))
+        If Reply Is Nothing Then Return -1
         ReadInto(CR, Reply.XML)
         CannedResponses.Add(CR)
         Return CInt(Val(CR.ID))
     End Function
 
     Public Sub CannedResponseUpdateOnServer(ByVal CR As clsCannedResponse)
-        If RequestOk("CannedResponseUpdate", CannedPayload(CR)) Then CannedResponses.Changed = True
+        If Ask("CannedResponseUpdate", CannedPayload(CR)) IsNot Nothing Then CannedResponses.Changed = True
     End Sub
 
     ''' <summary>0 when the server deleted the response (the client then drops it with CannedResponses.DeleteForID); -1 when refused.</summary>
     Public Function CannedResponseDeleteOnServer(ByVal ID As String) As Integer
         Dim X As clsXML = NewPayload()
         X.Append(If(ID, ""), "ID")
-        Return If(RequestOk("CannedResponseDelete", X), 0, -1)
+        Return If(Ask("CannedResponseDelete", X) IsNot Nothing, 0, -1)
     End Function
 
 #End Region
@@ -419,13 +410,8 @@ Partial Public Class clsServer
     Public Sub DocumentPin(ByVal F As clsUserUploadedFile)
         Dim X As clsXML = DocumentPayload(F.HashedFileName)
         X.Append(Not F.Pinned, "Pinned")
-        Dim Reply As clsXML = Request("DocumentPin", X)
-        Dim Err As String = ReplyError(Reply)
-        If Err.Length > 0 Then
-            RaiseOnUiThread(Sub() RaiseEvent UserErrorMessageReceived(Me, Err))
-        Else
-            ReadInto(F, Reply.XML)
-        End If
+        Dim Reply As clsXML = Ask("DocumentPin", X)
+        If Reply IsNot Nothing Then ReadInto(F, Reply.XML)
     End Sub
 
     ''' <summary>Reads a URL the server handed over (e.g. a document's) into Into, at position 0 (blocking); False when it failed.</summary>

@@ -414,7 +414,7 @@ Partial Public Class clsServer
     Public Function KickOtherOperator(ByVal Op As clsConnectedUser) As Boolean
         Dim X As clsXML = NewPayload()
         X.Append(Op.Connection, "Connection")
-        Return RequestOk("Kick", X)
+        Return Ask("Kick", X) IsNot Nothing
     End Function
 
     ''' <summary>Changes my password; the outcome comes as UserMessageReceived or UserErrorMessageReceived.</summary>
@@ -422,7 +422,7 @@ Partial Public Class clsServer
         Dim X As clsXML = NewPayload()
         X.Append(CurrentPassword, "CurrentPassword")
         X.Append(NewPassword, "NewPassword")
-        If RequestOk("ChangePassword", X) Then _WhosOnServerPassword = NewPassword
+        If Ask("ChangePassword", X) IsNot Nothing Then _WhosOnServerPassword = NewPassword
     End Sub
 
     ''' <summary>Sends a message to every connected operator; it arrives as UserMessageReceived.</summary>
@@ -432,12 +432,13 @@ Partial Public Class clsServer
         Send("Broadcast", X)
     End Sub
 
-    ' A request whose refusal is shown to the operator in the message bar.
-    Private Function RequestOk(ByVal Command As String, ByVal X As clsXML) As Boolean
-        Dim Err As String = ReplyError(Request(Command, X))
-        If Err.Length = 0 Then Return True
+    ' A request whose refusal is shown to the operator in the message bar: its reply, or Nothing when refused.
+    Private Function Ask(ByVal Command As String, ByVal X As clsXML) As clsXML
+        Dim Reply As clsXML = Request(Command, X)
+        Dim Err As String = ReplyError(Reply)
+        If Err.Length = 0 Then Return Reply
         RaiseOnUiThread(Sub() RaiseEvent UserErrorMessageReceived(Me, Err))
-        Return False
+        Return Nothing
     End Function
 
     Private Sub RegisterSessionHandlers()
@@ -461,6 +462,15 @@ Partial Public Class clsServer
         Return Elements(X.XML).Where(Function(E) E.Key = ItemName).Select(Function(E) E.Value)
     End Function
 
+    ' A whole list replaces the held one: Update updates (or adds) each item and gives its key; the held entries the
+    ' list leaves out are dropped.
+    Private Shared Sub ReplaceAll(Of TKey, TValue)(ByVal Held As Dictionary(Of TKey, TValue), ByVal X As clsXML, ByVal ItemName As String, ByVal Update As Func(Of String, TKey))
+        Dim Listed As New HashSet(Of TKey)(Items(X, ItemName).Select(Update), Held.Comparer)
+        For Each Gone As TKey In Held.Keys.Where(Function(K) Not Listed.Contains(K)).ToList
+            Held.Remove(Gone)
+        Next
+    End Sub
+
     Private Sub OnMyUser(ByVal X As clsXML)
         ReadInto(MyConnectedUser, X.XML)
         RaiseEvent MyUserUpdated(Me, EventArgs.Empty)
@@ -480,13 +490,7 @@ Partial Public Class clsServer
     End Function
 
     Private Sub OnOperatorList(ByVal X As clsXML)
-        Dim Listed As New HashSet(Of Integer)
-        For Each Payload As String In Items(X, "Operator")
-            Listed.Add(UpdateOperator(Payload).Connection)
-        Next
-        For Each Gone As Integer In ConnectedUsers.Dictionary.Keys.Where(Function(K) Not Listed.Contains(K)).ToList
-            ConnectedUsers.Dictionary.Remove(Gone)
-        Next
+        ReplaceAll(ConnectedUsers.Dictionary, X, "Operator", Function(P) UpdateOperator(P).Connection)
         RaiseEvent ConnectedUsersUpdated(Me, EventArgs.Empty)
     End Sub
 
@@ -520,13 +524,7 @@ Partial Public Class clsServer
     End Function
 
     Private Sub OnUsers(ByVal X As clsXML)
-        Dim Listed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For Each Payload As String In Items(X, "User")
-            Listed.Add(UpdateUser(Payload).UserName)
-        Next
-        For Each Gone As String In Users.Dictionary.Keys.Where(Function(K) Not Listed.Contains(K)).ToList
-            Users.Dictionary.Remove(Gone)
-        Next
+        ReplaceAll(Users.Dictionary, X, "User", Function(P) UpdateUser(P).UserName)
         RaiseEvent UsersUpdated(Me, EventArgs.Empty)
     End Sub
 
@@ -571,13 +569,7 @@ Partial Public Class clsServer
     End Function
 
     Private Sub OnSites(ByVal X As clsXML)
-        Dim Listed As New HashSet(Of String)
-        For Each Payload As String In Items(X, "Site")
-            Listed.Add(UpdateSite(Payload).SiteKey)
-        Next
-        For Each Gone As String In Sites.Dictionary.Keys.Where(Function(K) Not Listed.Contains(K)).ToList
-            Sites.Dictionary.Remove(Gone)
-        Next
+        ReplaceAll(Sites.Dictionary, X, "Site", Function(P) UpdateSite(P).SiteKey)
         RaiseEvent AllSitesUpdated(Me, EventArgs.Empty)
     End Sub
 
