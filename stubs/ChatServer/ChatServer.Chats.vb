@@ -418,6 +418,11 @@ Partial Public Class clsChatServer
         RaiseEvent VisitorNotice("outbox: " & Text)
     End Sub
 
+    ' A transcript (of a live or a previous chat) as the outbox shows it: the stand-in sends none.
+    Private Sub TranscriptToOutbox(ByVal P As String, ByVal SendTo As String, ByVal LineCount As Integer)
+        ToOutbox(If(ValueOf(Of Boolean)(P, "AsSMS"), "Text to ", "To ") & SendTo & ": " & ValueOf(Of String)(P, "Subject") & " (" & LineCount.ToString & " lines" & If(ValueOf(Of Boolean)(P, "AsPDF"), ", PDF", "") & ")")
+    End Sub
+
 #End Region
 
 #Region "Chat state and its pushes"
@@ -904,7 +909,7 @@ Partial Public Class clsChatServer
     Private Function SendTranscript(ByVal S As clsSession, ByVal P As String) As String
         Dim C As clsChatState = ChatNamed(P)
         If C IsNot Nothing AndAlso (C.Owner Is S OrElse C.LastOwner Is S) Then
-            ToOutbox(If(ValueOf(Of Boolean)(P, "AsSMS"), "Text to ", "To ") & ValueOf(Of String)(P, "EmailTo") & ": " & ValueOf(Of String)(P, "Subject") & " (" & C.Lines.Count.ToString & " lines" & If(ValueOf(Of Boolean)(P, "AsPDF"), ", PDF", "") & ")")
+            TranscriptToOutbox(P, ValueOf(Of String)(P, "EmailTo"), C.Lines.Count)
         End If
         Return Nothing
     End Function

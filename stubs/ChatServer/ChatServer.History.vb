@@ -57,8 +57,6 @@ Partial Public Class clsChatServer
     Private ReadOnly StartedAt As Date = Now
     Private PeakUsers As Integer
     Private TicketCount As Integer
-    Private QueryServiceStatus As String = "Running"
-    Private GatewayServiceStatus As String = "Running"
 
     Private Sub RegisterHistoryCommands()
         Dim History As String = ShiftedToToday(If(Element(Data, "History"), ""))
@@ -310,7 +308,7 @@ Partial Public Class clsChatServer
             Push(S, "ErrorMessage", PayloadOf("Text", Refusal))
             Return Nothing
         End If
-        ToOutbox(If(AsSMS, "Text to ", "To ") & SendTo & ": " & ValueOf(Of String)(P, "Subject") & " (" & Elements(C.Lines).Count.ToString & " lines" & If(ValueOf(Of Boolean)(P, "AsPDF"), ", PDF", "") & ")")
+        TranscriptToOutbox(P, SendTo, Elements(C.Lines).Count)
         LogEvent(S.Account.UserName & " sent the transcript of chat " & C.ChatUID & " to " & SendTo & ".")
         Return Nothing
     End Function
@@ -352,7 +350,7 @@ Partial Public Class clsChatServer
         Dim ID As Integer = CannedRecords.Select(Function(R) ValueOf(Of Integer)(R.Payload, "ID")).Where(Function(N) N.ToString <> MyCannedRootID).DefaultIfEmpty(0).Max + 1
         Dim Fields As String = PayloadOf("ID", ID.ToString) & PayloadOf("ParentID", MyCannedRootID) & PayloadOf("IsMyCanned", True)
         CannedRecords.Add(New clsCannedRecord With {.Owner = S.Account.UserName, .Payload = CannedFields(Fields, P)})
-        Return PayloadOf("ID", ID.ToString) & PayloadOf("ParentID", MyCannedRootID) & PayloadOf("IsMyCanned", True)
+        Return Fields
     End Function
 
     Private Function CannedResponseUpdate(ByVal S As clsSession, ByVal P As String) As String
@@ -642,8 +640,9 @@ Partial Public Class clsChatServer
         X.Append(PeakUsers, "UsersPeakToday")
         X.Append(ArchivedChats.Values.Where(Function(C) InDays(C.Value(Of Date)("StartDate"), Today, Today)).Count, "ChatsToday")
         X.Append(VisitRecords.Where(Function(V) InDays(ValueOf(Of Date)(V, "VisitDate"), Today, Today)).Sum(Function(V) PagesSeen(V)), "PageViews")
-        X.Append(QueryServiceStatus, "QueryServiceStatus")
-        X.Append(GatewayServiceStatus, "GatewayServiceStatus")
+        ' The stand-in's services never stop (SuperAdmin restarts them at once).
+        X.Append("Running", "QueryServiceStatus")
+        X.Append("Running", "GatewayServiceStatus")
         Return X.GetXML & ServerStatusData & Block("Sites", String.Concat(Sites.Values.Select(Function(Site) Block("Site", PayloadOf("Domain", ValueOf(Of String)(Site, "Domain"))))))
     End Function
 
@@ -659,10 +658,8 @@ Partial Public Class clsChatServer
         Dim Done As String
         Select Case ValueOf(Of String)(P, "Action")
             Case "RestartQueryService"
-                QueryServiceStatus = "Running"
                 Done = "Query service restarted"
             Case "RestartGatewayService"
-                GatewayServiceStatus = "Running"
                 Done = "Gateway service restarted"
             Case "UpdateGeoIP"
                 Done = "GeoIP data reloaded"

@@ -213,7 +213,7 @@ Partial Public Class clsChatServer
         SyncLock StateLock
             Dim Site As String = Nothing
             If Not Sites.TryGetValue(SiteKey, Site) Then Return
-            Site = String.Concat(Elements(Site).Where(Function(E) Not String.Equals(E.Key, Name, StringComparison.OrdinalIgnoreCase)).Select(Function(E) Block(E.Key, E.Value))) & PayloadOf(Name, Value)
+            Site = Replaced(Site, Name, Value)
             Sites(SiteKey) = Site
             PushAll("Site", Site)
         End SyncLock
