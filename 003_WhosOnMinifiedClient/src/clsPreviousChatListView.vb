@@ -60,11 +60,12 @@ Public Class clsPreviousChatListView
         FirePropertyChanged("")
     End Sub
 
-    Private Sub SetValue(Of T)(ByRef Field As T, ByVal Value As T, ByVal Name As String)
-        If Equals(Field, Value) Then Return
+    Private Function SetValue(Of T)(ByRef Field As T, ByVal Value As T, ByVal Name As String) As Boolean
+        If Equals(Field, Value) Then Return False
         Field = Value
         FirePropertyChanged(Name)
-    End Sub
+        Return True
+    End Function
 
     Public Property Key As String
         Get
@@ -80,8 +81,15 @@ Public Class clsPreviousChatListView
             Return strFullName
         End Get
         Set(value As String)
-            SetValue(strFullName, value, "FullName")
+            If SetValue(strFullName, value, "FullName") Then FirePropertyChanged("VisitorName")
         End Set
+    End Property
+
+    ''' <summary>FullName under the name the chat-search grid (SiteControl's FlexGridChatSearch) binds.</summary>
+    Public ReadOnly Property VisitorName As String
+        Get
+            Return strFullName
+        End Get
     End Property
 
     Public Property Location As String
@@ -170,8 +178,15 @@ Public Class clsPreviousChatListView
             Return dteDated
         End Get
         Set(value As Date)
-            SetValue(dteDated, value, "Dated")
+            If SetValue(dteDated, value, "Dated") Then FirePropertyChanged("StartDate")
         End Set
+    End Property
+
+    ''' <summary>Dated under the name the chat-search grid binds.</summary>
+    Public ReadOnly Property StartDate As Date
+        Get
+            Return dteDated
+        End Get
     End Property
 
     Public Property StartEnd As String

@@ -1,4 +1,4 @@
-// Stand-in for Hardcodet.Wpf.TaskbarNotification, which can't be had here: the tray icon is H.NotifyIcon.Wpf's, held inside, with the Icon, context menu and left click the client uses.
+// Stand-in for Hardcodet.Wpf.TaskbarNotification, which can't be had here: the tray icon is H.NotifyIcon.Wpf's, held inside, with the Icon, tool-tip text, context menu and left click the client uses.
 using System.Windows;
 using System.Windows.Controls;
 
@@ -30,6 +30,16 @@ namespace Hardcodet.Wpf.TaskbarNotification
         {
             get { return icon.Icon; }
             set { icon.Icon = value; }
+        }
+
+        /// <summary>The tray icon's hover text (the client binds its SystemTrayToolTip here).</summary>
+        public static readonly DependencyProperty ToolTipTextProperty = DependencyProperty.Register(
+            nameof(ToolTipText), typeof(string), typeof(TaskbarIcon), new FrameworkPropertyMetadata(null, (d, e) => ((TaskbarIcon)d).icon.ToolTipText = (string)e.NewValue));
+
+        public string ToolTipText
+        {
+            get { return (string)GetValue(ToolTipTextProperty); }
+            set { SetValue(ToolTipTextProperty, value); }
         }
 
         public event RoutedEventHandler TrayLeftMouseDown
