@@ -81,6 +81,7 @@ Public Class ServerChatTests
         Assert.True(Saw(Ann, "ChatRequest:Eve"))
         Dim CV As clsChattingVisitor = ChatOf(Ann, UID)
         Assert.Equal(0, CV.TalkingToConnection)
+        Assert.False(Ann.ChattingVisitors.SomeWaitingForWrapUp) ' a waiting chat is nobody's to wrap up
         Assert.Same(Ann.Sites("1"), CV.Site)
 
         Ann.StartChat(CV)
@@ -165,9 +166,11 @@ Public Class ServerChatTests
         Stand.VisitorSay(V.Number, "Any discount?")
         Dim AnnsCV As clsChattingVisitor = ChatOf(Ann, UID)
         Assert.True(Eventually(Function() AnnsCV.TalkingToName = "Bob Stone" AndAlso AnnsCV.CanMonitor))
+        Assert.True(Bob.ChattingVisitors.SomeWaitingForWrapUp And Not Ann.ChattingVisitors.SomeWaitingForWrapUp) ' only its operator wraps it up
 
         Ann.StartMonitor(AnnsCV)
         Assert.True(Saw(Ann, "ChatMonitorAccepted:" & UID))
+        Assert.True(AnnsCV.CanMonitor) ' still, so that the client shows the monitored chat again
         Assert.True(Eventually(Function() AnnsCV.Chat.ChatLines.Any(Function(L) L.Text = "Any discount?"))) ' the lines so far
         Assert.True(Eventually(Function() BobsCV.MonitoredByName = "Ann Lee"))
         Ann.SendChatMessage(AnnsCV, "Offer ten percent")
@@ -203,12 +206,14 @@ Public Class ServerChatTests
         Ann.SendChatWrapUp(CV)
         Assert.True(CV.Chat.WrapUp.Sent)
         Assert.True(Eventually(Function() Stand.WrapUpOf(UID) = "Sale"))
+        Assert.True(Eventually(Function() Ann.Sites("1").PreviousChats(UID).WrapUpValue = "Sale")) ' the closed chat's record too
         Assert.False(Ann.ClosedChats.SomeWaitingForWrapUp)
 
-        ' A soft-closed chat comes back, the same instance, while its visitor is there; once the visitor left it cannot.
-        Dim W As ChatServer.clsPlayedVisitor = Nothing
-        Dim UID2 As String = VisitorAsks("Max", W)
+        ' A soft-closed chat (the client offers it for a channel's chats) comes back, the same instance, while its visitor is there; once the visitor left it cannot.
+        Dim W As ChatServer.clsPlayedVisitor = Stand.VisitorArrive("1", "Max")
+        Dim UID2 As String = Stand.VisitorCommand("visitor chat " & W.Number.ToString & " via WhatsApp").Split(" "c)(1) ' "Chat UID requested."
         Dim CV2 As clsChattingVisitor = Taken(Ann, UID2)
+        Assert.True(CV2.ChannelIsAsync And CV2.IsAsync)
         Ann.SoftCloseChat(CV2)
         Assert.True(Eventually(Function() Ann.ClosedChats(UID2) Is CV2))
         Assert.True(Ann.RecoverChat(CV2, True))
@@ -290,10 +295,16 @@ Public Class ServerChatTests
 
         Assert.True(Ann.RequestFile(CV))
         Assert.True(V.FileRequested)
-        Stand.VisitorFile(V.Number, "receipt.pdf")
+        Dim Receipt As String = IO.Path.Combine(IO.Path.GetTempPath, "receipt.pdf")
+        IO.File.WriteAllText(Receipt, "Total 12.00")
+        Stand.VisitorFile(V.Number, Receipt)
+        IO.File.Delete(Receipt)
         Assert.True(Saw(Ann, "Line:receipt.pdf"))
         Assert.True(CV.LastChatLine.IsLink)
-        Assert.EndsWith("files/receipt.pdf", CV.LastChatLine.FileURL)
+        ' The stand-in's port serves it, as the client's viewer fetches it.
+        Dim Got As New IO.MemoryStream
+        Assert.True(Ann.DownloadFile(CV.LastChatLine.FileURL & "&isop=true", Got))
+        Assert.Equal("Total 12.00", Text.Encoding.UTF8.GetString(Got.ToArray))
 
         ' Once the visitor has gone the chat takes no requests.
         Stand.VisitorLeave(V.Number)

@@ -105,7 +105,9 @@ Public Class ServerHistoryTests
     <Fact>
     Public Sub AVisitorsEarlierChatsAreFoundByNameAndMaybeByAddress()
         Dim Ann As clsServer = LogIn("ann", "ann-pass")
-        Dim CV As New clsChattingVisitor(Ann) With {.Site = Ann.Sites("1"), .ChatUID = "live-1", .VisitorUsername = "vera", .IPAddress = "203.0.113.10"}
+        Dim V As ChatServer.clsPlayedVisitor = Stand.VisitorArrive("1", "vera", "203.0.113.10")
+        Dim CV As clsChattingVisitor = ChatOf(Ann, Stand.VisitorChat(V.Number))
+        Assert.Equal("vera", CV.VisitorUsername)
         Ann.GetPreviousChatsForVisitor(CV)
         Assert.True(CV.PreviousChatsRequested)
         Assert.True(Eventually(Function() CV.PreviousChats.Count = 3))
@@ -153,6 +155,10 @@ Public Class ServerHistoryTests
         Mine.Response = "See you!"
         Ann.CannedResponseUpdateOnServer(Mine)
         Assert.Equal(0, Ann.CannedResponseDeleteOnServer("20"))
+        ' An editor of the shared responses adds one to the shared folder chosen.
+        Dim Everyones As New clsCannedResponse With {.Subject = "Returns", .Response = "Returns are free.", .ParentID = "2"}
+        Assert.Equal(22, Ann.CannedResponseAddOnServer(Everyones))
+        Assert.Equal(("2", False), (Everyones.ParentID, Everyones.IsMyCanned))
 
         ' What the server keeps now; a held response stays the same object.
         Ann.GetCannedResponses()
@@ -160,9 +166,10 @@ Public Class ServerHistoryTests
         Assert.Equal("See you!", Mine.Response)
         Assert.Null(Canned.ResponseFromID("20"))
 
-        ' Another operator sees none of these and has not the right to change any.
+        ' Another operator sees the shared one but not Ann's own, and has not the right to change any.
         Dim Bob As clsServer = LogIn("bob", "bob-pass")
         Assert.Null(Bob.CannedResponses.ResponseFromID("21"))
+        Assert.NotNull(Bob.CannedResponses.ResponseFromID("22"))
         Assert.True(Bob.CannedResponseAddOnServer(New clsCannedResponse With {.Subject = "Mine"}) <= 0)
         Assert.Equal(-1, Bob.CannedResponseDeleteOnServer("3"))
         Assert.True(Saw(Bob, "UserErrorMessageReceived", Part:="shared"))
@@ -235,13 +242,15 @@ Public Class ServerHistoryTests
         Assert.Equal({2, 1}, {Shop.TotalsForDate(Today.AddDays(-1)).NoVisitorsToday, Shop.TotalsForDate(Today.AddDays(-1)).NoChatRequests})
         Assert.Equal(29, Shop.TotalsByDay.Count)
 
-        ' A chat that closes counts at once.
+        ' A chat that closes counts at once, as does a visitor who comes, with each page seen.
         CloseChat("t-2", "Nina Cole", "Hi", "Hello")
+        Stand.VisitorPage(Stand.VisitorArrive("1", "Eve").Number, "https://shop.example/")
         Ann.GetDaySummary(Shop)
         Assert.True(Saw(Ann, "SiteUpdated:1", 2))
         Assert.Same(T, Shop.TotalsToday)
         Assert.Equal(3, T.NoChatRequests)
         Assert.Equal(4, T.AverageRating)
+        Assert.Equal((4, 10), (T.NoVisitorsToday, T.NoPageViews))
 
         ' The month so far (before today) and last month to this day agree with the days.
         Ann.GetMonthSummary(Shop)
@@ -354,6 +363,17 @@ Public Class ServerHistoryTests
         Assert.True(Saw(Ann, "UserErrorMessageReceived", Part:="not an e-mail address"))
         Ann.SendTranscriptPreviousChat(PC, "vera@mail.example", "", "Your chat", False, True)
         Assert.True(Eventually(Function() Stand.Outbox.Contains("To vera@mail.example: Your chat (3 lines, PDF)")))
+
+        ' A ticket from a live chat, as the ticket window makes it (Chat set, no ChatUID); the chat's record keeps its details.
+        Dim CV As clsChattingVisitor = ChatOf(Ann, Stand.VisitorChat(Stand.VisitorArrive("1", "Nina Cole").Number))
+        Ann.StartChat(CV)
+        Assert.True(Eventually(Function() CV.TalkingToMe))
+        Dim Live As New clsPreviousChat With {.Site = CV.Site, .Chat = CV.Chat, .ContactTelephone = "0113 496 0001"}
+        Live.Ticket.Subject = "Call back"
+        Ann.SendTicket(Live)
+        Assert.True(Saw(Ann, "UserMessageReceived:Ticket 2 raised: Call back"))
+        Ann.EndChat(CV)
+        Assert.True(Eventually(Function() Ann.Sites("1").PreviousChats(CV.ChatUID).ContactTelephone = "0113 496 0001"))
     End Sub
 
     <Fact>

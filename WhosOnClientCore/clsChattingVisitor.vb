@@ -134,11 +134,11 @@ Public Class clsChattingVisitor
         End Get
     End Property
 
-    ''' <summary>An open visitor chat of someone else (or nobody yet) that a supervisor or team leader may monitor.</summary>
+    ''' <summary>An open visitor chat of someone else (or nobody yet) that a supervisor or team leader may monitor, or monitors already (the client then shows it again).</summary>
     Public ReadOnly Property CanMonitor As Boolean
         Get
             If IsOtherOperator Or IsRemoved Or Not Chat.IsActive Then Return False
-            If TalkingToMe Or Chat.IsMonitoredByMe Or MyServer Is Nothing Then Return False
+            If TalkingToMe Or MyServer Is Nothing Then Return False
             Dim Rights As clsUserRights = MyServer.MyConnectedUser.Rights
             Return Rights.Supervisor Or Rights.TeamLeader Or Rights.Admin
         End Get

@@ -219,7 +219,8 @@ Partial Public Class clsServer
     ''' <summary>Raises a ticket from the chat with PC.Ticket, the contact fields and PC.Chat.Notes; the outcome comes as a message.</summary>
     Public Sub SendTicket(ByVal PC As clsPreviousChat)
         Dim X As clsXML = SitePayload(PC.Site)
-        X.Append(PC.ChatUID, "ChatUID")
+        ' A ticket from a live chat (the ticket window sets only PC.Chat) names that chat.
+        X.Append(If(PC.ChatUID.Length > 0, PC.ChatUID, If(ChatOf(PC.Chat)?.ChatUID, "")), "ChatUID")
         X.XMLSectionStart("Ticket")
         For Each P As Reflection.PropertyInfo In GetType(clsPreviousChatTicket).GetProperties
             X.Append(P.GetValue(PC.Ticket), P.Name)

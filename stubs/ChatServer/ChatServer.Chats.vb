@@ -26,6 +26,8 @@ Public Class clsPlayedVisitor
     Friend ReadOnly Pages As New List(Of KeyValuePair(Of Date, String))
     Friend ReadOnly SessionStarted As Date = Now
     Friend LastSeen As Date = Now
+    ''' <summary>The visit record of a visitor who came while the server runs, 0 while none.</summary>
+    Friend VisitID As Integer
     Friend Chat As clsChatState
     ''' <summary>The Contact… fields the operators saved, as raw payload.</summary>
     Friend Contact As String = ""
@@ -52,6 +54,8 @@ Friend Class clsChatState
     Public Visitor As clsPlayedVisitor
     Public Department As String = ""
     Public SkillID As String = ""
+    ''' <summary>The messaging channel the visitor came through ("" for the website); such a chat is asynchronous.</summary>
+    Public Channel As String = ""
     Public State As ChatStates = ChatStates.Waiting
     Public SoftClosed As Boolean
     Public Missed As Boolean
@@ -74,6 +78,8 @@ Friend Class clsChatState
     Public ReadOnly Tags As New List(Of String)
     Public Translation As Boolean
     Public WrapUpValue As String = ""
+    ''' <summary>Contact details and notes of a ticket raised while the chat was open, as raw payload; they join its previous chat.</summary>
+    Public Ticket As String = ""
     Public TwoFactorCode As String = ""
     Public CallbackStarted As Boolean
     ''' <summary>Operators who lost the chat: "acquired" or "transferred".</summary>
@@ -174,7 +180,14 @@ Partial Public Class clsChatServer
                                                C.Tags.AddRange(Elements(Element(P, "Tags")).Select(Function(E) CStr(Decode(E.Value, GetType(String)))))
                                            End Sub)
         Commands("ChatTranslation") = ChatSetting(Sub(C, P) C.Translation = ValueOf(Of Boolean)(P, "Translation"))
-        Commands("ChatWrapUp") = ChatSetting(Sub(C, P) C.WrapUpValue = ValueOf(Of String)(P, "Value"))
+        Commands("ChatWrapUp") = ChatSetting(Sub(C, P)
+                                                 C.WrapUpValue = ValueOf(Of String)(P, "Value")
+                                                 ' Chosen after the close, it goes into the previous chat too.
+                                                 Dim A As clsArchivedChat = Nothing
+                                                 If Not ArchivedChats.TryGetValue(C.ChatUID, A) Then Return
+                                                 A.Summary = Replaced(A.Summary, "WrapUpValue", C.WrapUpValue)
+                                                 PushAll("PreviousChat", ChatSummary(A))
+                                             End Sub)
         Commands("ChatEvent") = AddressOf ChatEvent
         Commands("SendFile") = AddressOf SendFile
         Commands("UploadFile") = AddressOf UploadFile
@@ -229,6 +242,7 @@ Partial Public Class clsChatServer
     Public Function VisitorArrive(ByVal SiteKey As String, ByVal Name As String, Optional ByVal IP As String = "") As clsPlayedVisitor
         SyncLock StateLock
             Dim V As clsPlayedVisitor = NewVisitor(SiteKey, Name, IP)
+            If V IsNot Nothing Then RecordVisit(V)
             If V IsNot Nothing Then PushAll("Visitor", VisitorPayload(V))
             Return V
         End SyncLock
@@ -241,19 +255,20 @@ Partial Public Class clsChatServer
             If Not PlayedVisitors.TryGetValue(Number, V) Then Return
             V.Pages.Add(New KeyValuePair(Of Date, String)(Now, URL))
             V.LastSeen = Now
+            RecordVisit(V)
             PushAll("Visitor", VisitorPayload(V))
             If IsOpen(V.Chat) Then Publish(V.Chat)
         End SyncLock
     End Sub
 
-    ''' <summary>The visitor asks for a chat, for a department or skill when given; the ChatUID ("" for an unknown visitor).</summary>
-    Public Function VisitorChat(ByVal Number As Integer, Optional ByVal Department As String = "", Optional ByVal SkillID As String = "") As String
+    ''' <summary>The visitor asks for a chat, for a department or skill when given, through a messaging channel when given; the ChatUID ("" for an unknown visitor).</summary>
+    Public Function VisitorChat(ByVal Number As Integer, Optional ByVal Department As String = "", Optional ByVal SkillID As String = "", Optional ByVal Channel As String = "") As String
         SyncLock StateLock
             Dim V As clsPlayedVisitor = Nothing
             If Not PlayedVisitors.TryGetValue(Number, V) Then Return ""
             If IsOpen(V.Chat) Then Return V.Chat.ChatUID
             NextLiveChat += 1
-            Dim C As New clsChatState With {.ChatUID = "C" & NextLiveChat.ToString, .Visitor = V, .Department = If(Department, ""), .SkillID = If(SkillID, "")}
+            Dim C As New clsChatState With {.ChatUID = "C" & NextLiveChat.ToString, .Visitor = V, .Department = If(Department, ""), .SkillID = If(SkillID, ""), .Channel = If(Channel, "")}
             C.OfferTo = If(C.Department.Length > 0, "dept:" & C.Department, If(C.SkillID.Length > 0, "skill:" & C.SkillID, ""))
             C.PreSurvey("Name") = V.Name
             If C.Department.Length > 0 Then C.PreSurvey("Department") = C.Department
@@ -326,13 +341,14 @@ Partial Public Class clsChatServer
         End SyncLock
     End Sub
 
-    ''' <summary>The visitor sends a file; the operators get a line with its link.</summary>
+    ''' <summary>The visitor sends a file (given a path of this machine, that file's contents; else an empty one), kept as a document; the operators get a line with its link.</summary>
     Public Sub VisitorFile(ByVal Number As Integer, ByVal FileName As String)
         SyncLock StateLock
             Dim C As clsChatState = VisitorsChat(Number)
             If C Is Nothing Then Return
             C.Visitor.FileRequested = False
-            AddLine(C, New clsLineState With {.Kind = "link", .Text = FileName, .Name = C.Visitor.Name, .FileURL = FileAddress(FileName)})
+            Dim Hash As String = StoreDocument(IO.Path.GetFileName(FileName), If(IO.File.Exists(FileName), IO.File.ReadAllBytes(FileName), New Byte() {}), C.Visitor.SiteKey, "", C.Visitor.Name, False)
+            AddLine(C, New clsLineState With {.Kind = "link", .Text = IO.Path.GetFileName(FileName), .Name = C.Visitor.Name, .FileURL = DocumentURL(Hash)})
         End SyncLock
     End Sub
 
@@ -373,7 +389,7 @@ Partial Public Class clsChatServer
     End Function
 
     ''' <summary>
-    ''' A console line "visitor …": arrive SITEKEY NAME, page N URL, chat N [DEPARTMENT], type N TEXT, say N TEXT,
+    ''' A console line "visitor …": arrive SITEKEY NAME, page N URL, chat N [DEPARTMENT] [via CHANNEL], type N TEXT, say N TEXT,
     ''' read N, field N NAME VALUE, file N FILENAME, leave N, miss N. N is the visitor's number. Returns what happened.
     ''' </summary>
     Public Function VisitorCommand(ByVal Line As String) As String
@@ -388,7 +404,9 @@ Partial Public Class clsChatServer
         If Not Integer.TryParse(W(2), N) OrElse Visitor(N) Is Nothing Then Return "No visitor " & W(2) & "."
         Select Case W(1)
             Case "page" : VisitorPage(N, Rest)
-            Case "chat" : Return "Chat " & VisitorChat(N, Rest) & " requested."
+            Case "chat"
+                Dim Via() As String = (" " & Rest).Split(New String() {" via "}, 2, StringSplitOptions.None)
+                Return "Chat " & VisitorChat(N, Via(0).Trim, "", If(Via.Length > 1, Via(1).Trim, "")) & " requested."
             Case "type" : VisitorType(N, Rest)
             Case "say" : VisitorSay(N, Rest)
             Case "read" : VisitorRead(N)
@@ -562,9 +580,10 @@ Partial Public Class clsChatServer
         X.Append(C.WrapUpValue, "WrapUpValue")
         X.Append(C.Visitor.Name, "Username")
         X.Append(C.Visitor.IP, "IPAddress")
+        X.Append(C.Channel, "Channel")
         Dim Tags As String = String.Concat(C.Tags.Select(Function(T) PayloadOf("Tag", T)))
         Dim Lines As String = String.Concat(C.Lines.Select(Function(L) Block("Line", LiveLinePayload(C, L))))
-        ArchiveChat(C.Visitor.SiteKey, C.ChatUID, X.GetXML & Block("Tags", Tags), Lines)
+        ArchiveChat(C.Visitor.SiteKey, C.ChatUID, X.GetXML & Block("Tags", Tags) & C.Ticket, Lines)
     End Sub
 
     ' Nobody took the chat: the visitor is told, every operator gets the missed chat and a notification.
@@ -1165,7 +1184,10 @@ Partial Public Class clsChatServer
         X.Append(C.Visitor.SiteKey, "SiteKey")
         X.Append(C.RequestedAt, "StartDate")
         X.Append(C.Visitor.Name, "VisitorName")
+        X.Append(C.Visitor.Name, "VisitorUsername")
         X.Append(C.Visitor.IP, "IPAddress")
+        X.Append(C.Channel, "Channel")
+        X.Append(Not Globals.ChannelIsEmptyOrDefault(C.Channel), "IsAsync")
         X.Append(C.Department, "Department")
         X.Append(C.SkillID, "RequiredSkillIDs")
         Dim QueuePosition As Integer = 0
@@ -1198,8 +1220,9 @@ Partial Public Class clsChatServer
             Y.Append(Tag, "Tag")
         Next
         Y.XMLSectionEnd("Tags")
+        ' The wrap-up is only for the operator who has (or had) the chat.
         Dim WrapUp As String = Element(If(SiteChatSettings.ContainsKey(C.Visitor.SiteKey), SiteChatSettings(C.Visitor.SiteKey), ""), "WrapUp")
-        Return X.GetXML & Block("Chat", Y.GetXML & If(WrapUp Is Nothing, "", Block("WrapUp", WrapUp)) &
+        Return X.GetXML & Block("Chat", Y.GetXML & If(WrapUp Is Nothing OrElse C.LastOwner IsNot S, "", Block("WrapUp", WrapUp)) &
                                        Block("PreChatSurvey", SurveyPayload(C.PreSurvey)) & Block("PostChatSurvey", SurveyPayload(C.PostSurvey)))
     End Function
 

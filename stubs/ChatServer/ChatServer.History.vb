@@ -265,9 +265,12 @@ Partial Public Class clsChatServer
         Return Nothing
     End Function
 
-    ' A ticket takes the contact details and notes into the chat's record, which every operator then gets again.
+    ' A ticket takes the contact details and notes into the chat's record, which every operator then gets again; a live
+    ' chat (ChatServer.Chats.vb) keeps them for the record it gets when it is archived.
     Private Function Ticket(ByVal S As clsSession, ByVal P As String) As String
         Dim C As clsArchivedChat = FindChat(P)
+        Dim Live As clsChatState = If(C Is Nothing, ChatNamed(P), Nothing)
+        If Live IsNot Nothing AndAlso Live.Visitor.SiteKey = ValueOf(Of String)(P, "SiteKey") Then C = New clsArchivedChat With {.SiteKey = Live.Visitor.SiteKey, .ChatUID = Live.ChatUID, .Summary = Live.Ticket}
         Dim Site As String = Nothing
         Dim Refusal As String = ""
         If C Is Nothing Then
@@ -285,7 +288,7 @@ Partial Public Class clsChatServer
             C.Summary = Replaced(C.Summary, Name, ValueOf(Of String)(P, Name))
         Next
         TicketCount += 1
-        PushAll("PreviousChat", ChatSummary(C))
+        If Live IsNot Nothing Then Live.Ticket = C.Summary Else PushAll("PreviousChat", ChatSummary(C))
         Push(S, "Message", PayloadOf("Text", "Ticket " & TicketCount.ToString & " raised: " & ValueOf(Of String)(Element(P, "Ticket"), "Subject")))
         LogEvent(S.Account.UserName & " raised ticket " & TicketCount.ToString & " for chat " & C.ChatUID & ".")
         Return Nothing
@@ -348,8 +351,11 @@ Partial Public Class clsChatServer
         If Not S.Account.HasRight("CanEditMyCannedResponses") Then Return ErrorReply("You may not add canned responses.")
         If ValueOf(Of String)(P, "Subject").Trim.Length = 0 Then Return ErrorReply("A canned response needs a subject.")
         Dim ID As Integer = CannedRecords.Select(Function(R) ValueOf(Of Integer)(R.Payload, "ID")).Where(Function(N) N.ToString <> MyCannedRootID).DefaultIfEmpty(0).Max + 1
-        Dim Fields As String = PayloadOf("ID", ID.ToString) & PayloadOf("ParentID", MyCannedRootID) & PayloadOf("IsMyCanned", True)
-        CannedRecords.Add(New clsCannedRecord With {.Owner = S.Account.UserName, .Payload = CannedFields(Fields, P)})
+        ' An editor of the shared responses may add to the shared folder the editor chose; otherwise the response is the operator's own.
+        Dim ParentID As String = ValueOf(Of String)(P, "ParentID")
+        Dim IsShared As Boolean = ParentID.Length > 0 AndAlso ParentID <> MyCannedRootID AndAlso S.Account.HasRight("CanEditGlobalCannedResponses")
+        Dim Fields As String = PayloadOf("ID", ID.ToString) & PayloadOf("ParentID", If(IsShared, ParentID, MyCannedRootID)) & PayloadOf("IsMyCanned", Not IsShared)
+        CannedRecords.Add(New clsCannedRecord With {.Owner = If(IsShared, "", S.Account.UserName), .Payload = CannedFields(Fields, P)})
         Return Fields
     End Function
 
@@ -399,19 +405,27 @@ Partial Public Class clsChatServer
         Dim Name As String = ValueOf(Of String)(P, "FileName").Trim
         If Name.Length = 0 Then Return ErrorReply("The file has no name.")
         If Contents.Length > MaxDocumentBytes Then Return ErrorReply("The file is too large; 10 MB at most.")
+        Dim Hash As String = StoreDocument(Name, Contents, ValueOf(Of String)(P, "SiteKey"), S.Account.UserName, "", ValueOf(Of Boolean)(P, "SingleUse"))
+        Return DocumentPayload(Hash, StoredDocuments(Hash))
+    End Function
+
+    ''' <summary>Keeps a file an operator uploaded (UserName) or a visitor sent into a chat (VisitorName) as a document; its hashed name.</summary>
+    Private Function StoreDocument(ByVal Name As String, ByVal Contents() As Byte, ByVal SiteKey As String, ByVal UserName As String, ByVal VisitorName As String, ByVal SingleUse As Boolean) As String
         Dim Hash As String = Guid.NewGuid.ToString("N")
         Dim X As clsXML = NewPayload()
         X.Append(Name, "FileName")
         X.Append(Hash, "HashedFileName")
         X.Append(IO.Path.GetExtension(Name).TrimStart("."c).ToLowerInvariant, "Extension")
-        X.Append(CInt(Val(ValueOf(Of String)(P, "SiteKey"))), "SiteKey")
+        X.Append(CInt(Val(SiteKey)), "SiteKey")
         X.Append(Contents.Length, "Size")
         X.Append(Now, "Dated")
-        X.Append(S.Account.UserName, "UploadedByUser")
+        X.Append(UserName, "UploadedByUser")
+        X.Append(VisitorName.Length > 0, "UploadedByVisitor")
+        X.Append(VisitorName, "UploadedByVisitorName")
         X.Append(False, "Pinned")
-        StoredDocuments(Hash) = New clsStoredDocument With {.Info = X.GetXML, .Owner = S.Account.UserName, .Contents = Contents, .SingleUse = ValueOf(Of Boolean)(P, "SingleUse")}
-        LogEvent(S.Account.UserName & " uploaded " & Name & ".")
-        Return DocumentPayload(Hash, StoredDocuments(Hash))
+        StoredDocuments(Hash) = New clsStoredDocument With {.Info = X.GetXML, .Owner = UserName, .Contents = Contents, .SingleUse = SingleUse}
+        LogEvent(If(UserName.Length > 0, UserName, VisitorName) & " uploaded " & Name & ".")
+        Return Hash
     End Function
 
     Private Function DocumentAnswer(ByVal P As String, ByVal Fetch As Boolean) As String
@@ -493,6 +507,22 @@ Partial Public Class clsChatServer
         Return VisitRecords.Where(Function(V) ValueOf(Of String)(V, "SiteKey") = SiteKey AndAlso InDays(ValueOf(Of Date)(V, "VisitDate"), FromDay, ToDay)).
             OrderBy(Function(V) ValueOf(Of Date)(V, "VisitDate")).ToList
     End Function
+
+    ''' <summary>Records the visit of a visitor who came while the server runs (ChatServer.Chats.vb) as the data file's visits are; each page view renews it.</summary>
+    Private Sub RecordVisit(ByVal V As clsPlayedVisitor)
+        If V.VisitID = 0 Then V.VisitID = VisitRecords.Select(Function(R) ValueOf(Of Integer)(R, "VisitID")).DefaultIfEmpty(0).Max + 1
+        VisitRecords.RemoveAll(Function(R) ValueOf(Of Integer)(R, "VisitID") = V.VisitID)
+        Dim X As clsXML = NewPayload()
+        X.Append(V.SiteKey, "SiteKey")
+        X.Append(V.VisitID, "VisitID")
+        X.Append(V.Number, "VisitNumber")
+        X.Append(1, "Visits")
+        X.Append(V.SessionStarted, "VisitDate")
+        X.Append(CInt((V.LastSeen - V.SessionStarted).TotalSeconds), "SecondsOnSite")
+        X.Append(V.IP, "IP")
+        X.Append(If(V.Pages.Count = 0, "", V.Pages(0).Value), "FirstPage")
+        VisitRecords.Add(X.GetXML & Block("Pages", Element(VisitorDetailPayload(V), "PagesViewed")))
+    End Sub
 
     Private Shared Function PagesSeen(ByVal Visit As String) As Integer
         Return Elements(Element(Visit, "Pages")).Count
