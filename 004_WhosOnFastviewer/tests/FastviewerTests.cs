@@ -109,14 +109,11 @@ namespace WhosOnFastviewer.Tests
             fastviewer.SessionStarted += (sender, e) => started.Set();
             fastviewer.SessionFinished += (sender, e) => finished.Set();
             FastviewerConnection connection = fastviewer.StartSession("chat-1", "Visitor");
-            // The first poll only records the state, so both join after it.
+            // The first poll only records the state, so the master joins after it; that alone starts the session.
             Assert.True(SpinWait.SpinUntil(() => _server.Sessions[connection.SessionID].StatusQueries > 0, Wait));
 
             using (var web = new WebClient())
-            {
                 web.DownloadData(connection.MasterURL);
-                web.DownloadData(connection.ClientURL);
-            }
             Assert.True(started.WaitOne(Wait));
             Assert.False(finished.WaitOne(0));
 

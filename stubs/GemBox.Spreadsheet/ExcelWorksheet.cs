@@ -118,6 +118,8 @@ namespace GemBox.Spreadsheet
             set
             {
                 location = value;
+                if (string.IsNullOrEmpty(value))
+                    return; // an empty link is no link: the cell keeps its text alone
                 var link = cell.GetHyperlink();
                 if (IsExternal)
                     link.ExternalAddress = new System.Uri(value);

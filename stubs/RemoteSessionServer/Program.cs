@@ -1,4 +1,4 @@
-// Stand-in for the remote-session server, which can't be had here: the command-line start (PORT LICENCE PASSWORD).
+// Stand-in for the remote-session server, which can't be had here: the command-line start (PORT LICENCE PASSWORD), and without arguments the placeholder client its links download.
 using System;
 using System.IO;
 using System.Threading;
@@ -9,6 +9,13 @@ namespace RemoteSessionServer
     {
         static int Main(string[] args)
         {
+            if (args.Length == 0)
+            {
+                // Downloaded and started by the operator's client as its remote-session client.
+                Console.WriteLine("Stand-in remote-session client: the session has started; there is no screen to share here. Press Enter to close.");
+                Console.ReadLine();
+                return 0;
+            }
             if (args.Length != 3 || !int.TryParse(args[0], out int port))
             {
                 Console.Error.WriteLine("Usage: mono RemoteSessionServer.exe PORT LICENCE_NUMBER LICENCE_PASSWORD");

@@ -34,9 +34,9 @@ namespace RemoteSessionServer
         public int StatusQueries { get; set; }
 
         /// <summary>
-        /// 0 until both master and client have fetched their links, then 1; 2 once deleted.
+        /// 0 until the master has fetched its link, then 1; 2 once deleted. The client's link is sent to the visitor only once the session runs.
         /// </summary>
-        public int State => Deleted ? 2 : Joined.Contains(0) && Joined.Contains(1) ? 1 : 0;
+        public int State => Deleted ? 2 : Joined.Contains(0) ? 1 : 0;
     }
 
     /// <summary>
@@ -115,7 +115,8 @@ namespace RemoteSessionServer
                 context.Response.ContentType = "text/xml";
             }
             else if (context.Request.HttpMethod == "GET" && Join(path))
-                body = Encoding.UTF8.GetBytes("Stand-in remote-session client.\n");
+                // The client starts the downloaded file, so it is a program: this one, which without arguments is the placeholder client.
+                body = System.IO.File.ReadAllBytes(typeof(RemoteSessionListener).Assembly.Location);
             else
             {
                 context.Response.StatusCode = 404;
