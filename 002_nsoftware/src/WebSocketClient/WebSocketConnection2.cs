@@ -303,7 +303,7 @@ namespace WebSocketClient {
             }
 
             // Generate the frame
-            frame = new WebSocketFrame(13, messageBytesSent > 0 ? 0 : opcode, true, data, transferredBytes + offset, chunkLength, -1, flags);
+            frame = new WebSocketFrame(13, messageBytesSent > 0 || (messageLength <= 0 && transferredBytes > 0) ? 0 : opcode, count <= chunkLength, data, transferredBytes + offset, chunkLength, -1, flags);
             transferredBytes += chunkLength;
             count -= chunkLength;
 
@@ -827,17 +827,19 @@ namespace WebSocketClient {
 
       // isWriting keeps the frame header and its extra parts from mixing with another thread's
       // frame, even though the lock is released between parts.
-      while (isWriting) {
+      while (true) {
+        writerLockTaken = false;
+        try {
+          System.Threading.Monitor.Enter(lockObject = ty, ref writerLockTaken);
+          if (!isWriting) {
+            isWriting = true; // lock out any other writers
+            break;
+          }
+        } finally {
+          flag = !writerLockTaken;
+          if (!flag) System.Threading.Monitor.Exit(lockObject);
+        }
         this.Ch(); // wait for any other thread to be done writing to the DB buffer
-      }
-
-      writerLockTaken = false;
-      try {
-        System.Threading.Monitor.Enter(lockObject = ty, ref writerLockTaken);
-        isWriting = true; // lock out any other writers
-      } finally {
-        flag = !writerLockTaken;
-        if (!flag) System.Threading.Monitor.Exit(lockObject);
       }
       try {
         firstLockTaken = false;
