@@ -210,7 +210,7 @@ public sealed class ProxyList: ICloneable, IList<Proxy>, System.Collections.ILis
   public object Clone() {
     ObjectCollection items = new ObjectCollection();
     for (int i = 0; i < this.Count; i++) {
-      items.Add((this[i]).Clone());
+      items.Add(UnwrapHelper(this[i] == null ? null : (this[i]).Clone()));
     }
     return new ProxyList(items, this.readOnly);
   }
