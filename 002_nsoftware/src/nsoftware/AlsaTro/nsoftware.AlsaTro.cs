@@ -47,11 +47,9 @@ namespace  nsoftware.AlsaTro{
       
       public bool Remove(WebSocketConnection value) {
          if (readOnly) throw new NotSupportedException("Operation prohibited: list is read-only.");
-         // Membership is tested with the argument as passed, before unwrapping, while the removal
-         // uses the unwrapped value. Because the list holds unwrapped items, the returned flag can
-         // be false even when an item was removed, for example when a wrapper is passed whose
-         // unwrapped form is stored.
-         bool c = m_List.Contains(value);
+         // Membership is tested and the removal made with the unwrapped value, so both match the
+         // unwrapped items held in the list.
+         bool c = m_List.Contains( UnwrapHelper(value) );
          m_List.Remove( UnwrapHelper(value) );
          return c;
       }
