@@ -254,8 +254,14 @@ namespace WhosOnFastviewer
                                 {
                                     Status = status
                                 });
-                                // The loop stops after the finish is reported. The status entry
-                                // stays in statusDictionary.
+                                // The loop stops after the finish is reported, and the token is
+                                // cancelled so the timeout wait ends too. The status entry stays
+                                // in statusDictionary.
+                                CancellationTokenSource sessionCts;
+                                if (cancellationDictionary.TryGetValue(sessionId, out sessionCts))
+                                {
+                                    sessionCts.Cancel();
+                                }
                                 break;
                             }
                         }

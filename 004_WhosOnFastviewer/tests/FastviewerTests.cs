@@ -104,10 +104,14 @@ namespace WhosOnFastviewer.Tests
         public void Session_JoinedThenEnded_RaisesStartedThenFinished()
         {
             Fastviewer fastviewer = Connect();
+            fastviewer.SessionTimeout = TimeSpan.FromSeconds(2);
             var started = new ManualResetEvent(false);
             var finished = new ManualResetEvent(false);
+            int finishes = 0;
+            StatusCode? error = null;
             fastviewer.SessionStarted += (sender, e) => started.Set();
-            fastviewer.SessionFinished += (sender, e) => finished.Set();
+            fastviewer.SessionFinished += (sender, e) => { Interlocked.Increment(ref finishes); finished.Set(); };
+            fastviewer.Error += (sender, e) => error = e.Status.StatusCode;
             FastviewerConnection connection = fastviewer.StartSession("chat-1", "Visitor");
             // The first poll only records the state, so the master joins after it; that alone starts the session.
             Assert.True(SpinWait.SpinUntil(() => _server.Sessions[connection.SessionID].StatusQueries > 0, Wait));
@@ -122,7 +126,11 @@ namespace WhosOnFastviewer.Tests
             rpc.Url = _server.Address + "/xmlrpcsecure";
             rpc.DeleteSession(connection.SessionID);
             Assert.True(finished.WaitOne(Wait));
-            fastviewer.StopSession(connection.SessionID); // ends the wait for the timeout
+
+            // The finish also ends the wait for the timeout: past it, no timeout error and no second finish.
+            Thread.Sleep(fastviewer.SessionTimeout);
+            Assert.Null(error);
+            Assert.Equal(1, finishes);
         }
 
         [Fact]
