@@ -116,7 +116,7 @@ Partial Public Class clsServer
     Public ReadOnly Property ChatSuggestions As clsChatSuggestions
     Public ReadOnly Property NewsFeed As clsNewsFeed
 
-    ' The gateway's addressing, which the login fills (issues 5-7); clsSite.TrackingCode builds on it.
+    ' The gateway's addressing, which the login fills; clsSite.TrackingCode builds on it.
     ''' <summary>host[:port] of the gateway's SSL side.</summary>
     Public Property GatewayAddressSSL As String = ""
     ''' <summary>True when the gateway listens on ports 80/443, so pages may load it with their own scheme.</summary>
