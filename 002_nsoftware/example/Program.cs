@@ -47,7 +47,7 @@ namespace CertificateDialogsExample {
         Console.WriteLine(source + ": " + result + ", nothing chosen");
         return;
       }
-      Console.WriteLine(source + ": " + entry.Dc() + ", issued by " + entry.Dp() + ", expires " + entry.De() + ", thumbprint " + entry.oY());
+      Console.WriteLine(source + ": " + entry.GetSubject() + ", issued by " + entry.GetIssuer() + ", expires " + entry.GetExpirationDate() + ", thumbprint " + entry.GetThumbprint());
     }
   }
 }

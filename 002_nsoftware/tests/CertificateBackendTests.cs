@@ -28,16 +28,16 @@ namespace nsoftware.AlsaTro.Tests {
         Backend = new CertificateBackend(this, this);
       }
       internal void Open(int storeType, string store, string password) {
-        Backend.R(storeType);
-        Backend.p(password);
-        Backend.e(CertificateTextHelper.nG(store));
+        Backend.SetStoreType(storeType);
+        Backend.SetStorePassword(password);
+        Backend.OpenStore(CertificateTextHelper.EncodeUtf8(store));
       }
       internal void List() {
         Entries.Clear();
-        Backend.Fx();
+        Backend.ListCertificates();
       }
       public void FireCertList(byte[] certEncoded, string certSubject, string certIssuer, string certSerialNumber, bool hasPrivateKey) {
-        Entries.Add(new CertificateEntry(Backend.J(), Backend.M(), Backend.u(), certEncoded));
+        Entries.Add(new CertificateEntry(Backend.GetStoreType(), Backend.GetStore(), Backend.GetStorePassword(), certEncoded));
         PrivateKeys.Add(hasPrivateKey);
       }
       public void FireStoreList(string certStore) {
@@ -52,17 +52,17 @@ namespace nsoftware.AlsaTro.Tests {
     [Fact]
     public void MachineRootStoreIsListedWithTheCertificatesItHolds() {
       Owner owner = new Owner();
-      owner.Backend.R(1);
-      owner.Backend.Fa();
+      owner.Backend.SetStoreType(1);
+      owner.Backend.ListSystemStores();
       Assert.Contains("Root", owner.Stores);
 
       owner.Open(1, "Root", "");
       owner.List();
       X509Store root = new X509Store(StoreName.Root, StoreLocation.LocalMachine);
       root.Open(OpenFlags.ReadOnly);
-      Assert.Equal(root.Certificates.Cast<X509Certificate2>().Select(c => c.Thumbprint), owner.Entries.Select(e => e.oY()));
+      Assert.Equal(root.Certificates.Cast<X509Certificate2>().Select(c => c.Thumbprint), owner.Entries.Select(e => e.GetThumbprint()));
       root.Close();
-      Assert.All(owner.Entries, e => Assert.Equal(1, e.b()));
+      Assert.All(owner.Entries, e => Assert.Equal(1, e.GetStoreType()));
     }
 
     [Fact]
@@ -73,13 +73,13 @@ namespace nsoftware.AlsaTro.Tests {
 
       CertificateEntry entry = Assert.Single(owner.Entries);
       Assert.True(owner.PrivateKeys[0]);
-      Assert.Equal("O=Selector, CN=Part 002 Test", entry.Dc());
-      Assert.Equal(entry.Dc(), entry.Dp());
-      Assert.Equal(Thumbprint, entry.oY());
-      Assert.Equal("secret", entry.X());
-      Assert.Equal(Pfx, CertificateTextHelper.nB(entry.H()));
+      Assert.Equal("O=Selector, CN=Part 002 Test", entry.GetSubject());
+      Assert.Equal(entry.GetSubject(), entry.GetIssuer());
+      Assert.Equal(Thumbprint, entry.GetThumbprint());
+      Assert.Equal("secret", entry.GetStorePassword());
+      Assert.Equal(Pfx, CertificateTextHelper.DecodeUtf8(entry.GetStore()));
       // The selector parses the expiry text with this exact format.
-      DateTime.ParseExact(entry.De(), "dd-MMM-yyyy HH:mm:ss", CultureInfo.InvariantCulture);
+      DateTime.ParseExact(entry.GetExpirationDate(), "dd-MMM-yyyy HH:mm:ss", CultureInfo.InvariantCulture);
     }
 
     [Fact]
@@ -94,8 +94,8 @@ namespace nsoftware.AlsaTro.Tests {
 
     [Fact]
     public void EntryFromAFileTakesTheCertificateNamedBySubject() {
-      Assert.Equal(Thumbprint, new CertificateEntry(2, Pfx, "secret", "*").oY());
-      Assert.Equal(Thumbprint, new CertificateEntry(2, Pfx, "secret", "O=Selector, CN=Part 002 Test").oY());
+      Assert.Equal(Thumbprint, new CertificateEntry(2, Pfx, "secret", "*").GetThumbprint());
+      Assert.Equal(Thumbprint, new CertificateEntry(2, Pfx, "secret", "O=Selector, CN=Part 002 Test").GetThumbprint());
       Assert.Throws<InvalidDataException>(() => new CertificateEntry(2, Pfx, "secret", "CN=Someone Else"));
     }
 
@@ -103,30 +103,30 @@ namespace nsoftware.AlsaTro.Tests {
     public void KeyFileIsDetectedAsPemAndSplitIntoPrivateKeyAndCertificate() {
       CertificateEntry entry = new CertificateEntry(99, Pem, "", "*");
 
-      Assert.Equal(6, entry.b());
-      Assert.StartsWith("-----BEGIN PRIVATE KEY-----", entry.DA());
-      Assert.DoesNotContain("CERTIFICATE", entry.DA());
-      Assert.StartsWith("-----BEGIN CERTIFICATE-----", CertificateTextHelper.nB(entry.Do()));
-      Assert.Equal(Thumbprint, entry.oY());
+      Assert.Equal(6, entry.GetStoreType());
+      Assert.StartsWith("-----BEGIN PRIVATE KEY-----", entry.GetKeyText());
+      Assert.DoesNotContain("CERTIFICATE", entry.GetKeyText());
+      Assert.StartsWith("-----BEGIN CERTIFICATE-----", CertificateTextHelper.DecodeUtf8(entry.GetEncoded()));
+      Assert.Equal(Thumbprint, entry.GetThumbprint());
     }
 
     [Fact]
     public void PublicKeyDataIsReadAsPemOrBase64AndGarbageIsRefused() {
       string base64 = Convert.ToBase64String(new X509Certificate2(Pfx, "secret").RawData);
-      Assert.Equal(Thumbprint, new CertificateEntry(CertificateTextHelper.nG(base64)).oY());
-      Assert.Equal(Thumbprint, new CertificateEntry(File.ReadAllBytes(Pem)).oY());
-      Assert.ThrowsAny<CryptographicException>(() => new CertificateEntry(CertificateTextHelper.nG("not a certificate")));
+      Assert.Equal(Thumbprint, new CertificateEntry(CertificateTextHelper.EncodeUtf8(base64)).GetThumbprint());
+      Assert.Equal(Thumbprint, new CertificateEntry(File.ReadAllBytes(Pem)).GetThumbprint());
+      Assert.ThrowsAny<CryptographicException>(() => new CertificateEntry(CertificateTextHelper.EncodeUtf8("not a certificate")));
     }
 
     [Fact]
     public void SshKeysMustNameTheirAlgorithmTwice() {
       // An OpenSSH key's Base64 part begins with its algorithm name, length-prefixed.
       string key = Convert.ToBase64String(new byte[] { 0, 0, 0, 7, (byte)'s', (byte)'s', (byte)'h', (byte)'-', (byte)'r', (byte)'s', (byte)'a', 1, 2, 3 });
-      CertificateEntry entry = new CertificateEntry(10, CertificateTextHelper.nG(" ssh-rsa " + key + " me@host\n"), "", "*");
-      Assert.Equal("ssh-rsa " + key + " me@host", CertificateTextHelper.nB(entry.Do()));
+      CertificateEntry entry = new CertificateEntry(10, CertificateTextHelper.EncodeUtf8(" ssh-rsa " + key + " me@host\n"), "", "*");
+      Assert.Equal("ssh-rsa " + key + " me@host", CertificateTextHelper.DecodeUtf8(entry.GetEncoded()));
 
-      Assert.Throws<InvalidDataException>(() => new CertificateEntry(10, CertificateTextHelper.nG("ssh-ed25519 " + key), "", "*"));
-      Assert.Throws<InvalidDataException>(() => new CertificateEntry(10, CertificateTextHelper.nG("ssh-rsa"), "", "*"));
+      Assert.Throws<InvalidDataException>(() => new CertificateEntry(10, CertificateTextHelper.EncodeUtf8("ssh-ed25519 " + key), "", "*"));
+      Assert.Throws<InvalidDataException>(() => new CertificateEntry(10, CertificateTextHelper.EncodeUtf8("ssh-rsa"), "", "*"));
     }
 
     [Fact]
@@ -135,9 +135,9 @@ namespace nsoftware.AlsaTro.Tests {
       try {
         File.WriteAllText(path, "PuTTY-User-Key-File-2: ssh-rsa\r\nEncryption: none\r\nComment: me@host\r\nPublic-Lines: 2\r\nAAAA\r\nBBBB\r\nPrivate-Lines: 1\r\nCCCC\r\nPrivate-MAC: 00\r\n");
         CertificateEntry entry = new CertificateEntry(99, path, "", "*");
-        Assert.Equal(14, entry.b());
-        Assert.Equal("ssh-rsa AAAABBBB me@host", CertificateTextHelper.nB(entry.Do()));
-        Assert.StartsWith("PuTTY-User-Key-File-2", entry.DA());
+        Assert.Equal(14, entry.GetStoreType());
+        Assert.Equal("ssh-rsa AAAABBBB me@host", CertificateTextHelper.DecodeUtf8(entry.GetEncoded()));
+        Assert.StartsWith("PuTTY-User-Key-File-2", entry.GetKeyText());
       } finally {
         File.Delete(path);
       }

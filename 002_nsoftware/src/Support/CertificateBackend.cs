@@ -32,29 +32,29 @@ namespace WebSocketClient {
       this.owner = (ICertificateEvents)owner;
     }
 
-    internal void R(int storeType) {
+    internal void SetStoreType(int storeType) {
       this.storeType = storeType;
     }
-    internal void p(string password) {
+    internal void SetStorePassword(string password) {
       this.password = password;
     }
-    internal int J() {
+    internal int GetStoreType() {
       return storeType;
     }
-    internal byte[] M() {
+    internal byte[] GetStore() {
       return store;
     }
-    internal string u() {
+    internal string GetStorePassword() {
       return password;
     }
-    internal void V(CertificateEntry entry) {
+    internal void SetSelectedCertificate(CertificateEntry entry) {
       selected = entry;
     }
 
-    internal void Fu() {
+    internal void ListUserStores() {
       ListStores(StoreLocation.CurrentUser);
     }
-    internal void Fa() {
+    internal void ListSystemStores() {
       ListStores(StoreLocation.LocalMachine);
     }
 
@@ -78,13 +78,13 @@ namespace WebSocketClient {
     /// Opens the store of the current type with the current password. A PFX that does not open
     /// (a wrong password) throws and leaves nothing to list.
     /// </summary>
-    internal void e(byte[] store) {
+    internal void OpenStore(byte[] store) {
       this.store = store;
       certificates = new X509Certificate2Collection();
       certificates = Open(storeType, store, password);
     }
 
-    internal void Fx() {
+    internal void ListCertificates() {
       foreach (X509Certificate2 cert in certificates) {
         owner.FireCertList(Encode(cert), cert.Subject, cert.Issuer, cert.SerialNumber, cert.HasPrivateKey);
       }
@@ -98,14 +98,14 @@ namespace WebSocketClient {
       switch (storeType) {
         case 0:
         case 1: {
-          X509Store certStore = new X509Store(CertificateTextHelper.nB(store), storeType == 0 ? StoreLocation.CurrentUser : StoreLocation.LocalMachine);
+          X509Store certStore = new X509Store(CertificateTextHelper.DecodeUtf8(store), storeType == 0 ? StoreLocation.CurrentUser : StoreLocation.LocalMachine);
           certStore.Open(OpenFlags.ReadOnly | OpenFlags.OpenExistingOnly);
           found.AddRange(certStore.Certificates);
           certStore.Close();
           break;
         }
         case 2: {
-          found.Import(CertificateTextHelper.nB(store), password, X509KeyStorageFlags.DefaultKeySet);
+          found.Import(CertificateTextHelper.DecodeUtf8(store), password, X509KeyStorageFlags.DefaultKeySet);
           break;
         }
         default:

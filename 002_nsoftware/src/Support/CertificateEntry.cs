@@ -24,13 +24,13 @@ namespace WebSocketClient {
       Describe(CertificateBackend.ReadCertificate(encoded));
     }
 
-    internal CertificateEntry(string certificateFile) : this(8, CertificateTextHelper.nG(certificateFile), "", "*") {
+    internal CertificateEntry(string certificateFile) : this(8, CertificateTextHelper.EncodeUtf8(certificateFile), "", "*") {
     }
 
     internal CertificateEntry(byte[] certificateData) : this(9, certificateData, "", "*") {
     }
 
-    internal CertificateEntry(int storeType, string path, string password, string subject) : this(storeType, CertificateTextHelper.nG(path), password, subject) {
+    internal CertificateEntry(int storeType, string path, string password, string subject) : this(storeType, CertificateTextHelper.EncodeUtf8(path), password, subject) {
     }
 
     /// <summary>
@@ -41,7 +41,7 @@ namespace WebSocketClient {
     internal CertificateEntry(int storeType, byte[] store, string password, string subject) {
       this.store = store;
       this.password = password;
-      string path = CertificateTextHelper.nB(store);
+      string path = CertificateTextHelper.DecodeUtf8(store);
       if (storeType == 99) {
         string text = File.ReadAllText(path);
         storeType = text.StartsWith("PuTTY-User-Key-File-") ? 14 : text.Contains("-----BEGIN ") ? 6 : 2;
@@ -50,7 +50,7 @@ namespace WebSocketClient {
       switch (storeType) {
         case 0: case 1: case 2: {
           foreach (X509Certificate2 cert in CertificateBackend.Open(storeType, store, password)) {
-            if (subject == "*" || CertificateTextHelper.y(subject, cert.Subject)) {
+            if (subject == "*" || CertificateTextHelper.EqualsCaseSensitive(subject, cert.Subject)) {
               Describe(cert);
               return;
             }
@@ -67,22 +67,22 @@ namespace WebSocketClient {
       }
     }
 
-    internal int b() { return storeType; }
-    internal byte[] H() { return store; }
-    internal string X() { return password; }
-    internal string Dc() { return subject; }
-    internal string Dp() { return issuer; }
-    internal string De() { return expiry; }
-    internal string oY() { return thumbprint; }
+    internal int GetStoreType() { return storeType; }
+    internal byte[] GetStore() { return store; }
+    internal string GetStorePassword() { return password; }
+    internal string GetSubject() { return subject; }
+    internal string GetIssuer() { return issuer; }
+    internal string GetExpirationDate() { return expiry; }
+    internal string GetThumbprint() { return thumbprint; }
     /// <summary>
     /// The private key as text; empty for certificates and public keys.
     /// </summary>
-    internal string DA() { return keyText; }
+    internal string GetKeyText() { return keyText; }
     /// <summary>
     /// The public part as text: a certificate's Base64 encoding, a PEM file's certificate and
     /// public key blocks, or an SSH key in OpenSSH form.
     /// </summary>
-    internal byte[] Do() { return encoded; }
+    internal byte[] GetEncoded() { return encoded; }
 
     private void Describe(X509Certificate2 cert) {
       subject = cert.Subject;
@@ -111,7 +111,7 @@ namespace WebSocketClient {
         }
         publicText += (publicText.Length > 0 ? "\r\n" : "") + block.Value;
       }
-      encoded = CertificateTextHelper.nG(publicText);
+      encoded = CertificateTextHelper.EncodeUtf8(publicText);
     }
 
     /// <summary>
@@ -122,7 +122,7 @@ namespace WebSocketClient {
       string line = text.Trim();
       string[] parts = line.Split(new char[] { ' ', '\t' }, 3, StringSplitOptions.RemoveEmptyEntries);
       if (parts.Length < 2 || SshKeyAlgorithm(parts[1]) != parts[0]) throw new InvalidDataException("The data is not an SSH public key.");
-      encoded = CertificateTextHelper.nG(line);
+      encoded = CertificateTextHelper.EncodeUtf8(line);
     }
 
     private static string SshKeyAlgorithm(string base64) {
@@ -153,7 +153,7 @@ namespace WebSocketClient {
         }
       }
       keyText = text.Trim();
-      encoded = CertificateTextHelper.nG((header.Groups[1].Value + " " + publicKey + " " + comment).Trim());
+      encoded = CertificateTextHelper.EncodeUtf8((header.Groups[1].Value + " " + publicKey + " " + comment).Trim());
     }
   }
 }

@@ -6,16 +6,16 @@ namespace WebSocketClient {
     /// <summary>
     /// UTF-8 both ways, so every path, store name and pasted key text round-trips unchanged.
     /// </summary>
-    internal static string nB(byte[] data) {
+    internal static string DecodeUtf8(byte[] data) {
       return Encoding.UTF8.GetString(data);
     }
-    internal static byte[] nG(string text) {
+    internal static byte[] EncodeUtf8(string text) {
       return Encoding.UTF8.GetBytes(text);
     }
     /// <summary>
     /// Subjects match only as listed, case and all.
     /// </summary>
-    internal static bool y(string a, string b) {
+    internal static bool EqualsCaseSensitive(string a, string b) {
       return string.Equals(a, b);
     }
   }

@@ -12,7 +12,7 @@ namespace WebSocketClient {
     public PasswordDialog() {
       InitializeComponent();
     }
-    public string l() {
+    public string GetPassword() {
       return passwordTextBox.Text;
     }
     private void InitializeComponent() {

@@ -1236,7 +1236,7 @@ namespace WebSocketClient {
 		/// </summary>
 		void ICertificateEvents.FireCertList(byte[] certEncoded, string certSubject, string certIssuer, string certSerialNumber, bool hasPrivateKey) {
 			if (privateKeysOnly && !hasPrivateKey) return;
-			certificates.Add(new CertificateEntry(backend.J(), backend.M(), backend.u(), certEncoded));
+			certificates.Add(new CertificateEntry(backend.GetStoreType(), backend.GetStore(), backend.GetStorePassword(), certEncoded));
 		}
 		void ICertificateEvents.FireKeyList(string keyContainer, int keyType, string algId, int keyLen) {
 		}
@@ -1263,7 +1263,7 @@ namespace WebSocketClient {
 			set {
 				try {
 					if (value != null) {
-						switch (value.b()) {
+						switch (value.GetStoreType()) {
 							case 0: { this.mainTabControl.SelectedTab = userStoreTab; break; }
 							case 1: { this.mainTabControl.SelectedTab = systemStoreTab; break; }
 							case 2: { this.mainTabControl.SelectedTab = pfxTab; break; }
@@ -1279,12 +1279,12 @@ namespace WebSocketClient {
 					// no SelectedIndexChanged, and the store lists would otherwise stay stale.
 					mainTabControl_SelectedIndexChanged(null, null);
 					if (value != null) {
-						switch (value.b()) {
+						switch (value.GetStoreType()) {
 							case 0: { SelectCertificate(this.userCertificateList, value); break; }
 							case 1: { SelectCertificate(this.systemCertificateList, value); break; }
 							// A PFX entry is reopened from its file and password, and the
 							// certificate is then reselected by its subject text.
-							case 2: { pfxFileTextBox.Text = CertificateTextHelper.nB(value.H()); pfxPasswordTextBox.Text = value.X(); OpenStore(2, pfxFileTextBox.Text, pfxPasswordTextBox.Text); ListCertificates(this.pfxCertificateList); SelectCertificate(this.pfxCertificateList, value); break; }
+							case 2: { pfxFileTextBox.Text = CertificateTextHelper.DecodeUtf8(value.GetStore()); pfxPasswordTextBox.Text = value.GetStorePassword(); OpenStore(2, pfxFileTextBox.Text, pfxPasswordTextBox.Text); ListCertificates(this.pfxCertificateList); SelectCertificate(this.pfxCertificateList, value); break; }
 							case 6: { ShowPemKey(value); break; }
 							case 14: { ShowPpkKey(value); break; }
 							case 8: case 9: { ShowPublicKey(value); break; }
@@ -1318,10 +1318,10 @@ namespace WebSocketClient {
 		private void LoadStores(int storeType, System.Windows.Forms.ComboBox comboBox) {
 			stores.Clear();
 			comboBox.Items.Clear();
-			backend.R(storeType);
+			backend.SetStoreType(storeType);
 			switch (storeType) {
-				case 0: { backend.Fu(); break; }
-				case 1: { backend.Fa(); break; }
+				case 0: { backend.ListUserStores(); break; }
+				case 1: { backend.ListSystemStores(); break; }
 			}
 			foreach(string store in stores) {
 				comboBox.Items.Add(store);
@@ -1338,9 +1338,9 @@ namespace WebSocketClient {
 		/// backend reads them in that order.
 		/// </summary>
 		private void OpenStore(int storeType, string store, string password) {
-			backend.R(storeType);
-			backend.p(password);
-			backend.e(CertificateTextHelper.nG(store));
+			backend.SetStoreType(storeType);
+			backend.SetStorePassword(password);
+			backend.OpenStore(CertificateTextHelper.EncodeUtf8(store));
 		}
 
 		private void userStoreComboBox_SelectedIndexChanged(object sender, System.EventArgs e) {
@@ -1362,13 +1362,13 @@ namespace WebSocketClient {
 			listView.Items.Clear();
 			listView.Focus();
 			certificates.Clear();
-			backend.Fx();
+			backend.ListCertificates();
 			foreach (CertificateEntry entry in certificates) {
 				System.Windows.Forms.ListViewItem item = new System.Windows.Forms.ListViewItem();
-				item.Text = entry.Dc();
-				item.SubItems.Add(entry.Dp());
-				item.SubItems.Add(FormatExpirationDate(entry.De()));
-				item.SubItems.Add(entry.oY());
+				item.Text = entry.GetSubject();
+				item.SubItems.Add(entry.GetIssuer());
+				item.SubItems.Add(FormatExpirationDate(entry.GetExpirationDate()));
+				item.SubItems.Add(entry.GetThumbprint());
 				item.Tag = entry;
 				listView.Items.Add(item);
 			}
@@ -1380,13 +1380,13 @@ namespace WebSocketClient {
 
 		/// <summary>
 		/// Mouse clicks are the only way a user pick reaches the backend; selection made in code
-		/// through SelectCertificate does not call backend.V.
+		/// through SelectCertificate does not call backend.SetSelectedCertificate.
 		/// </summary>
 		private void certificateList_Click(object sender, System.EventArgs e) {
 			System.Windows.Forms.ListView listView = sender as System.Windows.Forms.ListView;
 			if (listView == null || listView.SelectedItems.Count <= 0) return;
 			this.selectedEntry = (CertificateEntry)listView.SelectedItems[0].Tag;
-			backend.V(this.selectedEntry);
+			backend.SetSelectedCertificate(this.selectedEntry);
 			this.clearButton.Enabled = this.okButton.Enabled = true;
 		}
 
@@ -1399,7 +1399,7 @@ namespace WebSocketClient {
 			listView.Focus();
 			foreach (System.Windows.Forms.ListViewItem item in listView.Items) {
 				CertificateEntry itemEntry = (CertificateEntry)item.Tag;
-				if (!CertificateTextHelper.y(entry.Dc(), itemEntry.Dc())) {
+				if (!CertificateTextHelper.EqualsCaseSensitive(entry.GetSubject(), itemEntry.GetSubject())) {
 					continue;
 				}
 				item.Selected = true;
@@ -1463,7 +1463,7 @@ namespace WebSocketClient {
 			while (!opened) {
 				try {
 					if (System.Windows.Forms.DialogResult.OK == dialog.ShowDialog(this)) {
-						OpenStore(2, this.pfxFileTextBox.Text, dialog.l());
+						OpenStore(2, this.pfxFileTextBox.Text, dialog.GetPassword());
 						ListCertificates(this.pfxCertificateList);
 						opened = true;
 					} else {
@@ -1473,7 +1473,7 @@ namespace WebSocketClient {
 					opened = false;
 				}
 			}
-			if (opened) this.pfxPasswordTextBox.Text = dialog.l();
+			if (opened) this.pfxPasswordTextBox.Text = dialog.GetPassword();
 			dialog.Dispose();
 		}
 
@@ -1497,10 +1497,10 @@ namespace WebSocketClient {
 		}
 
 		private void ShowPemKey(CertificateEntry entry) {
-			this.pemFileTextBox.Text = CertificateTextHelper.nB(entry.H());
-			this.pemPasswordTextBox.Text = entry.X();
-			this.pemKeyTextBox.Text = entry.DA();
-			string publicKey = CertificateTextHelper.nB(entry.Do());
+			this.pemFileTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetStore());
+			this.pemPasswordTextBox.Text = entry.GetStorePassword();
+			this.pemKeyTextBox.Text = entry.GetKeyText();
+			string publicKey = CertificateTextHelper.DecodeUtf8(entry.GetEncoded());
 			// The public part is appended below the key text only when the entry has one.
 			if (publicKey.Length > 0) {
 				this.pemKeyTextBox.Text += "\r\n" + publicKey;
@@ -1510,10 +1510,10 @@ namespace WebSocketClient {
 		}
 
 		private void ShowPpkKey(CertificateEntry entry) {
-			this.ppkFileTextBox.Text = CertificateTextHelper.nB(entry.H());
-			this.ppkPasswordTextBox.Text = entry.X();
-			this.ppkKeyTextBox.Text = entry.DA();
-			string publicKey = CertificateTextHelper.nB(entry.Do());
+			this.ppkFileTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetStore());
+			this.ppkPasswordTextBox.Text = entry.GetStorePassword();
+			this.ppkKeyTextBox.Text = entry.GetKeyText();
+			string publicKey = CertificateTextHelper.DecodeUtf8(entry.GetEncoded());
 			if (publicKey.Length > 0) {
 				this.ppkKeyTextBox.Text += "\r\n" + publicKey;
 			}
@@ -1527,15 +1527,15 @@ namespace WebSocketClient {
 		/// certificate is summarised.
 		/// </summary>
 		private void ShowKeyFile(CertificateEntry entry) {
-			int storeType = entry.b();
-			this.keyFilePathTextBox.Text = CertificateTextHelper.nB(entry.H());
-			this.keyFilePasswordTextBox.Text = entry.X();
+			int storeType = entry.GetStoreType();
+			this.keyFilePathTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetStore());
+			this.keyFilePasswordTextBox.Text = entry.GetStorePassword();
 			if (storeType == 2) {
 				this.keyDataTextBox.Text = string.Format("Certificate Details: \r\n  Subject: {0}\r\n  Issuer: {1}\r\n  Exp Date: {2}\r\n\r\nNote: If your PFX file contains multiple certificates use the PFX tab to select the desired certificate.",
-				                             entry.Dc(), entry.Dp(), entry.De());
+				                             entry.GetSubject(), entry.GetIssuer(), entry.GetExpirationDate());
 			} else {
-				this.keyDataTextBox.Text = entry.DA();
-				string publicKey = CertificateTextHelper.nB(entry.Do());
+				this.keyDataTextBox.Text = entry.GetKeyText();
+				string publicKey = CertificateTextHelper.DecodeUtf8(entry.GetEncoded());
 				if (publicKey.Length > 0) {
 					this.keyDataTextBox.Text += "\r\n" + publicKey;
 				}
@@ -1648,7 +1648,7 @@ namespace WebSocketClient {
 					if (keyData.Length == 0) {
 						ShowPublicKey(null);
 					} else {
-						ShowPublicKey(new CertificateEntry(CertificateTextHelper.nG(keyData)));
+						ShowPublicKey(new CertificateEntry(CertificateTextHelper.EncodeUtf8(keyData)));
 					}
 				} catch (System.Exception ex) {
 					System.Windows.Forms.MessageBox.Show(this, ex.Message, "Error Parsing Public Key Data", 
@@ -1659,16 +1659,16 @@ namespace WebSocketClient {
 
 		/// <summary>
 		/// Kind 8 is loaded from a file, so its path and decoded data are shown. Other kinds hold
-		/// the pasted data in H, and the file box is cleared.
+		/// the pasted data in GetStore, and the file box is cleared.
 		/// </summary>
 		private void ShowPublicKey(CertificateEntry entry) {
 			if (entry != null) {
-				if (entry.b() == 8) {
-					this.publicKeyFileTextBox.Text = CertificateTextHelper.nB(entry.H());
-					this.publicKeyDataTextBox.Text = CertificateTextHelper.nB(entry.Do());
+				if (entry.GetStoreType() == 8) {
+					this.publicKeyFileTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetStore());
+					this.publicKeyDataTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetEncoded());
 				} else {
 					this.publicKeyFileTextBox.Text = "";
-					this.publicKeyDataTextBox.Text = CertificateTextHelper.nB(entry.H());
+					this.publicKeyDataTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetStore());
 				}
 				this.clearButton.Enabled = this.okButton.Enabled = true;
 			} else {
@@ -1690,7 +1690,7 @@ namespace WebSocketClient {
 					if (keyData.Length == 0) {
 						ShowSshPublicKey(null);
 					} else {
-						ShowSshPublicKey(new CertificateEntry(10, CertificateTextHelper.nG(keyData), "", "*"));
+						ShowSshPublicKey(new CertificateEntry(10, CertificateTextHelper.EncodeUtf8(keyData), "", "*"));
 					}
 				} catch (System.Exception ex) {
 					System.Windows.Forms.MessageBox.Show(this, ex.Message, "Error Parsing SSH Public Key Data", 
@@ -1701,7 +1701,7 @@ namespace WebSocketClient {
 
 		private void ShowSshPublicKey(CertificateEntry entry) {
 			if (entry != null) {
-				this.sshKeyDataTextBox.Text = CertificateTextHelper.nB(entry.Do());
+				this.sshKeyDataTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetEncoded());
 				this.clearButton.Enabled = this.okButton.Enabled = true;
 			} else {
 				this.clearButton.Enabled = this.okButton.Enabled = false;

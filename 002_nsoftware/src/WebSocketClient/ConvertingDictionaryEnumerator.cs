@@ -3,19 +3,19 @@ namespace WebSocketClient {
 	using System.Runtime.CompilerServices;
 
 	sealed class ConvertingDictionaryEnumerator : System.Collections.IDictionaryEnumerator {
-		private WrapFunction _f;
+		private WrapFunction _convert;
 		private System.Collections.IDictionaryEnumerator _idEnum = null;
 
-		internal ConvertingDictionaryEnumerator(System.Collections.IDictionaryEnumerator idEnum,WrapFunction unc){
+		internal ConvertingDictionaryEnumerator(System.Collections.IDictionaryEnumerator idEnum,WrapFunction convert){
 			_idEnum = idEnum;
-			_f = unc;
+			_convert = convert;
 		}
 
 		/// <summary>
-		/// Null values return null without calling the conversion, so _f never receives null.
+		/// Null values return null without calling the conversion, so _convert never receives null.
 		/// </summary>
-		object M(object toBeConverted){
-			return toBeConverted==null?null:_f(toBeConverted);
+		object ConvertValue(object toBeConverted){
+			return toBeConverted==null?null:_convert(toBeConverted);
 		}
 	
 		#region IDictionaryEnumerator Members
@@ -37,7 +37,7 @@ namespace WebSocketClient {
 		/// </summary>
 		public object Value {
 			get {
-				return M(_idEnum.Value);
+				return ConvertValue(_idEnum.Value);
 			}
 		}
 

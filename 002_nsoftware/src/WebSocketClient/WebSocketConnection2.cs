@@ -406,7 +406,7 @@ namespace WebSocketClient {
         flag = !option.F("TransferredData");
         if (!flag) {
           flag = !option.F();
-          if (!flag) return CertificateTextHelper.nB(gZ());
+          if (!flag) return CertificateTextHelper.DecodeUtf8(gZ());
         } else {
           flag = !option.F("MaxFrameSize");
           if (!flag) {
@@ -781,7 +781,7 @@ namespace WebSocketClient {
 
           // The expected accept value is the hash of the key joined to the fixed GUID from the
           // WebSocket standard, then Base64-encoded.
-          expected = CertificateTextHelper.nG(webSocketKey + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11");
+          expected = CertificateTextHelper.EncodeUtf8(webSocketKey + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11");
           expected = CertificateTextHelper.v(7, expected);
 
           header = pk.y(axz, "Sec-WebSocket-Accept");
