@@ -119,7 +119,7 @@ Partial Public Class MainWindow
 
             ' Set up firewall information. We are setting the properties instead of the global variables this way so server event handlers will triger for firewall errors. 
             ' It's better to deal with the issue in MainWindow than deal with it in the WhosOn Client. 
-            If My.Settings.ProxyServerType <> 0 Then
+            If My.Settings.ProxyServerType <> clsServer.ProxyType.ProxyNone Then
                 Me.WhosOn.FirewallType = My.Settings.ProxyServerType
                 Me.WhosOn.FirewallHost = My.Settings.ProxyServerHost
                 Me.WhosOn.FirewallPort = My.Settings.ProxyServerPort

@@ -188,17 +188,17 @@ Partial Public Class MainWindow
 
             ' Only values 0 to 5 pick a theme. Any other saved value leaves MyTheme as it is.
             Select Case My.Settings.Theme
-                Case 0
+                Case clsTheme.ThemeStyle.Light
                     MyTheme.SetLightTheme()
-                Case 1
+                Case clsTheme.ThemeStyle.Dark
                     MyTheme.SetDarkTheme()
-                Case 2
+                Case clsTheme.ThemeStyle.Blue
                     MyTheme.SetBlueTheme()
-                Case 3
+                Case clsTheme.ThemeStyle.QUAROVIO
                     MyTheme.SetQUAROVIOTheme()
-                Case 4
+                Case clsTheme.ThemeStyle.Purple
                     MyTheme.SetPurpleTheme()
-                Case 5
+                Case clsTheme.ThemeStyle.Green
                     MyTheme.SetGreenTheme()
             End Select
             MyTheme.ChatSoundType = My.Settings.ChatSound
@@ -332,11 +332,11 @@ Partial Public Class MainWindow
                     Else
                         ' Otherwise the user stays logged in. The status in force before locking
                         ' is recorded, and the manual-change flags are set before the status is
-                        ' changed to 3.
+                        ' changed to Away.
                         blnStatusChangedManually = True
                         blnStatusChangedBackOnUnlockHandled = False
                         intStatusChangedManuallyTo = WhosOn.MyConnectedUser.MyStatus
-                        SetMyStatus(3)
+                        SetMyStatus(clsServer.opStatus.Away)
                     End If
                 Case Microsoft.Win32.SessionSwitchReason.SessionUnlock
                     ' This reads My.Settings directly rather than WhosOnAutoLogin. A reconnect is

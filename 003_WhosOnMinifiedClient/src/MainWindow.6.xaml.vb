@@ -83,7 +83,7 @@ Partial Public Class MainWindow
 			WhosOn.OperatorStatus = ToStatus
 
 			' Reset the auto away flag
-			If (ToStatus = 0) Then
+			If (ToStatus = clsServer.opStatus.Online) Then
 				AutoAwayActive = False
 			End If
 
@@ -131,19 +131,19 @@ Partial Public Class MainWindow
 
 		' A status outside 0 to 3 leaves both the circle and the list selection unchanged.
 		Select Case WhosOn.MyConnectedUser.MyStatus
-			Case 0
+			Case clsServer.opStatus.Online
 				miMeStatusCircle.Fill = MyTheme.Resource("ThemeMyStatusOnline")
 				statOnline.IsSelected = True
 
-			Case 1
+			Case clsServer.opStatus.Busy
 				miMeStatusCircle.Fill = MyTheme.Resource("ThemeMyStatusBusy")
 				statBusy.IsSelected = True
 
-			Case 2
+			Case clsServer.opStatus.BRB
 				miMeStatusCircle.Fill = MyTheme.Resource("ThemeMyStatusBeRightBack")
 				statBRB.IsSelected = True
 
-			Case 3
+			Case clsServer.opStatus.Away
 				miMeStatusCircle.Fill = MyTheme.Resource("ThemeMyStatusAway")
 				statAway.IsSelected = True
 		End Select

@@ -77,9 +77,9 @@ Public Class clsOperatorListView
             Dim oXML As New clsXML
             oXML.XML = value
             ' Status is written by the getter but never extracted here, so a loaded operator
-            ' always starts at 4, which StatusText and BorderStatus both show as offline. These
+            ' always starts at Offline, which StatusText and BorderStatus both show as offline. These
             ' fields are assigned directly, so no change notice is raised.
-            intStatus = 4 'default to offline
+            intStatus = clsServer.opStatus.Offline 'default to offline
             oXML.Extract(strUserName, "UserName")
             oXML.Extract(strFullName, "Name")
             oXML.Extract(strInitials, "Initials")
@@ -560,13 +560,13 @@ Public Class clsOperatorListView
                 Return DefaultTextStrings.Favorites
             Else
                 Select Case intStatus
-                    Case 0
+                    Case clsServer.opStatus.Online
                         Return DefaultTextStrings.OnLine
-                    Case 1
+                    Case clsServer.opStatus.Busy
                         Return DefaultTextStrings.Busy
-                    Case 2
+                    Case clsServer.opStatus.BRB
                         Return DefaultTextStrings.BeRightBack
-                    Case 3
+                    Case clsServer.opStatus.Away
                         Return DefaultTextStrings.Away
                     Case Else
                         Return DefaultTextStrings.OffLine
@@ -580,13 +580,13 @@ Public Class clsOperatorListView
             ' Same status mapping as StatusText, but favourites are not overridden. Unknown values
             ' use the lighter text colour.
             Select Case intStatus
-                Case 0
+                Case clsServer.opStatus.Online
                     Return MyTheme.MyStatusOnline
-                Case 1
+                Case clsServer.opStatus.Busy
                     Return MyTheme.MyStatusBusy
-                Case 2
+                Case clsServer.opStatus.BRB
                     Return MyTheme.MyStatusBeRightBack
-                Case 3
+                Case clsServer.opStatus.Away
                     Return MyTheme.MyStatusAway
                 Case Else
                     Return MyTheme.TextColorLighter

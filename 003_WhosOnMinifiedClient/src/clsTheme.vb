@@ -1734,15 +1734,15 @@ Public Class clsTheme
     Public Function OperatorStatusColor(ThisOperator As clsConnectedUser) As SolidColorBrush
         If ThisOperator IsNot Nothing Then
             Select Case ThisOperator.Status
-                Case 0
+                Case clsServer.opStatus.Online
                     Return MyStatusOnline
-                Case 1
+                Case clsServer.opStatus.Busy
                     Return MyStatusBusy
-                Case 2
+                Case clsServer.opStatus.BRB
                     Return MyStatusBeRightBack
-                Case 3
+                Case clsServer.opStatus.Away
                     Return MyStatusAway
-                Case 4
+                Case clsServer.opStatus.Offline
                     Return TextColorLighter
             End Select
         End If

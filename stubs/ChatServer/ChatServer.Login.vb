@@ -273,7 +273,7 @@ Partial Public Class clsChatServer
         For Each D As String In Departments
             X.XMLSectionStart("Department")
             X.Append(D, "DepartmentName")
-            X.Append(Sessions.Any(Function(S) S.LoggedIn AndAlso S.Status = 0 AndAlso String.Equals(S.Department, D, StringComparison.OrdinalIgnoreCase)), "SomeOnline")
+            X.Append(Sessions.Any(Function(S) S.LoggedIn AndAlso S.Status = opStatus.Online AndAlso String.Equals(S.Department, D, StringComparison.OrdinalIgnoreCase)), "SomeOnline")
             X.XMLSectionEnd("Department")
         Next
         Return X.GetXML
@@ -283,7 +283,7 @@ Partial Public Class clsChatServer
         Dim Result As New StringBuilder
         For Each Skill As KeyValuePair(Of String, String) In Skills
             Dim Holders As List(Of clsSession) = Sessions.Where(Function(S) S.LoggedIn AndAlso S.Account.HasSkill(Skill.Key)).ToList
-            Result.Append(Block("Skill", Skill.Value & PayloadOf("UsersConnected", Holders.Count) & PayloadOf("UsersOnLine", Holders.Where(Function(S) S.Status = 0).Count)))
+            Result.Append(Block("Skill", Skill.Value & PayloadOf("UsersConnected", Holders.Count) & PayloadOf("UsersOnLine", Holders.Where(Function(S) S.Status = opStatus.Online).Count)))
         Next
         Return Result.ToString
     End Function
