@@ -122,9 +122,7 @@ Public Class clsIsolatedStorage
             If ISOStore.FileExists(FileName) = False Then Return Nothing
             Using isoStream As New IsolatedStorageFileStream(FileName, FileMode.Open, ISOStore)
                 Using reader As New BinaryReader(isoStream)
-                    Dim Content() As Byte
-                    Content = reader.ReadBytes(CInt(isoStream.Length))
-                    Return Content
+                    Return reader.ReadBytes(CInt(isoStream.Length))
                 End Using
             End Using
         Catch

@@ -372,8 +372,7 @@ Public Class CobrowseWindow
 
         Dim WatchResponse As String = Await Response.Content.ReadAsStringAsync
         Dim WatchJSON As Linq.JObject = Linq.JObject.Parse(WatchResponse)
-        Dim WatchURL As String = WatchJSON("watch_url").ToString
-        Return WatchURL
+        Return WatchJSON("watch_url").ToString
     End Function
 
 #End Region

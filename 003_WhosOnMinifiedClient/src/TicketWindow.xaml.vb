@@ -549,7 +549,7 @@ Public Class TicketWindow
                     Dim SelectedItem = TryCast(cmboCategory.SelectedItem, ComboBoxItem)
                     If SelectedItem IsNot Nothing Then
                         .CategoryNumber = CInt(SelectedItem.Tag.ToString)
-                        .Category = CStr(SelectedItem.Content.ToString)
+                        .Category = SelectedItem.Content.ToString
                     End If
                 End If
                 .Topic = txtTopic.Text
