@@ -134,18 +134,18 @@ Public Class ChattingVisitors
     End Sub
 
     ''' <summary>
-    ''' The chat Stp places from Current among those that pass Test, in Ordered order, wrapping
+    ''' The chat Offset places from Current among those that pass Test, in Ordered order, wrapping
     ''' round; the first (or last) when Current is not among them; Nothing when no other chat passes.
     ''' </summary>
-    Private Function Neighbour(Current As clsChattingVisitor, Stp As Integer, Test As Func(Of clsChattingVisitor, Boolean)) As clsChattingVisitor
+    Private Function Neighbour(Current As clsChattingVisitor, Offset As Integer, Test As Func(Of clsChattingVisitor, Boolean)) As clsChattingVisitor
         Dim Chats As List(Of clsChattingVisitor) = Ordered.Select(Function(KV) KV.Value).Where(Test).ToList
         Dim Pos As Integer = Chats.IndexOf(Current)
         If Pos < 0 Then
             If Chats.Count = 0 Then Return Nothing
-            Return If(Stp > 0, Chats.First, Chats.Last)
+            Return If(Offset > 0, Chats.First, Chats.Last)
         End If
         If Chats.Count < 2 Then Return Nothing
-        Return Chats((Pos + Stp + Chats.Count) Mod Chats.Count)
+        Return Chats((Pos + Offset + Chats.Count) Mod Chats.Count)
     End Function
 
     Private Shared Function IsMyActiveChat(CV As clsChattingVisitor) As Boolean
