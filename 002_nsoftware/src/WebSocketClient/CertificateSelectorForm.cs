@@ -245,7 +245,7 @@ namespace WebSocketClient {
 			this.cancelButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Right) );
 			this.cancelButton.DialogResult = System.Windows.Forms.DialogResult.Cancel;
 			this.cancelButton.Location = new System.Drawing.Point(525, 334);
-			this.cancelButton.Name = "a";
+			this.cancelButton.Name = "cancelButton";
 			this.cancelButton.Size = new System.Drawing.Size(75, 23);
 			this.cancelButton.TabIndex = 6;
 			this.cancelButton.Text = "&Cancel";
@@ -256,7 +256,7 @@ namespace WebSocketClient {
 			this.okButton.DialogResult = System.Windows.Forms.DialogResult.OK;
 			this.okButton.Enabled = false;
 			this.okButton.Location = new System.Drawing.Point(444, 334);
-			this.okButton.Name = "S";
+			this.okButton.Name = "okButton";
 			this.okButton.Size = new System.Drawing.Size(75, 23);
 			this.okButton.TabIndex = 5;
 			this.okButton.Text = "&OK";
@@ -266,7 +266,7 @@ namespace WebSocketClient {
 			this.clearButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Right) );
 			this.clearButton.Enabled = false;
 			this.clearButton.Location = new System.Drawing.Point(12, 334);
-			this.clearButton.Name = "v";
+			this.clearButton.Name = "clearButton";
 			this.clearButton.Size = new System.Drawing.Size(75, 23);
 			this.clearButton.TabIndex = 6;
 			this.clearButton.Text = "Clea&r";
@@ -286,7 +286,7 @@ namespace WebSocketClient {
 			this.mainTabControl.Controls.Add(this.sshPublicKeyTab);
 			this.mainTabControl.Controls.Add(this.keyFileTab);
 			this.mainTabControl.Location = new System.Drawing.Point(12, 12);
-			this.mainTabControl.Name = "p";
+			this.mainTabControl.Name = "mainTabControl";
 			this.mainTabControl.SelectedIndex = 0;
 			this.mainTabControl.Size = new System.Drawing.Size(588, 316);
 			this.mainTabControl.TabIndex = 7;
@@ -297,7 +297,7 @@ namespace WebSocketClient {
 			this.systemStoreTab.Controls.Add(this.systemCertificatesGroupBox);
 			this.systemStoreTab.Controls.Add(this.systemStoreGroupBox);
 			this.systemStoreTab.Location = new System.Drawing.Point(4, 22);
-			this.systemStoreTab.Name = "u";
+			this.systemStoreTab.Name = "systemStoreTab";
 			this.systemStoreTab.Size = new System.Drawing.Size(580, 290);
 			this.systemStoreTab.TabIndex = 0;
 			this.systemStoreTab.Text = "System Store";
@@ -309,7 +309,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.systemCertificatesGroupBox.Controls.Add(this.systemCertificateList);
 			this.systemCertificatesGroupBox.Location = new System.Drawing.Point(3, 55);
-			this.systemCertificatesGroupBox.Name = "F";
+			this.systemCertificatesGroupBox.Name = "systemCertificatesGroupBox";
 			this.systemCertificatesGroupBox.Size = new System.Drawing.Size(574, 232);
 			this.systemCertificatesGroupBox.TabIndex = 1;
 			this.systemCertificatesGroupBox.TabStop = false;
@@ -330,7 +330,7 @@ namespace WebSocketClient {
 			this.systemCertificateList.HideSelection = false;
 			this.systemCertificateList.Location = new System.Drawing.Point(6, 19);
 			this.systemCertificateList.MultiSelect = false;
-			this.systemCertificateList.Name = "Q";
+			this.systemCertificateList.Name = "systemCertificateList";
 			this.systemCertificateList.Size = new System.Drawing.Size(562, 207);
 			this.systemCertificateList.TabIndex = 0;
 			this.systemCertificateList.UseCompatibleStateImageBehavior = false;
@@ -363,7 +363,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.systemStoreGroupBox.Controls.Add(this.systemStoreComboBox);
 			this.systemStoreGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.systemStoreGroupBox.Name = "l";
+			this.systemStoreGroupBox.Name = "systemStoreGroupBox";
 			this.systemStoreGroupBox.Size = new System.Drawing.Size(574, 46);
 			this.systemStoreGroupBox.TabIndex = 0;
 			this.systemStoreGroupBox.TabStop = false;
@@ -374,7 +374,7 @@ namespace WebSocketClient {
 			this.systemStoreComboBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.systemStoreComboBox.Location = new System.Drawing.Point(6, 19);
-			this.systemStoreComboBox.Name = "Y";
+			this.systemStoreComboBox.Name = "systemStoreComboBox";
 			this.systemStoreComboBox.Size = new System.Drawing.Size(562, 21);
 			this.systemStoreComboBox.TabIndex = 0;
 			this.systemStoreComboBox.SelectedIndexChanged += new System.EventHandler(this.systemStoreComboBox_SelectedIndexChanged);
@@ -385,7 +385,7 @@ namespace WebSocketClient {
 			this.userStoreTab.Controls.Add(this.userCertificatesGroupBox);
 			this.userStoreTab.Controls.Add(this.userStoreGroupBox);
 			this.userStoreTab.Location = new System.Drawing.Point(4, 22);
-			this.userStoreTab.Name = "E";
+			this.userStoreTab.Name = "userStoreTab";
 			this.userStoreTab.Size = new System.Drawing.Size(580, 290);
 			this.userStoreTab.TabIndex = 1;
 			this.userStoreTab.Text = "User Store";
@@ -396,7 +396,7 @@ namespace WebSocketClient {
 			this.userAccountGroupBox.Controls.Add(this.currentUserLabel);
 			this.userAccountGroupBox.Controls.Add(this.changeUserButton);
 			this.userAccountGroupBox.Location = new System.Drawing.Point(329, 3);
-			this.userAccountGroupBox.Name = "Xv";
+			this.userAccountGroupBox.Name = "userAccountGroupBox";
 			this.userAccountGroupBox.Size = new System.Drawing.Size(248, 46);
 			this.userAccountGroupBox.TabIndex = 1;
 			this.userAccountGroupBox.TabStop = false;
@@ -407,7 +407,7 @@ namespace WebSocketClient {
 			this.currentUserLabel.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.currentUserLabel.Location = new System.Drawing.Point(6, 22);
-			this.currentUserLabel.Name = "Ic";
+			this.currentUserLabel.Name = "currentUserLabel";
 			this.currentUserLabel.Size = new System.Drawing.Size(155, 18);
 			this.currentUserLabel.TabIndex = 0;
 			this.currentUserLabel.Text = "Current User";
@@ -415,7 +415,7 @@ namespace WebSocketClient {
 			// btnChangeUser
 			// 
 			this.changeUserButton.Location = new System.Drawing.Point(167, 17);
-			this.changeUserButton.Name = "Ig";
+			this.changeUserButton.Name = "changeUserButton";
 			this.changeUserButton.Size = new System.Drawing.Size(75, 23);
 			this.changeUserButton.TabIndex = 1;
 			this.changeUserButton.Text = "Change...";
@@ -428,7 +428,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.userCertificatesGroupBox.Controls.Add(this.userCertificateList);
 			this.userCertificatesGroupBox.Location = new System.Drawing.Point(3, 55);
-			this.userCertificatesGroupBox.Name = "XD";
+			this.userCertificatesGroupBox.Name = "userCertificatesGroupBox";
 			this.userCertificatesGroupBox.Size = new System.Drawing.Size(574, 232);
 			this.userCertificatesGroupBox.TabIndex = 2;
 			this.userCertificatesGroupBox.TabStop = false;
@@ -448,7 +448,7 @@ namespace WebSocketClient {
 			this.userCertificateList.HideSelection = false;
 			this.userCertificateList.Location = new System.Drawing.Point(6, 19);
 			this.userCertificateList.MultiSelect = false;
-			this.userCertificateList.Name = "XO";
+			this.userCertificateList.Name = "userCertificateList";
 			this.userCertificateList.Size = new System.Drawing.Size(562, 207);
 			this.userCertificateList.TabIndex = 0;
 			this.userCertificateList.UseCompatibleStateImageBehavior = false;
@@ -481,7 +481,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.userStoreGroupBox.Controls.Add(this.userStoreComboBox);
 			this.userStoreGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.userStoreGroupBox.Name = "Xa";
+			this.userStoreGroupBox.Name = "userStoreGroupBox";
 			this.userStoreGroupBox.Size = new System.Drawing.Size(320, 46);
 			this.userStoreGroupBox.TabIndex = 0;
 			this.userStoreGroupBox.TabStop = false;
@@ -492,7 +492,7 @@ namespace WebSocketClient {
 			this.userStoreComboBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.userStoreComboBox.Location = new System.Drawing.Point(6, 19);
-			this.userStoreComboBox.Name = "XS";
+			this.userStoreComboBox.Name = "userStoreComboBox";
 			this.userStoreComboBox.Size = new System.Drawing.Size(308, 21);
 			this.userStoreComboBox.TabIndex = 0;
 			this.userStoreComboBox.SelectedIndexChanged += new System.EventHandler(this.userStoreComboBox_SelectedIndexChanged);
@@ -502,7 +502,7 @@ namespace WebSocketClient {
 			this.pfxTab.Controls.Add(this.pfxCertificatesGroupBox);
 			this.pfxTab.Controls.Add(this.pfxFileGroupBox);
 			this.pfxTab.Location = new System.Drawing.Point(4, 22);
-			this.pfxTab.Name = "B";
+			this.pfxTab.Name = "pfxTab";
 			this.pfxTab.Size = new System.Drawing.Size(580, 290);
 			this.pfxTab.TabIndex = 2;
 			this.pfxTab.Text = "PFX File";
@@ -514,7 +514,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.pfxCertificatesGroupBox.Controls.Add(this.pfxCertificateList);
 			this.pfxCertificatesGroupBox.Location = new System.Drawing.Point(3, 83);
-			this.pfxCertificatesGroupBox.Name = "Xp";
+			this.pfxCertificatesGroupBox.Name = "pfxCertificatesGroupBox";
 			this.pfxCertificatesGroupBox.Size = new System.Drawing.Size(574, 204);
 			this.pfxCertificatesGroupBox.TabIndex = 1;
 			this.pfxCertificatesGroupBox.TabStop = false;
@@ -534,7 +534,7 @@ namespace WebSocketClient {
 			this.pfxCertificateList.HideSelection = false;
 			this.pfxCertificateList.Location = new System.Drawing.Point(6, 19);
 			this.pfxCertificateList.MultiSelect = false;
-			this.pfxCertificateList.Name = "Xu";
+			this.pfxCertificateList.Name = "pfxCertificateList";
 			this.pfxCertificateList.Size = new System.Drawing.Size(562, 179);
 			this.pfxCertificateList.TabIndex = 0;
 			this.pfxCertificateList.UseCompatibleStateImageBehavior = false;
@@ -572,7 +572,7 @@ namespace WebSocketClient {
 			this.pfxFileGroupBox.Controls.Add(this.pfxOpenButton);
 			this.pfxFileGroupBox.Controls.Add(this.pfxFileLocationLabel);
 			this.pfxFileGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.pfxFileGroupBox.Name = "Xr";
+			this.pfxFileGroupBox.Name = "pfxFileGroupBox";
 			this.pfxFileGroupBox.Size = new System.Drawing.Size(574, 74);
 			this.pfxFileGroupBox.TabIndex = 0;
 			this.pfxFileGroupBox.TabStop = false;
@@ -582,7 +582,7 @@ namespace WebSocketClient {
 			// 
 			this.showPasswordCheckBox.AutoSize = true;
 			this.showPasswordCheckBox.Location = new System.Drawing.Point(466, 49);
-			this.showPasswordCheckBox.Name = "X";
+			this.showPasswordCheckBox.Name = "showPasswordCheckBox";
 			this.showPasswordCheckBox.Size = new System.Drawing.Size(102, 17);
 			this.showPasswordCheckBox.TabIndex = 5;
 			this.showPasswordCheckBox.Text = "S&how Password";
@@ -592,7 +592,7 @@ namespace WebSocketClient {
 			// lblPfxPassword
 			// 
 			this.pfxPasswordLabel.Location = new System.Drawing.Point(6, 50);
-			this.pfxPasswordLabel.Name = "It";
+			this.pfxPasswordLabel.Name = "pfxPasswordLabel";
 			this.pfxPasswordLabel.Size = new System.Drawing.Size(120, 13);
 			this.pfxPasswordLabel.TabIndex = 3;
 			this.pfxPasswordLabel.Text = "&Password (Optional):";
@@ -602,7 +602,7 @@ namespace WebSocketClient {
 			this.pfxFileTextBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.pfxFileTextBox.Location = new System.Drawing.Point(132, 18);
-			this.pfxFileTextBox.Name = "XQ";
+			this.pfxFileTextBox.Name = "pfxFileTextBox";
 			this.pfxFileTextBox.Size = new System.Drawing.Size(328, 20);
 			this.pfxFileTextBox.TabIndex = 1;
 			this.pfxFileTextBox.TextChanged += new System.EventHandler(this.pfxFileTextBox_TextChanged);
@@ -610,7 +610,7 @@ namespace WebSocketClient {
 			// txtPfxPassword
 			// 
 			this.pfxPasswordTextBox.Location = new System.Drawing.Point(132, 47);
-			this.pfxPasswordTextBox.Name = "Ia";
+			this.pfxPasswordTextBox.Name = "pfxPasswordTextBox";
 			this.pfxPasswordTextBox.Size = new System.Drawing.Size(328, 20);
 			this.pfxPasswordTextBox.TabIndex = 4;
 			this.pfxPasswordTextBox.UseSystemPasswordChar = true;
@@ -619,7 +619,7 @@ namespace WebSocketClient {
 			// 
 			this.pfxOpenButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.pfxOpenButton.Location = new System.Drawing.Point(466, 16);
-			this.pfxOpenButton.Name = "Xh";
+			this.pfxOpenButton.Name = "pfxOpenButton";
 			this.pfxOpenButton.Size = new System.Drawing.Size(75, 23);
 			this.pfxOpenButton.TabIndex = 2;
 			this.pfxOpenButton.Text = "Op&en";
@@ -628,7 +628,7 @@ namespace WebSocketClient {
 			// lblPfxFileLocation
 			// 
 			this.pfxFileLocationLabel.Location = new System.Drawing.Point(6, 21);
-			this.pfxFileLocationLabel.Name = "IS";
+			this.pfxFileLocationLabel.Name = "pfxFileLocationLabel";
 			this.pfxFileLocationLabel.Size = new System.Drawing.Size(120, 13);
 			this.pfxFileLocationLabel.TabIndex = 0;
 			this.pfxFileLocationLabel.Text = "PFX &File Location:";
@@ -638,7 +638,7 @@ namespace WebSocketClient {
 			this.pemTab.Controls.Add(this.pemFileGroupBox);
 			this.pemTab.Controls.Add(this.pemKeyGroupBox);
 			this.pemTab.Location = new System.Drawing.Point(4, 22);
-			this.pemTab.Name = "j";
+			this.pemTab.Name = "pemTab";
 			this.pemTab.Size = new System.Drawing.Size(580, 290);
 			this.pemTab.TabIndex = 3;
 			this.pemTab.Text = "PEM";
@@ -654,7 +654,7 @@ namespace WebSocketClient {
 			this.pemFileGroupBox.Controls.Add(this.pemFileTextBox);
 			this.pemFileGroupBox.Controls.Add(this.pemBrowseButton);
 			this.pemFileGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.pemFileGroupBox.Name = "Iv";
+			this.pemFileGroupBox.Name = "pemFileGroupBox";
 			this.pemFileGroupBox.Size = new System.Drawing.Size(574, 74);
 			this.pemFileGroupBox.TabIndex = 0;
 			this.pemFileGroupBox.TabStop = false;
@@ -663,7 +663,7 @@ namespace WebSocketClient {
 			// lblPemPassword
 			// 
 			this.pemPasswordLabel.Location = new System.Drawing.Point(6, 50);
-			this.pemPasswordLabel.Name = "Ip";
+			this.pemPasswordLabel.Name = "pemPasswordLabel";
 			this.pemPasswordLabel.Size = new System.Drawing.Size(120, 13);
 			this.pemPasswordLabel.TabIndex = 3;
 			this.pemPasswordLabel.Text = "&Password (Optional):";
@@ -671,7 +671,7 @@ namespace WebSocketClient {
 			// txtPemPassword
 			// 
 			this.pemPasswordTextBox.Location = new System.Drawing.Point(132, 47);
-			this.pemPasswordTextBox.Name = "Iu";
+			this.pemPasswordTextBox.Name = "pemPasswordTextBox";
 			this.pemPasswordTextBox.Size = new System.Drawing.Size(200, 20);
 			this.pemPasswordTextBox.TabIndex = 4;
 			this.pemPasswordTextBox.UseSystemPasswordChar = true;
@@ -679,7 +679,7 @@ namespace WebSocketClient {
 			// lblPemFileLocation
 			// 
 			this.pemFileLocationLabel.Location = new System.Drawing.Point(6, 21);
-			this.pemFileLocationLabel.Name = "IE";
+			this.pemFileLocationLabel.Name = "pemFileLocationLabel";
 			this.pemFileLocationLabel.Size = new System.Drawing.Size(120, 13);
 			this.pemFileLocationLabel.TabIndex = 0;
 			this.pemFileLocationLabel.Text = "PEM &File Location:";
@@ -688,7 +688,7 @@ namespace WebSocketClient {
 			// 
 			this.pemOpenButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.pemOpenButton.Location = new System.Drawing.Point(493, 45);
-			this.pemOpenButton.Name = "IB";
+			this.pemOpenButton.Name = "pemOpenButton";
 			this.pemOpenButton.Size = new System.Drawing.Size(75, 23);
 			this.pemOpenButton.TabIndex = 5;
 			this.pemOpenButton.Text = "Op&en";
@@ -699,7 +699,7 @@ namespace WebSocketClient {
 			this.pemFileTextBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.pemFileTextBox.Location = new System.Drawing.Point(132, 18);
-			this.pemFileTextBox.Name = "Ij";
+			this.pemFileTextBox.Name = "pemFileTextBox";
 			this.pemFileTextBox.Size = new System.Drawing.Size(355, 20);
 			this.pemFileTextBox.TabIndex = 1;
 			this.pemFileTextBox.TextChanged += new System.EventHandler(this.pemFileTextBox_TextChanged);
@@ -708,7 +708,7 @@ namespace WebSocketClient {
 			// 
 			this.pemBrowseButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.pemBrowseButton.Location = new System.Drawing.Point(493, 16);
-			this.pemBrowseButton.Name = "IK";
+			this.pemBrowseButton.Name = "pemBrowseButton";
 			this.pemBrowseButton.Size = new System.Drawing.Size(75, 23);
 			this.pemBrowseButton.TabIndex = 2;
 			this.pemBrowseButton.Text = "&Browse...";
@@ -721,7 +721,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.pemKeyGroupBox.Controls.Add(this.pemKeyTextBox);
 			this.pemKeyGroupBox.Location = new System.Drawing.Point(3, 83);
-			this.pemKeyGroupBox.Name = "Xn";
+			this.pemKeyGroupBox.Name = "pemKeyGroupBox";
 			this.pemKeyGroupBox.Size = new System.Drawing.Size(574, 204);
 			this.pemKeyGroupBox.TabIndex = 1;
 			this.pemKeyGroupBox.TabStop = false;
@@ -735,7 +735,7 @@ namespace WebSocketClient {
 			this.pemKeyTextBox.Font = new System.Drawing.Font("Courier New", 8.25F);
 			this.pemKeyTextBox.Location = new System.Drawing.Point(6, 19);
 			this.pemKeyTextBox.Multiline = true;
-			this.pemKeyTextBox.Name = "Xl";
+			this.pemKeyTextBox.Name = "pemKeyTextBox";
 			this.pemKeyTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Both;
 			this.pemKeyTextBox.Size = new System.Drawing.Size(562, 179);
 			this.pemKeyTextBox.TabIndex = 0;
@@ -745,7 +745,7 @@ namespace WebSocketClient {
 			this.ppkTab.Controls.Add(this.ppkFileGroupBox);
 			this.ppkTab.Controls.Add(this.ppkKeyGroupBox);
 			this.ppkTab.Location = new System.Drawing.Point(4, 22);
-			this.ppkTab.Name = "K";
+			this.ppkTab.Name = "ppkTab";
 			this.ppkTab.Size = new System.Drawing.Size(580, 290);
 			this.ppkTab.TabIndex = 3;
 			this.ppkTab.Text = "PPK";
@@ -761,7 +761,7 @@ namespace WebSocketClient {
 			this.ppkFileGroupBox.Controls.Add(this.ppkFileTextBox);
 			this.ppkFileGroupBox.Controls.Add(this.ppkBrowseButton);
 			this.ppkFileGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.ppkFileGroupBox.Name = "Ir";
+			this.ppkFileGroupBox.Name = "ppkFileGroupBox";
 			this.ppkFileGroupBox.Size = new System.Drawing.Size(574, 74);
 			this.ppkFileGroupBox.TabIndex = 0;
 			this.ppkFileGroupBox.TabStop = false;
@@ -770,7 +770,7 @@ namespace WebSocketClient {
 			// lblPuttyPassword
 			// 
 			this.ppkPasswordLabel.Location = new System.Drawing.Point(6, 50);
-			this.ppkPasswordLabel.Name = "Ih";
+			this.ppkPasswordLabel.Name = "ppkPasswordLabel";
 			this.ppkPasswordLabel.Size = new System.Drawing.Size(120, 13);
 			this.ppkPasswordLabel.TabIndex = 3;
 			this.ppkPasswordLabel.Text = "&Password (Optional):";
@@ -778,7 +778,7 @@ namespace WebSocketClient {
 			// txtPuttyPassword
 			// 
 			this.ppkPasswordTextBox.Location = new System.Drawing.Point(132, 47);
-			this.ppkPasswordTextBox.Name = "In";
+			this.ppkPasswordTextBox.Name = "ppkPasswordTextBox";
 			this.ppkPasswordTextBox.Size = new System.Drawing.Size(200, 20);
 			this.ppkPasswordTextBox.TabIndex = 4;
 			this.ppkPasswordTextBox.UseSystemPasswordChar = true;
@@ -786,7 +786,7 @@ namespace WebSocketClient {
 			// lblPuttyFileLocation
 			// 
 			this.ppkFileLocationLabel.Location = new System.Drawing.Point(6, 21);
-			this.ppkFileLocationLabel.Name = "Il";
+			this.ppkFileLocationLabel.Name = "ppkFileLocationLabel";
 			this.ppkFileLocationLabel.Size = new System.Drawing.Size(120, 13);
 			this.ppkFileLocationLabel.TabIndex = 0;
 			this.ppkFileLocationLabel.Text = "PPK &File Location:";
@@ -795,7 +795,7 @@ namespace WebSocketClient {
 			// 
 			this.ppkOpenButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.ppkOpenButton.Location = new System.Drawing.Point(493, 45);
-			this.ppkOpenButton.Name = "IF";
+			this.ppkOpenButton.Name = "ppkOpenButton";
 			this.ppkOpenButton.Size = new System.Drawing.Size(75, 23);
 			this.ppkOpenButton.TabIndex = 5;
 			this.ppkOpenButton.Text = "Op&en";
@@ -806,7 +806,7 @@ namespace WebSocketClient {
 			this.ppkFileTextBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.ppkFileTextBox.Location = new System.Drawing.Point(132, 18);
-			this.ppkFileTextBox.Name = "IY";
+			this.ppkFileTextBox.Name = "ppkFileTextBox";
 			this.ppkFileTextBox.Size = new System.Drawing.Size(355, 20);
 			this.ppkFileTextBox.TabIndex = 1;
 			this.ppkFileTextBox.TextChanged += new System.EventHandler(this.ppkFileTextBox_TextChanged);
@@ -815,7 +815,7 @@ namespace WebSocketClient {
 			// 
 			this.ppkBrowseButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.ppkBrowseButton.Location = new System.Drawing.Point(493, 16);
-			this.ppkBrowseButton.Name = "IQ";
+			this.ppkBrowseButton.Name = "ppkBrowseButton";
 			this.ppkBrowseButton.Size = new System.Drawing.Size(75, 23);
 			this.ppkBrowseButton.TabIndex = 2;
 			this.ppkBrowseButton.Text = "&Browse...";
@@ -828,7 +828,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.ppkKeyGroupBox.Controls.Add(this.ppkKeyTextBox);
 			this.ppkKeyGroupBox.Location = new System.Drawing.Point(3, 83);
-			this.ppkKeyGroupBox.Name = "XF";
+			this.ppkKeyGroupBox.Name = "ppkKeyGroupBox";
 			this.ppkKeyGroupBox.Size = new System.Drawing.Size(574, 204);
 			this.ppkKeyGroupBox.TabIndex = 1;
 			this.ppkKeyGroupBox.TabStop = false;
@@ -842,7 +842,7 @@ namespace WebSocketClient {
 			this.ppkKeyTextBox.Font = new System.Drawing.Font("Courier New", 8.25F);
 			this.ppkKeyTextBox.Location = new System.Drawing.Point(6, 19);
 			this.ppkKeyTextBox.Multiline = true;
-			this.ppkKeyTextBox.Name = "XY";
+			this.ppkKeyTextBox.Name = "ppkKeyTextBox";
 			this.ppkKeyTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Both;
 			this.ppkKeyTextBox.Size = new System.Drawing.Size(562, 179);
 			this.ppkKeyTextBox.TabIndex = 0;
@@ -852,7 +852,7 @@ namespace WebSocketClient {
 			this.publicKeyTab.Controls.Add(this.publicKeyDataGroupBox);
 			this.publicKeyTab.Controls.Add(this.publicKeyFileGroupBox);
 			this.publicKeyTab.Location = new System.Drawing.Point(4, 22);
-			this.publicKeyTab.Name = "r";
+			this.publicKeyTab.Name = "publicKeyTab";
 			this.publicKeyTab.Size = new System.Drawing.Size(580, 290);
 			this.publicKeyTab.TabIndex = 4;
 			this.publicKeyTab.Text = "Public Key / Certificate";
@@ -864,7 +864,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.publicKeyDataGroupBox.Controls.Add(this.publicKeyDataTextBox);
 			this.publicKeyDataGroupBox.Location = new System.Drawing.Point(3, 55);
-			this.publicKeyDataGroupBox.Name = "XZ";
+			this.publicKeyDataGroupBox.Name = "publicKeyDataGroupBox";
 			this.publicKeyDataGroupBox.Size = new System.Drawing.Size(574, 232);
 			this.publicKeyDataGroupBox.TabIndex = 1;
 			this.publicKeyDataGroupBox.TabStop = false;
@@ -878,7 +878,7 @@ namespace WebSocketClient {
 			this.publicKeyDataTextBox.Font = new System.Drawing.Font("Courier New", 8.25F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ( (byte)(0) ));
 			this.publicKeyDataTextBox.Location = new System.Drawing.Point(6, 19);
 			this.publicKeyDataTextBox.Multiline = true;
-			this.publicKeyDataTextBox.Name = "IM";
+			this.publicKeyDataTextBox.Name = "publicKeyDataTextBox";
 			this.publicKeyDataTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Both;
 			this.publicKeyDataTextBox.Size = new System.Drawing.Size(562, 207);
 			this.publicKeyDataTextBox.TabIndex = 0;
@@ -892,7 +892,7 @@ namespace WebSocketClient {
 			this.publicKeyFileGroupBox.Controls.Add(this.publicKeyFileTextBox);
 			this.publicKeyFileGroupBox.Controls.Add(this.publicKeyBrowseButton);
 			this.publicKeyFileGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.publicKeyFileGroupBox.Name = "IX";
+			this.publicKeyFileGroupBox.Name = "publicKeyFileGroupBox";
 			this.publicKeyFileGroupBox.Size = new System.Drawing.Size(574, 46);
 			this.publicKeyFileGroupBox.TabIndex = 0;
 			this.publicKeyFileGroupBox.TabStop = false;
@@ -902,7 +902,7 @@ namespace WebSocketClient {
 			// 
 			this.publicKeyOpenButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.publicKeyOpenButton.Location = new System.Drawing.Point(493, 17);
-			this.publicKeyOpenButton.Name = "II";
+			this.publicKeyOpenButton.Name = "publicKeyOpenButton";
 			this.publicKeyOpenButton.Size = new System.Drawing.Size(75, 23);
 			this.publicKeyOpenButton.TabIndex = 2;
 			this.publicKeyOpenButton.Text = "Op&en";
@@ -913,7 +913,7 @@ namespace WebSocketClient {
 			this.publicKeyFileTextBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.publicKeyFileTextBox.Location = new System.Drawing.Point(6, 19);
-			this.publicKeyFileTextBox.Name = "IO";
+			this.publicKeyFileTextBox.Name = "publicKeyFileTextBox";
 			this.publicKeyFileTextBox.Size = new System.Drawing.Size(400, 20);
 			this.publicKeyFileTextBox.TabIndex = 0;
 			// 
@@ -921,7 +921,7 @@ namespace WebSocketClient {
 			// 
 			this.publicKeyBrowseButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.publicKeyBrowseButton.Location = new System.Drawing.Point(412, 17);
-			this.publicKeyBrowseButton.Name = "ID";
+			this.publicKeyBrowseButton.Name = "publicKeyBrowseButton";
 			this.publicKeyBrowseButton.Size = new System.Drawing.Size(75, 23);
 			this.publicKeyBrowseButton.TabIndex = 1;
 			this.publicKeyBrowseButton.Text = "&Browse...";
@@ -932,7 +932,7 @@ namespace WebSocketClient {
 			this.sshPublicKeyTab.Controls.Add(this.sshKeyFileGroupBox);
 			this.sshPublicKeyTab.Controls.Add(this.sshKeyDataGroupBox);
 			this.sshPublicKeyTab.Location = new System.Drawing.Point(4, 22);
-			this.sshPublicKeyTab.Name = "h";
+			this.sshPublicKeyTab.Name = "sshPublicKeyTab";
 			this.sshPublicKeyTab.Size = new System.Drawing.Size(580, 290);
 			this.sshPublicKeyTab.TabIndex = 5;
 			this.sshPublicKeyTab.Text = "SSH Public Key";
@@ -945,7 +945,7 @@ namespace WebSocketClient {
 			this.sshKeyFileGroupBox.Controls.Add(this.sshKeyFileTextBox);
 			this.sshKeyFileGroupBox.Controls.Add(this.sshBrowseButton);
 			this.sshKeyFileGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.sshKeyFileGroupBox.Name = "DX";
+			this.sshKeyFileGroupBox.Name = "sshKeyFileGroupBox";
 			this.sshKeyFileGroupBox.Size = new System.Drawing.Size(574, 46);
 			this.sshKeyFileGroupBox.TabIndex = 0;
 			this.sshKeyFileGroupBox.TabStop = false;
@@ -955,7 +955,7 @@ namespace WebSocketClient {
 			// 
 			this.sshOpenButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.sshOpenButton.Location = new System.Drawing.Point(493, 17);
-			this.sshOpenButton.Name = "DI";
+			this.sshOpenButton.Name = "sshOpenButton";
 			this.sshOpenButton.Size = new System.Drawing.Size(75, 23);
 			this.sshOpenButton.TabIndex = 2;
 			this.sshOpenButton.Text = "Op&en";
@@ -966,7 +966,7 @@ namespace WebSocketClient {
 			this.sshKeyFileTextBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.sshKeyFileTextBox.Location = new System.Drawing.Point(6, 19);
-			this.sshKeyFileTextBox.Name = "DO";
+			this.sshKeyFileTextBox.Name = "sshKeyFileTextBox";
 			this.sshKeyFileTextBox.Size = new System.Drawing.Size(400, 20);
 			this.sshKeyFileTextBox.TabIndex = 0;
 			// 
@@ -974,7 +974,7 @@ namespace WebSocketClient {
 			// 
 			this.sshBrowseButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.sshBrowseButton.Location = new System.Drawing.Point(412, 17);
-			this.sshBrowseButton.Name = "DD";
+			this.sshBrowseButton.Name = "sshBrowseButton";
 			this.sshBrowseButton.Size = new System.Drawing.Size(75, 23);
 			this.sshBrowseButton.TabIndex = 1;
 			this.sshBrowseButton.Text = "&Browse...";
@@ -987,7 +987,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.sshKeyDataGroupBox.Controls.Add(this.sshKeyDataTextBox);
 			this.sshKeyDataGroupBox.Location = new System.Drawing.Point(3, 55);
-			this.sshKeyDataGroupBox.Name = "IZ";
+			this.sshKeyDataGroupBox.Name = "sshKeyDataGroupBox";
 			this.sshKeyDataGroupBox.Size = new System.Drawing.Size(574, 232);
 			this.sshKeyDataGroupBox.TabIndex = 1;
 			this.sshKeyDataGroupBox.TabStop = false;
@@ -1001,7 +1001,7 @@ namespace WebSocketClient {
 			this.sshKeyDataTextBox.Font = new System.Drawing.Font("Courier New", 8.25F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ( (byte)(0) ));
 			this.sshKeyDataTextBox.Location = new System.Drawing.Point(6, 19);
 			this.sshKeyDataTextBox.Multiline = true;
-			this.sshKeyDataTextBox.Name = "DM";
+			this.sshKeyDataTextBox.Name = "sshKeyDataTextBox";
 			this.sshKeyDataTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Both;
 			this.sshKeyDataTextBox.Size = new System.Drawing.Size(562, 207);
 			this.sshKeyDataTextBox.TabIndex = 0;
@@ -1012,7 +1012,7 @@ namespace WebSocketClient {
 			this.keyFileTab.Controls.Add(this.keyFileGroupBox);
 			this.keyFileTab.Controls.Add(this.keyDataGroupBox);
 			this.keyFileTab.Location = new System.Drawing.Point(4, 22);
-			this.keyFileTab.Name = "n";
+			this.keyFileTab.Name = "keyFileTab";
 			this.keyFileTab.Size = new System.Drawing.Size(580, 290);
 			this.keyFileTab.TabIndex = 6;
 			this.keyFileTab.Text = "Key File";
@@ -1029,7 +1029,7 @@ namespace WebSocketClient {
 			this.keyFileGroupBox.Controls.Add(this.keyFilePathTextBox);
 			this.keyFileGroupBox.Controls.Add(this.keyFileBrowseButton);
 			this.keyFileGroupBox.Location = new System.Drawing.Point(3, 3);
-			this.keyFileGroupBox.Name = "Dw";
+			this.keyFileGroupBox.Name = "keyFileGroupBox";
 			this.keyFileGroupBox.Size = new System.Drawing.Size(574, 105);
 			this.keyFileGroupBox.TabIndex = 0;
 			this.keyFileGroupBox.TabStop = false;
@@ -1038,7 +1038,7 @@ namespace WebSocketClient {
 			// lblKeyFilePassword
 			// 
 			this.keyFilePasswordLabel.Location = new System.Drawing.Point(6, 80);
-			this.keyFilePasswordLabel.Name = "Dc";
+			this.keyFilePasswordLabel.Name = "keyFilePasswordLabel";
 			this.keyFilePasswordLabel.Size = new System.Drawing.Size(120, 13);
 			this.keyFilePasswordLabel.TabIndex = 3;
 			this.keyFilePasswordLabel.Text = "&Password (Optional):";
@@ -1046,7 +1046,7 @@ namespace WebSocketClient {
 			// txtKeyFilePassword
 			// 
 			this.keyFilePasswordTextBox.Location = new System.Drawing.Point(132, 77);
-			this.keyFilePasswordTextBox.Name = "Dg";
+			this.keyFilePasswordTextBox.Name = "keyFilePasswordTextBox";
 			this.keyFilePasswordTextBox.Size = new System.Drawing.Size(200, 20);
 			this.keyFilePasswordTextBox.TabIndex = 2;
 			this.keyFilePasswordTextBox.UseSystemPasswordChar = true;
@@ -1054,7 +1054,7 @@ namespace WebSocketClient {
 			// lblKeyFileLocation
 			// 
 			this.keyFileLocationLabel.Location = new System.Drawing.Point(6, 51);
-			this.keyFileLocationLabel.Name = "Dt";
+			this.keyFileLocationLabel.Name = "keyFileLocationLabel";
 			this.keyFileLocationLabel.Size = new System.Drawing.Size(120, 13);
 			this.keyFileLocationLabel.TabIndex = 0;
 			this.keyFileLocationLabel.Text = "&File Location:";
@@ -1063,7 +1063,7 @@ namespace WebSocketClient {
 			// 
 			this.keyFileOpenButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.keyFileOpenButton.Location = new System.Drawing.Point(493, 75);
-			this.keyFileOpenButton.Name = "Da";
+			this.keyFileOpenButton.Name = "keyFileOpenButton";
 			this.keyFileOpenButton.Size = new System.Drawing.Size(75, 23);
 			this.keyFileOpenButton.TabIndex = 3;
 			this.keyFileOpenButton.Text = "Op&en";
@@ -1074,7 +1074,7 @@ namespace WebSocketClient {
 			this.keyFilePathTextBox.Anchor = ( ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.keyFilePathTextBox.Location = new System.Drawing.Point(132, 48);
-			this.keyFilePathTextBox.Name = "DS";
+			this.keyFilePathTextBox.Name = "keyFilePathTextBox";
 			this.keyFilePathTextBox.Size = new System.Drawing.Size(355, 20);
 			this.keyFilePathTextBox.TabIndex = 0;
 			this.keyFilePathTextBox.TextChanged += new System.EventHandler(this.keyFilePathTextBox_TextChanged);
@@ -1083,7 +1083,7 @@ namespace WebSocketClient {
 			// 
 			this.keyFileBrowseButton.Anchor = ( (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right) );
 			this.keyFileBrowseButton.Location = new System.Drawing.Point(493, 46);
-			this.keyFileBrowseButton.Name = "Dv";
+			this.keyFileBrowseButton.Name = "keyFileBrowseButton";
 			this.keyFileBrowseButton.Size = new System.Drawing.Size(75, 23);
 			this.keyFileBrowseButton.TabIndex = 1;
 			this.keyFileBrowseButton.Text = "&Browse...";
@@ -1098,7 +1098,7 @@ namespace WebSocketClient {
 			this.keyDataGroupBox.Controls.Add(this.keyFormatTextBox);
 			this.keyDataGroupBox.Controls.Add(this.keyDataTextBox);
 			this.keyDataGroupBox.Location = new System.Drawing.Point(3, 114);
-			this.keyDataGroupBox.Name = "Dp";
+			this.keyDataGroupBox.Name = "keyDataGroupBox";
 			this.keyDataGroupBox.Size = new System.Drawing.Size(574, 173);
 			this.keyDataGroupBox.TabIndex = 1;
 			this.keyDataGroupBox.TabStop = false;
@@ -1107,7 +1107,7 @@ namespace WebSocketClient {
 			// lblKeyFileFormat
 			// 
 			this.keyFormatLabel.Location = new System.Drawing.Point(6, 16);
-			this.keyFormatLabel.Name = "Du";
+			this.keyFormatLabel.Name = "keyFormatLabel";
 			this.keyFormatLabel.Size = new System.Drawing.Size(120, 13);
 			this.keyFormatLabel.TabIndex = 1;
 			this.keyFormatLabel.Text = "Key Format :";
@@ -1115,7 +1115,7 @@ namespace WebSocketClient {
 			// txtKeyFileFormat
 			// 
 			this.keyFormatTextBox.Location = new System.Drawing.Point(132, 13);
-			this.keyFormatTextBox.Name = "DE";
+			this.keyFormatTextBox.Name = "keyFormatTextBox";
 			this.keyFormatTextBox.ReadOnly = true;
 			this.keyFormatTextBox.Size = new System.Drawing.Size(200, 20);
 			this.keyFormatTextBox.TabIndex = 2;
@@ -1128,7 +1128,7 @@ namespace WebSocketClient {
 			this.keyDataTextBox.Font = new System.Drawing.Font("Courier New", 8.25F);
 			this.keyDataTextBox.Location = new System.Drawing.Point(6, 39);
 			this.keyDataTextBox.Multiline = true;
-			this.keyDataTextBox.Name = "DB";
+			this.keyDataTextBox.Name = "keyDataTextBox";
 			this.keyDataTextBox.ScrollBars = System.Windows.Forms.ScrollBars.Both;
 			this.keyDataTextBox.Size = new System.Drawing.Size(562, 128);
 			this.keyDataTextBox.TabIndex = 4;
@@ -1139,7 +1139,7 @@ namespace WebSocketClient {
             | System.Windows.Forms.AnchorStyles.Right) );
 			this.keyFileDescriptionLabel.ForeColor = System.Drawing.SystemColors.ControlText;
 			this.keyFileDescriptionLabel.Location = new System.Drawing.Point(6, 16);
-			this.keyFileDescriptionLabel.Name = "I";
+			this.keyFileDescriptionLabel.Name = "keyFileDescriptionLabel";
 			this.keyFileDescriptionLabel.Size = new System.Drawing.Size(562, 26);
 			this.keyFileDescriptionLabel.TabIndex = 6;
 			this.keyFileDescriptionLabel.Text = "Use the Browse button below to select a private key file. Key files of all standa" +
@@ -1156,7 +1156,7 @@ namespace WebSocketClient {
 			this.Controls.Add(this.clearButton);
 			this.Controls.Add(this.cancelButton);
 			this.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog;
-			this.Name = "h";
+			this.Name = "CertificateSelectorForm";
 			this.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
 			this.Text = "Select a Public Key or Certificate";
 			this.mainTabControl.ResumeLayout(false);
