@@ -5,6 +5,7 @@ namespace WebSocketClient {
   using System.Security.Cryptography.X509Certificates;
   using System.Text;
   using System.Text.RegularExpressions;
+  using nsoftware.AlsaTro;
 
   internal sealed class CertificateBackend {
     /// <summary>
@@ -96,15 +97,15 @@ namespace WebSocketClient {
     internal static X509Certificate2Collection Open(int storeType, byte[] store, string password) {
       X509Certificate2Collection found = new X509Certificate2Collection();
       switch (storeType) {
-        case 0:
-        case 1: {
-          X509Store certStore = new X509Store(CertificateTextHelper.DecodeUtf8(store), storeType == 0 ? StoreLocation.CurrentUser : StoreLocation.LocalMachine);
+        case (int)CertStoreTypes.cstUser:
+        case (int)CertStoreTypes.cstMachine: {
+          X509Store certStore = new X509Store(CertificateTextHelper.DecodeUtf8(store), storeType == (int)CertStoreTypes.cstUser ? StoreLocation.CurrentUser : StoreLocation.LocalMachine);
           certStore.Open(OpenFlags.ReadOnly | OpenFlags.OpenExistingOnly);
           found.AddRange(certStore.Certificates);
           certStore.Close();
           break;
         }
-        case 2: {
+        case (int)CertStoreTypes.cstPFXFile: {
           found.Import(CertificateTextHelper.DecodeUtf8(store), password, X509KeyStorageFlags.DefaultKeySet);
           break;
         }

@@ -6,6 +6,7 @@ namespace WebSocketClient {
   using System.Security.Cryptography.X509Certificates;
   using System.Text;
   using System.Text.RegularExpressions;
+  using nsoftware.AlsaTro;
 
   internal sealed class CertificateEntry {
     private int storeType;
@@ -24,10 +25,10 @@ namespace WebSocketClient {
       Describe(CertificateBackend.ReadCertificate(encoded));
     }
 
-    internal CertificateEntry(string certificateFile) : this(8, CertificateTextHelper.EncodeUtf8(certificateFile), "", "*") {
+    internal CertificateEntry(string certificateFile) : this((int)CertStoreTypes.cstPublicKeyFile, CertificateTextHelper.EncodeUtf8(certificateFile), "", "*") {
     }
 
-    internal CertificateEntry(byte[] certificateData) : this(9, certificateData, "", "*") {
+    internal CertificateEntry(byte[] certificateData) : this((int)CertStoreTypes.cstPublicKeyBlob, certificateData, "", "*") {
     }
 
     internal CertificateEntry(int storeType, string path, string password, string subject) : this(storeType, CertificateTextHelper.EncodeUtf8(path), password, subject) {
@@ -42,13 +43,13 @@ namespace WebSocketClient {
       this.store = store;
       this.password = password;
       string path = CertificateTextHelper.DecodeUtf8(store);
-      if (storeType == 99) {
+      if (storeType == (int)CertStoreTypes.cstAuto) {
         string text = File.ReadAllText(path);
-        storeType = text.StartsWith("PuTTY-User-Key-File-") ? 14 : text.Contains("-----BEGIN ") ? 6 : 2;
+        storeType = text.StartsWith("PuTTY-User-Key-File-") ? (int)CertStoreTypes.cstPPKFile : text.Contains("-----BEGIN ") ? (int)CertStoreTypes.cstPEMKeyFile : (int)CertStoreTypes.cstPFXFile;
       }
       this.storeType = storeType;
       switch (storeType) {
-        case 0: case 1: case 2: {
+        case (int)CertStoreTypes.cstUser: case (int)CertStoreTypes.cstMachine: case (int)CertStoreTypes.cstPFXFile: {
           foreach (X509Certificate2 cert in CertificateBackend.Open(storeType, store, password)) {
             if (subject == "*" || CertificateTextHelper.EqualsCaseSensitive(subject, cert.Subject)) {
               Describe(cert);
@@ -57,12 +58,12 @@ namespace WebSocketClient {
           }
           throw new InvalidDataException("No certificate matches " + subject + ".");
         }
-        case 6: ReadPem(File.ReadAllText(path)); break;
-        case 8: Describe(CertificateBackend.ReadCertificate(File.ReadAllBytes(path))); break;
-        case 9: Describe(CertificateBackend.ReadCertificate(store)); break;
-        case 10: ReadSshPublicKey(path); break;
-        case 13: ReadSshPublicKey(File.ReadAllText(path)); break;
-        case 14: ReadPpk(File.ReadAllText(path)); break;
+        case (int)CertStoreTypes.cstPEMKeyFile: ReadPem(File.ReadAllText(path)); break;
+        case (int)CertStoreTypes.cstPublicKeyFile: Describe(CertificateBackend.ReadCertificate(File.ReadAllBytes(path))); break;
+        case (int)CertStoreTypes.cstPublicKeyBlob: Describe(CertificateBackend.ReadCertificate(store)); break;
+        case (int)CertStoreTypes.cstSSHPublicKeyBlob: ReadSshPublicKey(path); break;
+        case (int)CertStoreTypes.cstSSHPublicKeyFile: ReadSshPublicKey(File.ReadAllText(path)); break;
+        case (int)CertStoreTypes.cstPPKFile: ReadPpk(File.ReadAllText(path)); break;
         default: throw new NotSupportedException("Store type " + storeType + " cannot be opened here.");
       }
     }

@@ -1220,7 +1220,7 @@ namespace WebSocketClient {
 			if (this.DesignMode) return;
 			this.okButton.Enabled = false;
 			if (this.mainTabControl.SelectedTab == this.systemStoreTab) {
-				LoadStores(1, this.systemStoreComboBox);
+				LoadStores((int)nsoftware.AlsaTro.CertStoreTypes.cstMachine, this.systemStoreComboBox);
 			} else if (this.mainTabControl.SelectedTab == this.userStoreTab) {
 				LoadUserStores();
 			}
@@ -1264,13 +1264,13 @@ namespace WebSocketClient {
 				try {
 					if (value != null) {
 						switch (value.GetStoreType()) {
-							case 0: { this.mainTabControl.SelectedTab = userStoreTab; break; }
-							case 1: { this.mainTabControl.SelectedTab = systemStoreTab; break; }
-							case 2: { this.mainTabControl.SelectedTab = pfxTab; break; }
-							case 6: { this.mainTabControl.SelectedTab = pemTab; break; }
-							case 14: { this.mainTabControl.SelectedTab = ppkTab; break; }
-							case 8: case 9: { this.mainTabControl.SelectedTab = publicKeyTab; break; }
-							case 10: case 13: { this.mainTabControl.SelectedTab = sshPublicKeyTab; break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstUser: { this.mainTabControl.SelectedTab = userStoreTab; break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstMachine: { this.mainTabControl.SelectedTab = systemStoreTab; break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPFXFile: { this.mainTabControl.SelectedTab = pfxTab; break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPEMKeyFile: { this.mainTabControl.SelectedTab = pemTab; break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPPKFile: { this.mainTabControl.SelectedTab = ppkTab; break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPublicKeyFile: case (int)nsoftware.AlsaTro.CertStoreTypes.cstPublicKeyBlob: { this.mainTabControl.SelectedTab = publicKeyTab; break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstSSHPublicKeyBlob: case (int)nsoftware.AlsaTro.CertStoreTypes.cstSSHPublicKeyFile: { this.mainTabControl.SelectedTab = sshPublicKeyTab; break; }
 						}
 					} else {
 						this.mainTabControl.SelectedTab = systemStoreTab;
@@ -1280,15 +1280,15 @@ namespace WebSocketClient {
 					mainTabControl_SelectedIndexChanged(null, null);
 					if (value != null) {
 						switch (value.GetStoreType()) {
-							case 0: { SelectCertificate(this.userCertificateList, value); break; }
-							case 1: { SelectCertificate(this.systemCertificateList, value); break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstUser: { SelectCertificate(this.userCertificateList, value); break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstMachine: { SelectCertificate(this.systemCertificateList, value); break; }
 							// A PFX entry is reopened from its file and password, and the
 							// certificate is then reselected by its subject text.
-							case 2: { pfxFileTextBox.Text = CertificateTextHelper.DecodeUtf8(value.GetStore()); pfxPasswordTextBox.Text = value.GetStorePassword(); OpenStore(2, pfxFileTextBox.Text, pfxPasswordTextBox.Text); ListCertificates(this.pfxCertificateList); SelectCertificate(this.pfxCertificateList, value); break; }
-							case 6: { ShowPemKey(value); break; }
-							case 14: { ShowPpkKey(value); break; }
-							case 8: case 9: { ShowPublicKey(value); break; }
-							case 10: case 13: { ShowSshPublicKey(value); break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPFXFile: { pfxFileTextBox.Text = CertificateTextHelper.DecodeUtf8(value.GetStore()); pfxPasswordTextBox.Text = value.GetStorePassword(); OpenStore((int)nsoftware.AlsaTro.CertStoreTypes.cstPFXFile, pfxFileTextBox.Text, pfxPasswordTextBox.Text); ListCertificates(this.pfxCertificateList); SelectCertificate(this.pfxCertificateList, value); break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPEMKeyFile: { ShowPemKey(value); break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPPKFile: { ShowPpkKey(value); break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstPublicKeyFile: case (int)nsoftware.AlsaTro.CertStoreTypes.cstPublicKeyBlob: { ShowPublicKey(value); break; }
+							case (int)nsoftware.AlsaTro.CertStoreTypes.cstSSHPublicKeyBlob: case (int)nsoftware.AlsaTro.CertStoreTypes.cstSSHPublicKeyFile: { ShowSshPublicKey(value); break; }
 						}
 					}
 				} catch (System.Exception ex) {
@@ -1306,7 +1306,7 @@ namespace WebSocketClient {
 			} else {
 				currentUserLabel.Text = user;
 			}
-			LoadStores(0, this.userStoreComboBox);
+			LoadStores((int)nsoftware.AlsaTro.CertStoreTypes.cstUser, this.userStoreComboBox);
 		}
 
 		/// <summary>
@@ -1320,8 +1320,8 @@ namespace WebSocketClient {
 			comboBox.Items.Clear();
 			backend.SetStoreType(storeType);
 			switch (storeType) {
-				case 0: { backend.ListUserStores(); break; }
-				case 1: { backend.ListSystemStores(); break; }
+				case (int)nsoftware.AlsaTro.CertStoreTypes.cstUser: { backend.ListUserStores(); break; }
+				case (int)nsoftware.AlsaTro.CertStoreTypes.cstMachine: { backend.ListSystemStores(); break; }
 			}
 			foreach(string store in stores) {
 				comboBox.Items.Add(store);
@@ -1344,12 +1344,12 @@ namespace WebSocketClient {
 		}
 
 		private void userStoreComboBox_SelectedIndexChanged(object sender, System.EventArgs e) {
-			OpenStore(0, (string)((System.Windows.Forms.ComboBox)sender).SelectedItem, "");
+			OpenStore((int)nsoftware.AlsaTro.CertStoreTypes.cstUser, (string)((System.Windows.Forms.ComboBox)sender).SelectedItem, "");
 			ListCertificates(this.userCertificateList);
 		}
 
 		private void systemStoreComboBox_SelectedIndexChanged(object sender, System.EventArgs e) {
-			OpenStore(1, (string)((System.Windows.Forms.ComboBox)sender).SelectedItem, "");
+			OpenStore((int)nsoftware.AlsaTro.CertStoreTypes.cstMachine, (string)((System.Windows.Forms.ComboBox)sender).SelectedItem, "");
 			ListCertificates(this.systemCertificateList);
 		}
 
@@ -1418,7 +1418,7 @@ namespace WebSocketClient {
 			if (sender == this.pfxOpenButton) {
 				if (BrowseForFile(this.pfxFileTextBox, "PFX Files (*.pfx;*.p12)|*.pfx;*.p12")) {
 					try {
-						OpenStore(2, this.pfxFileTextBox.Text, this.pfxPasswordTextBox.Text);
+						OpenStore((int)nsoftware.AlsaTro.CertStoreTypes.cstPFXFile, this.pfxFileTextBox.Text, this.pfxPasswordTextBox.Text);
 						ListCertificates(this.pfxCertificateList);
 					} catch (System.Exception) {
 						PromptForPfxPassword();
@@ -1463,7 +1463,7 @@ namespace WebSocketClient {
 			while (!opened) {
 				try {
 					if (System.Windows.Forms.DialogResult.OK == dialog.ShowDialog(this)) {
-						OpenStore(2, this.pfxFileTextBox.Text, dialog.GetPassword());
+						OpenStore((int)nsoftware.AlsaTro.CertStoreTypes.cstPFXFile, this.pfxFileTextBox.Text, dialog.GetPassword());
 						ListCertificates(this.pfxCertificateList);
 						opened = true;
 					} else {
@@ -1530,7 +1530,7 @@ namespace WebSocketClient {
 			int storeType = entry.GetStoreType();
 			this.keyFilePathTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetStore());
 			this.keyFilePasswordTextBox.Text = entry.GetStorePassword();
-			if (storeType == 2) {
+			if (storeType == (int)nsoftware.AlsaTro.CertStoreTypes.cstPFXFile) {
 				this.keyDataTextBox.Text = string.Format("Certificate Details: \r\n  Subject: {0}\r\n  Issuer: {1}\r\n  Exp Date: {2}\r\n\r\nNote: If your PFX file contains multiple certificates use the PFX tab to select the desired certificate.",
 				                             entry.GetSubject(), entry.GetIssuer(), entry.GetExpirationDate());
 			} else {
@@ -1540,11 +1540,11 @@ namespace WebSocketClient {
 					this.keyDataTextBox.Text += "\r\n" + publicKey;
 				}
 			}
-			if (storeType == 2) {
+			if (storeType == (int)nsoftware.AlsaTro.CertStoreTypes.cstPFXFile) {
 				this.keyFormatTextBox.Text = "PFX";
-			} else if (storeType == 6) {
+			} else if (storeType == (int)nsoftware.AlsaTro.CertStoreTypes.cstPEMKeyFile) {
 				this.keyFormatTextBox.Text = "PEM";
-			} else if (storeType == 14) {
+			} else if (storeType == (int)nsoftware.AlsaTro.CertStoreTypes.cstPPKFile) {
 				this.keyFormatTextBox.Text = "PPK";
 			}
 			this.selectedEntry = entry;
@@ -1558,11 +1558,11 @@ namespace WebSocketClient {
 		private void openButton_Click(object sender, System.EventArgs e) {
 			try {
 				if (sender == this.pemOpenButton) {
-					ShowPemKey(new CertificateEntry(6, this.pemFileTextBox.Text, this.pemPasswordTextBox.Text, "*"));
+					ShowPemKey(new CertificateEntry((int)nsoftware.AlsaTro.CertStoreTypes.cstPEMKeyFile, this.pemFileTextBox.Text, this.pemPasswordTextBox.Text, "*"));
 					return;
 				}
 				if (sender == this.ppkOpenButton) {
-					ShowPpkKey(new CertificateEntry(14, this.ppkFileTextBox.Text, this.ppkPasswordTextBox.Text, "*"));
+					ShowPpkKey(new CertificateEntry((int)nsoftware.AlsaTro.CertStoreTypes.cstPPKFile, this.ppkFileTextBox.Text, this.ppkPasswordTextBox.Text, "*"));
 					return;
 				}
 				if (sender == this.publicKeyOpenButton) {
@@ -1570,11 +1570,11 @@ namespace WebSocketClient {
 					return;
 				}
 				if (sender == this.sshOpenButton) {
-					ShowSshPublicKey(new CertificateEntry(13, this.sshKeyFileTextBox.Text, "", "*"));
+					ShowSshPublicKey(new CertificateEntry((int)nsoftware.AlsaTro.CertStoreTypes.cstSSHPublicKeyFile, this.sshKeyFileTextBox.Text, "", "*"));
 					return;
 				}
 				if (sender == this.keyFileOpenButton) {
-					ShowKeyFile(new CertificateEntry(99, this.keyFilePathTextBox.Text, this.keyFilePasswordTextBox.Text, "*"));
+					ShowKeyFile(new CertificateEntry((int)nsoftware.AlsaTro.CertStoreTypes.cstAuto, this.keyFilePathTextBox.Text, this.keyFilePasswordTextBox.Text, "*"));
 				}
 			} catch (System.Exception ex) {
 				System.Windows.Forms.MessageBox.Show(this, ex.Message, "Error Opening File", 
@@ -1663,7 +1663,7 @@ namespace WebSocketClient {
 		/// </summary>
 		private void ShowPublicKey(CertificateEntry entry) {
 			if (entry != null) {
-				if (entry.GetStoreType() == 8) {
+				if (entry.GetStoreType() == (int)nsoftware.AlsaTro.CertStoreTypes.cstPublicKeyFile) {
 					this.publicKeyFileTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetStore());
 					this.publicKeyDataTextBox.Text = CertificateTextHelper.DecodeUtf8(entry.GetEncoded());
 				} else {
@@ -1690,7 +1690,7 @@ namespace WebSocketClient {
 					if (keyData.Length == 0) {
 						ShowSshPublicKey(null);
 					} else {
-						ShowSshPublicKey(new CertificateEntry(10, CertificateTextHelper.EncodeUtf8(keyData), "", "*"));
+						ShowSshPublicKey(new CertificateEntry((int)nsoftware.AlsaTro.CertStoreTypes.cstSSHPublicKeyBlob, CertificateTextHelper.EncodeUtf8(keyData), "", "*"));
 					}
 				} catch (System.Exception ex) {
 					System.Windows.Forms.MessageBox.Show(this, ex.Message, "Error Parsing SSH Public Key Data", 
