@@ -15,7 +15,7 @@ Public Class CannedResponseNew
         DataContext = Me
     End Sub
     ''' <summary>
-    ''' ThisChattingVisitor must be set first, or the swallowed error leaves the window empty. Each
+    ''' ThisChattingVisitor must be set first, or the error passes to the caller, which reports it. Each
     ''' call replaces the previous editor.
     ''' </summary>
     Public Sub Update(ThisLine As WhosOnClientCore.clsChatLine)
@@ -27,6 +27,7 @@ Public Class CannedResponseNew
             CannedEditor.WhosOn = ThisChattingVisitor.MyServer
             CannedEditor.AddNewFromChat(ThisChattingVisitor, ThisLine)
         Catch
+            Throw
         End Try
     End Sub
     Public Sub UpdateWithText(SelectedResponse As WhosOnClientCore.clsCannedResponse, Subject As String, Content As String)
@@ -37,6 +38,7 @@ Public Class CannedResponseNew
             CannedEditor.WhosOn = ThisChattingVisitor.MyServer
             CannedEditor.AddNewFromChatWithText(SelectedResponse, Subject, Content)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Public Sub Saved()
