@@ -65,7 +65,7 @@ Public Class CannedResponsesControl
 
             ' The block runs only when the chat has at least one line, so LastOrDefault below
             ' returns a line.
-            If ThisChattingVisitor.Chat IsNot Nothing AndAlso (ThisChattingVisitor.Chat.ChatLines IsNot Nothing And ThisChattingVisitor.Chat.ChatLines.Count > 0) Then
+            If ThisChattingVisitor.Chat IsNot Nothing AndAlso (ThisChattingVisitor.Chat.ChatLines IsNot Nothing AndAlso ThisChattingVisitor.Chat.ChatLines.Count > 0) Then
 
                 Dim LastText = ThisChattingVisitor.Chat.ChatLines.LastOrDefault.Text
                 ' Any character above code point 591 (U+024F, the end of Latin Extended-B)
