@@ -77,7 +77,7 @@ Public Class ChatLineControl
         'Sets the text that will be highlighted within this chat line
         Set(value As String)
             strSearchHighlight = value
-            If (value.Length > 0) Then blnHasSearchTerm = True
+            blnHasSearchTerm = (value.Length > 0)
         End Set
         Get
             Return strSearchHighlight
@@ -805,7 +805,7 @@ Public Class ChatLineControl
             For Each token In tokens
                 ' The capture group makes Regex.Split keep the keyword itself as a separate token
                 ' between the surrounding pieces.
-                newtokens.AddRange(Regex.Split(token, "(" + keyword + ")"))
+                newtokens.AddRange(Regex.Split(token, "(" + Regex.Escape(keyword) + ")"))
             Next
 
             tokens = newtokens
