@@ -374,6 +374,8 @@ Public Class ChatLineImageViewControl : Inherits System.Windows.Window
                         End Try
 
                 End Select
+            Else
+                blnIsDocError = True
             End If
 
 
@@ -388,6 +390,8 @@ Public Class ChatLineImageViewControl : Inherits System.Windows.Window
 
         Catch
             blnIsDocError = True
+            blnIsDocLoading = False
+            FirePropertyChanged("DocumentLoadingVisibility")
             FirePropertyChanged("DocumentErrorVisibility")
         End Try
     End Sub
@@ -406,7 +410,7 @@ Public Class ChatLineImageViewControl : Inherits System.Windows.Window
             Do
                 Try
                     MS.Position = 0
-                    xpsDoc = DocumentModel.Load(MS, lo).ConvertToXpsDocument(GemBox.Document.SaveOptions.XpsDefault)
+                    xpsDoc = DocumentModel.Load(MS, If(strExt = "rtf", GemBox.Document.LoadOptions.RtfDefault, lo)).ConvertToXpsDocument(GemBox.Document.SaveOptions.XpsDefault)
                 Catch
                     ' The password prompt appears only when the exception text matches this exact
                     ' message. Any other error ends the loop with Nothing.

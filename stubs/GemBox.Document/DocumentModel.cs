@@ -1,4 +1,4 @@
-// Stand-in for GemBox.Document, which can't be had here: HTML saved as PDF through HtmlRenderer.PdfSharp, DOCX read through the Open XML SDK and shown as XPS through WPF.
+// Stand-in for GemBox.Document, which can't be had here: HTML saved as PDF through HtmlRenderer.PdfSharp, DOCX read through the Open XML SDK and RTF through WPF, both shown as XPS through WPF.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -27,7 +27,7 @@ namespace GemBox.Document
     }
 
     /// <summary>
-    /// A document loaded from HTML, which can be saved as PDF, or from DOCX, which can be turned into XPS.
+    /// A document loaded from HTML, which can be saved as PDF, or from DOCX or RTF, which can be turned into XPS.
     /// </summary>
     public sealed class DocumentModel
     {
@@ -43,6 +43,12 @@ namespace GemBox.Document
             {
                 using (var reader = new StreamReader(stream, Encoding.UTF8, true, 4096, true))
                     model.html = reader.ReadToEnd();
+                return model;
+            }
+            if (options is RtfLoadOptions)
+            {
+                model.flow = new FlowDocument();
+                new TextRange(model.flow.ContentStart, model.flow.ContentEnd).Load(stream, DataFormats.Rtf);
                 return model;
             }
             // The Open XML SDK can't decrypt, so a password only ends the caller's retries.
@@ -84,7 +90,7 @@ namespace GemBox.Document
         public XpsDocument ConvertToXpsDocument(SaveOptions options)
         {
             if (flow == null)
-                throw new NotSupportedException("Only a document loaded from DOCX is turned into XPS.");
+                throw new NotSupportedException("Only a document loaded from DOCX or RTF is turned into XPS.");
             return XpsConverter.ToXps(flow, false);
         }
 
@@ -159,7 +165,12 @@ namespace GemBox.Document
         Letter = PdfSharp.PageSize.Letter
     }
 
-    public abstract class LoadOptions { }
+    public abstract class LoadOptions
+    {
+        public static LoadOptions RtfDefault => new RtfLoadOptions();
+    }
+
+    sealed class RtfLoadOptions : LoadOptions { }
 
     public sealed class HtmlLoadOptions : LoadOptions
     {
