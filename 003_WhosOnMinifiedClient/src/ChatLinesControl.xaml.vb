@@ -29,8 +29,13 @@ Public Class ChatLinesControl
         InitializeComponent()
         ThisChattingVisitor = ForChattingVisitor
         DataContext = Me
-        ' Every instance subscribes to the shared server event.
-        AddHandler WhosOnClientCore.Globals.ThisServer.ReadRecieved, AddressOf OnReadRecieved
+        ' Each instance subscribes to the shared server event while it is loaded.
+        AddHandler Loaded, Sub()
+                               RemoveHandler WhosOnClientCore.Globals.ThisServer.ReadRecieved, AddressOf OnReadRecieved
+                               AddHandler WhosOnClientCore.Globals.ThisServer.ReadRecieved, AddressOf OnReadRecieved
+                               OnReadRecieved(Me, "")
+                           End Sub
+        AddHandler Unloaded, Sub() RemoveHandler WhosOnClientCore.Globals.ThisServer.ReadRecieved, AddressOf OnReadRecieved
     End Sub
     Private Sub OnReadRecieved(sender As Object, chatId As String)
         ' Invoke runs the check on the control's own thread, since WPF elements may only be
@@ -142,6 +147,12 @@ Public Class ChatLinesControl
             Dim lastOperatorMessage As WhosOnClientCore.clsChatLine = ThisChattingVisitor.Chat.ChatLines.LastOrDefault(Function(x) x.IsOperator)
             ' With no operator line there is no receipt; any earlier one has already been removed.
             If lastOperatorMessage Is Nothing Then Exit Sub
+            Dim ReadIndex As Integer = -1
+            For Childi = 0 To StackPanelChat.Children.Count - 1
+                Dim ThisChatLineControl = TryCast(StackPanelChat.Children(Childi), ChatLineControl)
+                If Not ThisChatLineControl Is Nothing AndAlso ThisChatLineControl.ChatLine Is lastOperatorMessage Then ReadIndex = Childi
+            Next
+            If ReadIndex < 0 Then Exit Sub
             Dim ReadControl As New Read With {
                .HorizontalAlignment = HorizontalAlignment.Right,
                .HorizontalContentAlignment = HorizontalAlignment.Right,
@@ -151,8 +162,8 @@ Public Class ChatLinesControl
             ReadControl.SetAsRead(ThisChattingVisitor.Chat.HasBeenRead)
             Me.Read = ReadControl
             ' The old receipt was removed above, so at most one Read control is in the panel. The
-            ' position comes from the operator line's index in ChatLines, plus one.
-            StackPanelChat.Children.Insert(ThisChattingVisitor.Chat.ChatLines.LastIndexOf(lastOperatorMessage) + 1, Me.Read)
+            ' position comes from the operator line's control index in the panel, plus one.
+            StackPanelChat.Children.Insert(ReadIndex + 1, Me.Read)
         Catch
         End Try
     End Sub
@@ -344,7 +355,7 @@ Public Class ChatLinesControl
         End Try
     End Sub
 
-    Private Sub AddDateChangeLine(ByVal ThisChatLine As WhosOnClientCore.clsChatLine, Optional InsertAt As Integer = 0)
+    Private Sub AddDateChangeLine(ByVal ThisChatLine As WhosOnClientCore.clsChatLine, Optional InsertAt As Integer = -1)
         Try
             Dim DateString As String = ""
             ' Older dates use day without a leading zero, the full month name and a four-digit
@@ -370,7 +381,7 @@ Public Class ChatLinesControl
         End Try
     End Sub
 
-    Private Sub AddSeparatorLine(ByVal Text As String, Optional ByVal InsertAt As Integer = 0)
+    Private Sub AddSeparatorLine(ByVal Text As String, Optional ByVal InsertAt As Integer = -1)
         Try
             Dim Border As New Border
             Dim Textblock As New TextBlock
@@ -391,9 +402,8 @@ Public Class ChatLinesControl
 
             Border.Child = Textblock
 
-            ' An InsertAt of 0 appends to the end rather than inserting at the top, so index 0
-            ' cannot be used to insert before the first child.
-            If InsertAt = 0 Then
+            ' A negative InsertAt appends to the end; any other value inserts at that index.
+            If InsertAt < 0 Then
                 StackPanelChat.Children.Add(Border)
             Else
                 StackPanelChat.Children.Insert(InsertAt, Border)
