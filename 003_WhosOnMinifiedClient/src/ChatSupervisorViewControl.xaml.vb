@@ -239,6 +239,8 @@ Public Class ChatSupervisorViewControl
                 Else
                     'If in listen mode then turn it off as the chat list controls will not be able to get enough vertical height
                     If Not ThisListenChat Is Nothing Then
+                        ThisListenChat.UsingGridViewingDetail = False
+                        ContentChat.Content = Nothing
                         ThisListenChat = Nothing
                         FirePropertyChanged("ListenChatVisibility")
                     End If
