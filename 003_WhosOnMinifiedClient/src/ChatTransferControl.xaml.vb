@@ -13,7 +13,7 @@ Imports WhosOnClientCore
 
 ''' <summary>
 ''' Transfer panel for one chat. WhosOn and ThisChattingVisitor must be set before ShowTransfer is
-''' called; a background loop started in New polls queue status for the life of the control.
+''' called; a background loop started in New polls queue status while the control is loaded.
 ''' </summary>
 Public Class ChatTransferControl
 	Implements INotifyPropertyChanged
@@ -98,6 +98,9 @@ Public Class ChatTransferControl
 			If WhosOn.ConnectedUsers Is Nothing Then Return False
 
 			blnFillingTransfer = True
+
+			_QueueTabVisible = If(ThisChattingVisitor?.Site?.TransferQueues?.Count > 0, Visibility.Visible, Visibility.Collapsed)
+			FirePropertyChanged("QueueTabVisible")
 
 			' The four lists and their views are created together, so later code assumes that if
 			' the operator list exists, the others do too.
@@ -199,18 +202,32 @@ Public Class ChatTransferControl
 	Private _QueueStatusTask As Task
 	Private _QueueStatusCancellationToken As CancellationTokenSource
 
+	Private Sub ChatTransferControl_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
+		If _QueueStatusCancellationToken Is Nothing OrElse _QueueStatusCancellationToken.IsCancellationRequested Then
+			_QueueStatusCancellationToken = New CancellationTokenSource
+			_QueueStatusTask = Task.Run(Sub() RefreshQueueStatus(), _QueueStatusCancellationToken.Token)
+		End If
+	End Sub
+
+	Private Sub ChatTransferControl_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Unloaded
+		_QueueStatusCancellationToken?.Cancel()
+	End Sub
+
 	Private Sub RefreshQueueStatus()
+		Dim Token As CancellationToken = _QueueStatusCancellationToken.Token
 
 		' Runs on a thread-pool thread. Shutdown and cancellation are only checked here, so the
 		' loop can take up to one full 15 second delay to stop.
-		Do Until Globals.IsShuttingDown OrElse _QueueStatusCancellationToken.IsCancellationRequested
+		Do Until Globals.IsShuttingDown OrElse Token.IsCancellationRequested
 			Try
 				' Skipped until ShowTransfer has built the queue list, while the list is empty,
 				' and while a fill is in progress.
 				If ListViewQueues IsNot Nothing AndAlso ListViewQueues.Any AndAlso Not blnFillingTransfer Then
 
-					Dim WC As New WebClient
-					Dim Result As String = WC.DownloadString($"https://{WhosOnClientCore.Globals.ThisServer.GatewayAddressSSL}/queue.js?domain={ThisChattingVisitor.Domain}&cb=plainjson")
+					Dim Result As String
+					Using WC As New WebClient
+						Result = WC.DownloadString($"https://{WhosOnClientCore.Globals.ThisServer.GatewayAddressSSL}/queue.js?domain={ThisChattingVisitor.Domain}&cb=plainjson")
+					End Using
 					'{ "queues": [ {"name": "Marketing", "status": "ready", "count": 1}
 					' , {"name": "Support", "status": "ready", "count": 1}
 					' , {"name": "General Queue", "status": "notavailable", "count": 0}
@@ -329,9 +346,8 @@ Public Class ChatTransferControl
 	End Sub
 
 	''' <summary>
-	''' Evaluated once, when the instance is created. A missing visitor, site or queue list makes
-	''' the condition Nothing, which gives Collapsed. Nothing later raises PropertyChanged for
-	''' QueueTabVisible.
+	''' Set again by ShowTransfer, which raises PropertyChanged for QueueTabVisible. A missing
+	''' visitor, site or queue list makes the condition Nothing, which gives Collapsed.
 	''' </summary>
 	Private _QueueTabVisible As Visibility = If(ThisChattingVisitor?.Site?.TransferQueues?.Count > 0, Visibility.Visible, Visibility.Collapsed)
 
