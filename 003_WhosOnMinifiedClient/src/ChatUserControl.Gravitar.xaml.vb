@@ -82,6 +82,7 @@ Partial Public Class ChatUserControl
 
             blnGettingGravitar = False
         Catch
+            blnGettingGravitar = False
         End Try
     End Sub
 
