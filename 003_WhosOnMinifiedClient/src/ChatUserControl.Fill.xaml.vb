@@ -559,6 +559,8 @@ Partial Public Class ChatUserControl
                     If txtChat.Text.Length > 0 Then
                         Text = txtChat.Text & " " & Text
                     End If
+                Else
+                    Text = txtChat.Text
                 End If
             End If
             HideWaterMark()
