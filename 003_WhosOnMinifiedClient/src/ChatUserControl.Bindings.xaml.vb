@@ -582,7 +582,7 @@ Partial Public Class ChatUserControl
                                 Typers += ", "
                             End If
 
-                            Typers += ThisChattingVisitor.MonitoredBy + " " + Globals.DefaultTextStrings.IsTyping
+                            Typers += ThisChattingVisitor.MonitoredByName + " " + Globals.DefaultTextStrings.IsTyping
                         End If
                     End If
                 Else
