@@ -328,7 +328,7 @@ Partial Public Class ChatUserControl
 
     Public ReadOnly Property RequestPaymentButtonVisibility As Visibility
         Get
-            If ThisChattingVisitor IsNot Nothing AndAlso Not ThisChattingVisitor.IsOtherOperator AndAlso ThisChattingVisitor.Site.Braintree.Enabled AndAlso Globals.MyConnectedUser.Rights.CanAskForPayments Then
+            If ThisChattingVisitor IsNot Nothing AndAlso Not ThisChattingVisitor.IsOtherOperator AndAlso ThisChattingVisitor.Site IsNot Nothing AndAlso ThisChattingVisitor.Site.Braintree.Enabled AndAlso Globals.MyConnectedUser.Rights.CanAskForPayments Then
                 Return Visibility.Visible
             Else
                 Return Visibility.Collapsed
