@@ -707,7 +707,7 @@ Public Class ChatTextBoxControl
                             ' itself.
                             Dim CaretIndex As Integer = Me.txtChat.CaretIndex
                             Me.txtChat.Text = Me.txtChat.Text.Insert(CaretIndex, Environment.NewLine)
-                            Me.txtChat.CaretIndex = CaretIndex + 1
+                            Me.txtChat.CaretIndex = CaretIndex + Environment.NewLine.Length
                             e.Handled = True
                             Return
                         Case Key.R, Key.U

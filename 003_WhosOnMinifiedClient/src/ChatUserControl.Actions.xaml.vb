@@ -20,7 +20,9 @@ Partial Public Class ChatUserControl
         ' Nothing is uploaded until PasteImageConfirmed is called with this path.
         Dim FileName = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\" & Now.ToString("yyyyMMddhhmmssff") & ".png"
 
-        System.Windows.Forms.Clipboard.GetImage.Save(FileName, System.Drawing.Imaging.ImageFormat.Png)
+        Using ClipboardImage = System.Windows.Forms.Clipboard.GetImage
+          ClipboardImage.Save(FileName, System.Drawing.Imaging.ImageFormat.Png)
+        End Using
         ' The preview window is created once and reused for later pastes.
         If PreviewImage Is Nothing Then
           PreviewImage = New ChatLineImageViewControl
@@ -193,7 +195,7 @@ Partial Public Class ChatUserControl
             If txtChat.Text.Length > 0 Then
               Dim I As Integer = txtChat.CaretIndex
               txtChat.Text = txtChat.Text.Insert(I, Environment.NewLine)
-              txtChat.CaretIndex = I + 1
+              txtChat.CaretIndex = I + Environment.NewLine.Length
             Else
               If lblWaterMark.Visibility = Visibility.Visible Then
                 txtChat.Text = lblWaterMark.Text
@@ -422,7 +424,7 @@ Partial Public Class ChatUserControl
           ' False and leaves the chat, its video and its typing timer untouched.
           If ThisChattingVisitor.Chat.IsMonitoredByMe = False And ThisChattingVisitor.TalkingToMe And ThisChattingVisitor.Chat.IsChatWasAquired = False Then
             If ThisChattingVisitor.Chat.IsActive Then
-              If AskForConfirmation(TextString("txtCloseChat", "Close Chat"), TextString("txtCloseChatMessage", "Are you sure you want to close the chat with %VALUE?", ThisChattingVisitor.VisitorName)) = False Then
+              If AskForConfirmation(TextString("txtCloseChat", "Close Chat"), TextString("txtCloseChatMessage", "Are you sure you want to close the chat with %VALUE%?", ThisChattingVisitor.VisitorName)) = False Then
                 Return False
               End If
             End If
