@@ -498,6 +498,8 @@ Partial Public Class ChatUserControl
                     ' Open chats list the site's tags for selection. Closed chats show only the
                     ' chat's own tags, single-select and disabled.
                     If ThisChattingVisitor.Chat.IsClosed = False Then
+                        ListTags.SelectionMode = Controls.SelectionMode.Multiple
+                        ListTags.IsEnabled = True
                         ListTags.ItemsSource = ThisChattingVisitor.Site.ChatTags
                     Else
                         ListTags.SelectionMode = Controls.SelectionMode.Single
