@@ -79,9 +79,9 @@ Public Class CircleProgressControl : Implements INotifyPropertyChanged
             Return intPercentage
         End Get
         Set(value As Integer)
-            ' The comparison runs before the sign is removed, so -30 and 30 count as different
-            ' inputs.
-            If value <> intPercentage Then
+            ' The comparison runs before the sign is removed, and the stored sign flag is compared
+            ' as well, so -30 and 30 count as different inputs.
+            If value <> intPercentage OrElse blnPercentIsNegative <> (value < 0) Then
                 If value < 0 Then
                     blnPercentIsNegative = True
                     value = -value
@@ -214,7 +214,7 @@ Public Class CircleProgressControl : Implements INotifyPropertyChanged
         Get
             If Not blnSentiment Then
                 ' Zero counts as non-positive here and is shown with the red brush.
-                If intPercentage > 0 Then Return Globals.MyTheme.BlackBrush Else Return Globals.MyTheme.RedBrush
+                If intPercentage > 0 AndAlso Not blnPercentIsNegative Then Return Globals.MyTheme.BlackBrush Else Return Globals.MyTheme.RedBrush
             Else
                 If intPercentage = 0 Or intPercentage > 50 Then
                     Return Globals.MyTheme.TextColorLighter
