@@ -138,7 +138,7 @@ Public Class clsIsolatedStorage
                     Dim FirstDate As DateTimeOffset = Now
                     Dim LastDate As DateTimeOffset = ISOStore.GetLastWriteTime(FileName)
                     Dim Ticks As TimeSpan = FirstDate - LastDate
-                    Return Ticks.Hours
+                    Return CInt(Math.Truncate(Ticks.TotalHours))
                 Else
                     Return 1000
                 End If
