@@ -16,17 +16,20 @@ Public Class FeedbackControl : Implements INotifyPropertyChanged
             dlg.WindowStartupLocation = WindowStartupLocation.CenterOwner
             dlg.MessageHeader = TextString("txtSendFeedback", "Send Feedback", "", "", "")
 
-            ' Only name and company are checked here. An empty email still reaches SendFeedback.
-            If txtName.Text.Length = 0 Or txtCompany.Text.Length = 0 Then
+            ' Name, company and email must all be filled before SendFeedback is called.
+            If txtName.Text.Length = 0 Or txtCompany.Text.Length = 0 Or txtEmail.Text.Length = 0 Then
                 dlg.Message = TextString("txtFeedbackSpecify", "You must specify your name, company & email.", "", "", "")
                 dlg.ShowDialog()
                 Exit Sub
             End If
-            ' On failure no message is shown, but the text below is still cleared and the panel
-            ' closed.
+            ' On failure a message is shown and the text is kept with the panel left open.
             If SendFeedback() = True Then
                 dlg.Message = TextString("txtFeedbackSent", "Feedback sent. Thank you for helping us to improve WhosOn!", "", "", "")
                 dlg.ShowDialog()
+            Else
+                dlg.Message = TextString("txtFeedbackNotSent", "Feedback could not be sent. Please try again.", "", "", "")
+                dlg.ShowDialog()
+                Exit Sub
             End If
             txtFeedback.Text = ""
             ApplicationMainWindow.OptionsCancelled()
@@ -40,8 +43,8 @@ Public Class FeedbackControl : Implements INotifyPropertyChanged
             Dim c As String
             Dim sb As New StringBuilder
             Dim UpTime As TimeSpan = Now - StartupDate
-            ' Hours is the hours component only. An uptime of 26 hours prints as 2 Hours.
-            c = UpTime.Hours.ToString + " Hours, " + UpTime.Minutes.ToString + " Minutes, " + UpTime.Seconds.ToString + " Seconds"
+            ' Whole days are folded into the hours figure. An uptime of 26 hours prints as 26 Hours.
+            c = (UpTime.Days * 24 + UpTime.Hours).ToString + " Hours, " + UpTime.Minutes.ToString + " Minutes, " + UpTime.Seconds.ToString + " Seconds"
             sb.AppendLine("From: " + txtName.Text)
             sb.AppendLine("Company: " + txtCompany.Text)
             sb.AppendLine("Rating: " + Rating.Value.ToString)
