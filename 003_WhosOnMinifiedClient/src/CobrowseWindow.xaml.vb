@@ -142,6 +142,11 @@ Public Class CobrowseWindow
     Private Sub RestoreWindowPosition()
         On Error Resume Next
 
+        _WindowTop = My.Settings.WindowFollowTop
+        _WindowLeft = My.Settings.WindowFollowLeft
+        _WindowHeight = My.Settings.WindowFollowHeight
+        _WindowWidth = My.Settings.WindowFollowWidth
+
         ' A Double compared with Nothing is compared with 0, so a top of exactly 0 counts as
         ' never opened.
         If _WindowTop = Nothing Then

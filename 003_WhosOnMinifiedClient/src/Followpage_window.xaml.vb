@@ -61,6 +61,11 @@ Partial Public Class FollowPageWindow
         Dim RoomOnRight = SystemParameters.VirtualScreenWidth - (Application.Current.MainWindow.Left + Application.Current.MainWindow.Width + 2)
         Dim RooomOnLeft = Application.Current.MainWindow.Left - 2
 
+        _WindowTop = My.Settings.WindowFollowTop
+        _WindowLeft = My.Settings.WindowFollowLeft
+        _WindowHeight = My.Settings.WindowFollowHeight
+        _WindowWidth = My.Settings.WindowFollowWidth
+
         If _WindowTop = 0 Then _WindowTop = Application.Current.MainWindow.Top
         If _WindowHeight = 0 Then _WindowHeight = Application.Current.MainWindow.Height
         If _WindowWidth = 0 Then
