@@ -210,7 +210,7 @@ Module Globals
 
         On Error Resume Next
 
-        ' Only these ten characters are replaced, each by "_", so the length never changes:
+        ' Only these fourteen characters are replaced, each by "_", so the length never changes:
         ' "a/b:c" gives "a_b_c".
         Data = Data.Replace(":", "_")
         Data = Data.Replace("%", "_")
@@ -222,6 +222,10 @@ Module Globals
         Data = Data.Replace("+", "_")
         Data = Data.Replace("?", "_")
         Data = Data.Replace("/", "_")
+        Data = Data.Replace("""", "_")
+        Data = Data.Replace("<", "_")
+        Data = Data.Replace(">", "_")
+        Data = Data.Replace("|", "_")
 
         Return Data
 
@@ -280,10 +284,10 @@ Module Globals
                         Dim EmailBody As New StringBuilder()
                         Dim Duration As String
 
-                        ' Only the Hours, Minutes and Seconds parts are used. An uptime of 1 day,
-                        ' 2 hours and 5 minutes reads "2 Hours, 5 Minutes, 0 Seconds".
+                        ' The Days, Hours, Minutes and Seconds parts are used. An uptime of 1 day,
+                        ' 2 hours and 5 minutes reads "1 Days, 2 Hours, 5 Minutes, 0 Seconds".
                         With Now - StartupDate
-                            Duration = .Hours.ToString() & " Hours, " & .Minutes.ToString() & " Minutes, " & .Seconds.ToString() & " Seconds"
+                            Duration = .Days.ToString() & " Days, " & .Hours.ToString() & " Hours, " & .Minutes.ToString() & " Minutes, " & .Seconds.ToString() & " Seconds"
                         End With
 
                         EmailBody.AppendLine(AppName & " Modern Client Version: " & GetBuild())
