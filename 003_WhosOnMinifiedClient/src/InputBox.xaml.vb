@@ -1,7 +1,7 @@
 Public Class InputBox
 
   Dim blnIsPassword As Boolean
-  Private ReadOnly blnCancelled As Boolean
+  Private blnCancelled As Boolean = True
 
   ''' <summary>
   ''' Call before ShowDialog; ContentRendered reads blnIsPassword to choose which box gets focus.
@@ -36,6 +36,7 @@ Public Class InputBox
   ' Wired by the XAML's Click only: run twice, the second DialogResult threw on the closed window.
   Private Sub btnDialogOk_Click(sender As Object, e As RoutedEventArgs)
     ' This closes a window shown with ShowDialog, which then returns True.
+    blnCancelled = False
     DialogResult = True
   End Sub
 
