@@ -27,6 +27,8 @@ Public Class LoginProxyWindow
 
     Private Sub btnWindowClose_Click(sender As Object, e As RoutedEventArgs)
         Try
+            Cancelled = True
+            IsSettingProxy = False
             Close()
         Catch
         End Try
@@ -50,7 +52,7 @@ Public Class LoginProxyWindow
         On Error Resume Next
         cmboProxy.SelectedIndex = My.Settings.ProxyServerType
         txtProxyHost.Text = My.Settings.ProxyServerHost
-        txtProxyPort.Text = My.Settings.ProxyServerPort.ToString
+        If My.Settings.ProxyServerPort > 0 Then txtProxyPort.Text = My.Settings.ProxyServerPort.ToString
         txtUserName.Text = My.Settings.ProxyServerUser
         txtPassword.Password = My.Settings.ProxyServerPass
 
