@@ -432,7 +432,7 @@ Partial Public Class MainWindow
                     If info.UpdateAvailable Then
                         Dim ServerVersion As Version = Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion
                         Dim ClientVersion As Version = info.AvailableVersion
-                        If ClientVersion.Major >= ServerVersion.Major And ClientVersion.Minor >= ServerVersion.Minor And ClientVersion.Revision > ServerVersion.Revision Then
+                        If ClientVersion > ServerVersion Then
                             ' The "Update" action string is what btnMessageAction_Click matches to
                             ' start the install.
                             ShowApplicationMessageBar(TextString("txtUpdateAvailable", "An update is available (%VALUE%)", ClientVersion.ToString, "", ""), True, TextString("txtUpdateButton", "Install Update", "", "", ""), "Update")
