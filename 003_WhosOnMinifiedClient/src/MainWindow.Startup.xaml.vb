@@ -156,7 +156,7 @@ Partial Public Class MainWindow
                 .CallFailed = TextStringNoReplace("txtCallBackFailed", "Call Failed")
                 .CallCompleted = TextStringNoReplace("txtCallBackCompleted", "Call completed")
                 .PendingMissed = TextStringNoReplace("txtPopupPendingMissed", "There are %VALUE% pending missed chats")
-                .Visitor = TextStringNoReplace("txtVisitor", "Vistor")
+                .Visitor = TextStringNoReplace("txtVisitor", "Visitor")
                 .Visitors = TextStringNoReplace("txtVisitors", "Visitors")
             End With
 
