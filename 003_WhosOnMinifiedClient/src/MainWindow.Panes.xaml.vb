@@ -79,6 +79,9 @@ Partial Public Class MainWindow
             sbOptions.AppendLine("ShowNotificationsVisitors=" & My.Settings.ShowVisitorNotifications.ToString())
             sbOptions.AppendLine("ShowOtherUsersChats=" & My.Settings.ShowOtherUsersActiveChats.ToString())
 
+            If Not String.IsNullOrEmpty(Globals.MyConnectedUser.DefaultChatMessage) Then
+                My.Settings.DefaultMessage = Globals.MyConnectedUser.DefaultChatMessage
+            End If
             WhosOn.OperatorGreeting = My.Settings.DefaultMessage
             WhosOn.OperatorTransferMessage = My.Settings.DefaultTransferMessage
             WhosOn.OperatorToOperatorChatCacheDays = My.Settings.OperatorChatCacheDays
@@ -145,9 +148,6 @@ Partial Public Class MainWindow
                 ShowNotificationsChatWarning = Globals.MyConnectedUser.PopupChatWarning
             End If
             Globals.ShowSuggestions = Globals.MyConnectedUser.ShowSuggestions
-            If Not String.IsNullOrEmpty(Globals.MyConnectedUser.DefaultChatMessage) Then
-                My.Settings.DefaultMessage = Globals.MyConnectedUser.DefaultChatMessage
-            End If
 
             If Globals.SelectedChatView IsNot Nothing AndAlso Globals.SelectedChatView.ThisChattingVisitor IsNot Nothing Then
                 Globals.SelectedChatView.FillChat()
@@ -387,8 +387,9 @@ Partial Public Class MainWindow
             Show()
 
             Try
-                ' An empty version string means no WebView2 runtime is installed. An exception
-                ' here is swallowed, and the browser environment is then left unset.
+                ' An empty version string or a runtime-not-found exception means no WebView2
+                ' runtime is installed. Any other exception here is swallowed, and the browser
+                ' environment is then left unset.
                 Dim webView2Build As String = Microsoft.Web.WebView2.Core.CoreWebView2Environment.GetAvailableBrowserVersionString(Nothing, Nothing)
                 If String.IsNullOrEmpty(webView2Build) Then
                     Globals.WebView2Missing = True
@@ -405,6 +406,8 @@ Partial Public Class MainWindow
                                                                        End Sub)
                         End Sub)
                 End If
+            Catch ex As Microsoft.Web.WebView2.Core.WebView2RuntimeNotFoundException
+                Globals.WebView2Missing = True
             Catch
             End Try
 
@@ -483,7 +486,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The timer is one-shot, and the tick selects only the chats, team and sites tabs.
+    ''' The timer is one-shot, and the tick selects only the chats, closed, team and sites tabs.
     ''' </summary>
     Private Sub TabChangerTimer_Tick(sender As Object, e As EventArgs) Handles TabChangerTimer.Tick
         Try
@@ -492,6 +495,10 @@ Partial Public Class MainWindow
                 Case "TabChats"
                     If Not TabChats.IsSelected Then
                         TabChats.IsSelected = True
+                    End If
+                Case "TabClosed"
+                    If Not TabClosed.IsSelected Then
+                        TabClosed.IsSelected = True
                     End If
                 Case "TabTeam"
                     If Not TabTeam.IsSelected Then
