@@ -288,6 +288,7 @@ Partial Public Class MainWindow
 						' This is saved even after a failure. The stored empty ID makes folder
 						' creation run again once archiving is re-enabled.
 						My.Settings.Office365SaveChatsToFolderID = Office365SaveChatsToFolderID
+						If Office365SaveChatsToFolderID.Length = 0 Then Exit For
 					End If
 					If Office365SaveChatsToFolderID.Length > 0 Then
 						Dim Address As String = Chat.ContactEmail
@@ -676,7 +677,7 @@ Partial Public Class MainWindow
 
 			result = MessageBox.Show(Message, Heading, ButtonType, IconType, PositiveResult)
 
-			If result = MessageBoxResult.Cancel Or result = MessageBoxResult.Yes Then
+			If result = PositiveResult Then
 				Ok = True
 			End If
 
@@ -781,7 +782,7 @@ Partial Public Class MainWindow
 			' error it returns False and the view opens anyway.
 			If WhosOnServer <> "127.0.0.1" And WhosOnServer <> "localhost" Then
 				If WebChartsURL.Contains("127.0.0.1") Or WebChartsURL.Contains("localhost") Then
-					AskForConfirmation("Settings Portal/Web Charts", "You need to configure the " & AppName & " Server Public IP/DNS name before accessing the Settings Portal or Web Charts remotely. Use the Public IP Setup Wizard option in the " & AppName & " Service Manager to configure the external address and then restart the Client.", True)
+					AskForConfirmation("Settings Portal/Web Charts", "You need to configure the " & AppName & " Server Public IP/DNS name before accessing the Settings Portal or Web Charts remotely. Use the Public IP Setup Wizard option in the " & AppName & " Service Manager to configure the external address and then restart the Client.", False)
 					Return True
 				End If
 			End If

@@ -864,7 +864,7 @@ Partial Public Class OptionsControl
             ' not opened.
             If WhosOnServer <> "127.0.0.1" And WhosOnServer <> "localhost" Then
                 If WhosOn.ServerLicence.SettingsPortalURL.Contains("127.0.0.1") Or WhosOn.ServerLicence.SettingsPortalURL.Contains("localhost") Then
-                    AskForConfirmation("Settings Portal/Web Charts", "You need to configure the " & AppName & " Server Public IP/DNS name before accessing the Settings Portal or Web Charts remotely. Use the Public IP Setup Wizard option in the " & AppName & " Service Manager to configure the external address and then restart the Client.")
+                    AskForConfirmation("Settings Portal/Web Charts", "You need to configure the " & AppName & " Server Public IP/DNS name before accessing the Settings Portal or Web Charts remotely. Use the Public IP Setup Wizard option in the " & AppName & " Service Manager to configure the external address and then restart the Client.", False)
                     Return True
                 End If
             End If
