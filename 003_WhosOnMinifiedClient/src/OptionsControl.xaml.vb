@@ -310,6 +310,7 @@ Partial Public Class OptionsControl
                 ' Only a positive return code counts as success here.
                 If intReturn <= 0 Then
                     SystemError("OptionsControl.btnMyCannedUpdate", String.Format("Failed to create Canned Response. Response code was {0}", intReturn))
+                    Exit Sub
                 End If
                 SelectedMyCannedResponse = Response
             Else
@@ -613,9 +614,8 @@ Partial Public Class OptionsControl
                 My.Settings.ShowOtherUsersActiveChats = False
             End If
             If chkOpChatCache.IsChecked Then
-                ' CInt throws on empty or non-numeric text. The Catch at the end then reports the
-                ' error, and none of the later assignments, nor My.Settings.Save, run.
-                My.Settings.OperatorChatCacheDays = CInt(txtOpChatCacheDays.Text)
+                ' Val reads empty text as 0, which turns the cache off.
+                My.Settings.OperatorChatCacheDays = CInt(Val(txtOpChatCacheDays.Text))
             Else
                 My.Settings.OperatorChatCacheDays = 0
             End If
@@ -626,11 +626,11 @@ Partial Public Class OptionsControl
             End If
             ' Zero or less leaves the stored minutes unchanged. Minutes forced by the server are
             ' never written to local settings.
-            If CInt(txtAutoAwayMins.Text) > 0 AndAlso Not MyConnectedUser.AutoAwayMinsOverride Then
-                My.Settings.AutoAwayMins = CInt(txtAutoAwayMins.Text)
+            If Val(txtAutoAwayMins.Text) > 0 AndAlso Not MyConnectedUser.AutoAwayMinsOverride Then
+                My.Settings.AutoAwayMins = CInt(Val(txtAutoAwayMins.Text))
             End If
-            If CInt(txtAutoLogoutMins.Text) > 0 AndAlso Not MyConnectedUser.AutoLogOffMinsOverride Then
-                My.Settings.AutoLogoutMins = CInt(txtAutoLogoutMins.Text)
+            If Val(txtAutoLogoutMins.Text) > 0 AndAlso Not MyConnectedUser.AutoLogOffMinsOverride Then
+                My.Settings.AutoLogoutMins = CInt(Val(txtAutoLogoutMins.Text))
             End If
 
             My.Settings.ChatSound = cmboSound.SelectedIndex
@@ -747,7 +747,7 @@ Partial Public Class OptionsControl
     End Sub
     Private Sub txtAutoAwayMins_PreviewTextInput(sender As Object, e As TextCompositionEventArgs) Handles txtAutoAwayMins.PreviewTextInput
         On Error Resume Next
-        ' This filters typed characters only. The save still converts the whole text with CInt.
+        ' This filters typed characters only. The save converts the whole text with Val.
         If Not IsNumeric(e.Text) Then
             e.Handled = True
         End If
