@@ -627,7 +627,7 @@ Public Class ChatTextBoxControl
                         ' Only a drag of exactly one path is offered Copy; anything else shows no
                         ' drop.
                         If Data.Count = 1 Then
-                            If IO.File.GetAttributes(Data(0)) <> IO.FileAttributes.Directory Then
+                            If (IO.File.GetAttributes(Data(0)) And IO.FileAttributes.Directory) <> IO.FileAttributes.Directory Then
                                 e.Effects = DragDropEffects.Copy
                                 Return
                             End If
@@ -652,7 +652,7 @@ Public Class ChatTextBoxControl
                     ' Uploads the first dropped entry that passes the directory check and ignores
                     ' the rest.
                     For Each ThisItem In Data
-                        If IO.File.GetAttributes(ThisItem) <> IO.FileAttributes.Directory Then
+                        If (IO.File.GetAttributes(ThisItem) And IO.FileAttributes.Directory) <> IO.FileAttributes.Directory Then
                             UploadNew(ThisItem)
                             Exit For
                         End If

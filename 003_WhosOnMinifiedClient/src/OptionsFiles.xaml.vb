@@ -194,7 +194,8 @@ Public Class OptionsFiles
             If SelectedFile Is Nothing Then Return
             Clipboard.SetText(SelectedFile.URL)
             AskForConfirmation(DefaultTextStrings.Files, TextString("lblOptionsFileClipboard", "URL copied to clipboard for %VALUE%", SelectedFile.FileName), False)
-        Catch
+        Catch ex As Exception
+            AskForConfirmation(DefaultTextStrings.Files, ex.Message, False)
 
         End Try
     End Sub
@@ -473,7 +474,7 @@ Public Class OptionsFiles
                     ' exception while reading attributes, show no-drop. Drop itself accepts
                     ' several files.
                     If MyFileDropList.Count = 1 Then
-                        If IO.File.GetAttributes(MyFileDropList.Item(0)) <> FileAttributes.Directory Then
+                        If (IO.File.GetAttributes(MyFileDropList.Item(0)) And FileAttributes.Directory) <> FileAttributes.Directory Then
                             e.Effects = DragDropEffects.Copy
                             Return
                         End If
@@ -505,7 +506,7 @@ Public Class OptionsFiles
                 For Each MyFileDropItem In MyFileDropList
                     ' Builds the tab-separated list that UploadNew expects. Directories are
                     ' skipped.
-                    If IO.File.GetAttributes(MyFileDropItem) <> FileAttributes.Directory Then
+                    If (IO.File.GetAttributes(MyFileDropItem) And FileAttributes.Directory) <> FileAttributes.Directory Then
                         If strFiles.Length > 0 Then strFiles += vbTab
                         strFiles += MyFileDropItem
                     End If
