@@ -82,6 +82,7 @@ Public Class PersonIconControl
                 blnIconExists = My.Computer.FileSystem.FileExists(GravitarFileName)
 
                 If Not blnIconExists Then
+                    Me.Refresh()
                     GetGravitar()
                 Else
                     Me.Refresh()
@@ -263,6 +264,7 @@ Public Class PersonIconControl
                 blnGravitarRequested = True
 
                 If strEmailAddress.Length > 0 Then
+                    Dim strCacheFile As String = GravitarFileName
                     Dim objHTTPClient As Http.HttpClient
 
                     objHTTPClient = New Http.HttpClient
@@ -274,14 +276,16 @@ Public Class PersonIconControl
                                 Using objContent
                                     Dim bytData As Byte() = Await objContent.ReadAsByteArrayAsync()
 
-                                    If bytData IsNot Nothing AndAlso GravitarFileName.Length > 0 Then
-                                        If My.Computer.FileSystem.FileExists(GravitarFileName) Then
-                                            My.Computer.FileSystem.DeleteFile(GravitarFileName)
+                                    If bytData IsNot Nothing AndAlso strCacheFile.Length > 0 Then
+                                        If My.Computer.FileSystem.FileExists(strCacheFile) Then
+                                            My.Computer.FileSystem.DeleteFile(strCacheFile)
                                         End If
 
-                                        My.Computer.FileSystem.WriteAllBytes(GravitarFileName, bytData, False)
+                                        My.Computer.FileSystem.WriteAllBytes(strCacheFile, bytData, False)
                                         ' Set before Refresh so the bindings read the new state.
-                                        blnIconExists = True
+                                        If strCacheFile = GravitarFileName Then
+                                            blnIconExists = True
+                                        End If
                                         Me.Refresh()
                                     End If
                                 End Using
