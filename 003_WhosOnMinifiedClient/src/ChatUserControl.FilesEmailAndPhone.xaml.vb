@@ -459,7 +459,11 @@ Partial Public Class ChatUserControl
                     Stat = x.SendMessage(EmailTo, Globals.Office365CCSentTrancripts, "", txtSubject.Text, Body, strPDFFile)
                     If Stat <> "OK" Then
                         AskForConfirmation("Office 365", "Could not send message via Office 365: " & Stat, False, MessageBoxImage.None)
+                        Exit Sub
                     End If
+                Else
+                    AskForConfirmation("Office 365", "Could not log in to Office 365", False, MessageBoxImage.None)
+                    Exit Sub
                 End If
                 x = Nothing
             Else
@@ -484,6 +488,10 @@ Partial Public Class ChatUserControl
             FocusTimer.Start()
         Catch ex As Exception
             AskForConfirmation("Error", "Could not send email: " & Err.Description, False, MessageBoxImage.None)
+        Finally
+            blnTranscriptSending = False
+            FirePropertyChanged("TranscriptSendingVisibility")
+            FirePropertyChanged("TranscriptSendingVisibilityNot")
         End Try
 
     End Sub

@@ -1378,7 +1378,11 @@ Public Class PreviousChatControl
                         AskForConfirmation("Office 365",
                                            "Could not send message via Office 365: " & R,
                                            False)
+                        Exit Sub
                     End If
+                Else
+                    AskForConfirmation("Office 365", "Could not log in to Office 365", False)
+                    Exit Sub
                 End If
                 ThisOff365 = Nothing
             ElseIf PDF And WhosOn.ServerLicence.BuildRevision < 666 Then
@@ -1419,6 +1423,10 @@ Public Class PreviousChatControl
                     ThisClient.Send(ThisMessage)
                 Catch
                     AskForConfirmation("Error", "Could not send email. Check email server sending configuration: " & Err.Description, False)
+                    Exit Sub
+                Finally
+                    ThisMessage.Dispose()
+                    ThisClient.Dispose()
                 End Try
                 ThisMessage = Nothing
                 ThisClient = Nothing
@@ -1426,8 +1434,8 @@ Public Class PreviousChatControl
                 WhosOn.SendTranscriptPreviousChat(ThisPreviousChat, ToAddress, FromAddress, txtSubject.Text, False, PDF)
             End If
 
-            ' This line and the handled flag are set after whichever route ran, unless an
-            ' exception reached the outer Catch.
+            ' This line and the handled flag are set after whichever route ran, unless the login
+            ' or a send failed or an exception reached the outer Catch.
             Dim ThisChatLine As New clsChatLine(ThisChattingVisitor.CurrentTime)
             ThisChatLine.IsTransferLine = True
             ThisChatLine.Text = TextString("txtTranscriptEmailedTo", "Transcript Emailed To") & " " & txtEmailTo.Text
@@ -1439,6 +1447,10 @@ Public Class PreviousChatControl
         Catch ex As Exception
             SystemError("PreviousChatControl.SendEmail")
             blnTranscriptSending = False
+        Finally
+            blnTranscriptSending = False
+            FirePropertyChanged("TranscriptSendingVisibility")
+            FirePropertyChanged("TranscriptSendingVisibilityNot")
         End Try
 
     End Sub
@@ -1544,7 +1556,7 @@ Public Class PreviousChatControl
             AddExcelRow(WS, 2, TextString("lblSite", "Site"), ThisPreviousChat.Site.SiteName)
             AddExcelRow(WS, 3, TextString("lblName", "Name"), ThisPreviousChat.VisitorName)
             AddExcelRow(WS, 4, TextString("lblEmailAddress", "Email"), ThisPreviousChat.Chat.EmailAddress)
-            AddExcelRow(WS, 5, TextString("lblLocation", "Name"), ThisPreviousChat.Location)
+            AddExcelRow(WS, 5, TextString("lblLocation", "Location"), ThisPreviousChat.Location)
             AddExcelRow(WS, 6, TextString("txtChatTakenBy", "Taken By"), ThisPreviousChat.TakenByUser)
             AddExcelRow(WS, 7, TextString("lblSkills", "Skills"), ThisPreviousChat.DepartmentAndSkills)
             AddExcelRow(WS, 8, TextString("lblStarted", "Started"), ThisPreviousChat.StartDate.ToString("dddd") & ", " & ThisPreviousChat.StartDate.ToLongDateString & " " & ThisPreviousChat.StartDate.ToLongTimeString)
