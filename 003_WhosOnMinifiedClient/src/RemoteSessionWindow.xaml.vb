@@ -91,11 +91,13 @@ Public Class RemoteSessionWindow
             If Not WhosOn.GetRemoteSessionServer(ThisChattingVisitor.Site) Then
                 strStatus = ThisChattingVisitor.Site.RemoteControlSessionError
                 FirePropertyChanged("")
+                Me.btnStart.IsEnabled = True
                 Exit Sub
             End If
             If ThisChattingVisitor.Site.RemoteControlSessionServer.Length = 0 Then
                 strStatus = "No remote session server configured."
                 FirePropertyChanged("")
+                Me.btnStart.IsEnabled = True
                 Exit Sub
             End If
 
@@ -138,12 +140,13 @@ Public Class RemoteSessionWindow
 
             vFileName = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\" & vFileName
             If My.Computer.FileSystem.FileExists(vFileName) Then My.Computer.FileSystem.DeleteFile(vFileName)
-            Dim WebClient As New WebClient()
+            Using WebClient As New WebClient()
             Dim cachepolicy As New RequestCachePolicy(RequestCacheLevel.Default)
             WebClient.UseDefaultCredentials = True
             WebClient.Encoding = Encoding.UTF8
             WebClient.CachePolicy = cachepolicy
             WebClient.DownloadFile(MasterURL, vFileName)
+            End Using
             If My.Computer.FileSystem.FileExists(vFileName) Then
                 Try
                     System.Diagnostics.Process.Start(vFileName)
@@ -160,6 +163,9 @@ Public Class RemoteSessionWindow
 
         Catch ex As Exception
             Globals.SystemError("RemoteSessionWndow.StartSession", "")
+            strStatus = "Could not start remote session: " & ex.Message
+            FirePropertyChanged("")
+            CloseSession()
         End Try
     End Sub
     Private Sub CloseSession()
