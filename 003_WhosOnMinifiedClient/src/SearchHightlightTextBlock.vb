@@ -28,7 +28,7 @@ Public Class SearchHightlightTextBlock
             If uit.Text.Length = 0 Then Exit Sub 'prevents the "null" match
 
             Dim upperText As String = uit.Text.ToUpper
-            Dim findText As String = DirectCast(e.NewValue, String).ToUpper
+            Dim findText As String = If(DirectCast(e.NewValue, String), "").ToUpper
             ' Offsets found in the upper-cased copy are cut from the original Text, so this relies
             ' on ToUpper keeping the string length.
             Dim index As Integer = upperText.IndexOf(findText)
@@ -54,6 +54,10 @@ Public Class SearchHightlightTextBlock
                 run = New Run
                 run.Text = txt3
                 uit.Inlines.Add(run)
+            Else
+                Dim plain As String = uit.Text
+                uit.Inlines.Clear()
+                uit.Inlines.Add(New Run(plain))
             End If
         Catch
         End Try
