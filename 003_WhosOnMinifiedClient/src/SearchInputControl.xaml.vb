@@ -158,7 +158,14 @@ Public Class SearchInputControl
     End Sub
 
     Private Sub txtSearch_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles txtSearch.KeyDown
-        If e.Key = System.Windows.Input.Key.Enter Or e.Key = Windows.Input.Key.Enter Or blnSearchOnKeyPress = True Then
+        If e.Key = System.Windows.Input.Key.Enter Or e.Key = Windows.Input.Key.Enter Then
+            DoSearch()
+        End If
+    End Sub
+
+    Private Sub txtSearch_KeyUp(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles txtSearch.KeyUp
+        ' On KeyUp the typed character is already in the box.
+        If blnSearchOnKeyPress = True And e.Key <> System.Windows.Input.Key.Enter Then
             DoSearch()
         End If
     End Sub
