@@ -135,6 +135,9 @@ Public Class ServerStatusControl : Implements INotifyPropertyChanged
                         CurrentDate = Mid(CurrentLine, 1, iSpace)
                         CurrentText = Mid(CurrentLine, iSpace + 1).Trim
                         CurrentTime = GetLineDate(CurrentDate)
+                    Else
+                        CurrentText = CurrentLine.Trim
+                        CurrentTime = Now
                     End If
 
                     'add a new row
