@@ -909,7 +909,7 @@ Public Class SiteControl : Implements INotifyPropertyChanged
 
             End If
 
-            If ThisSite.PreviousChatSelectedChatUID.Length = 0 Then
+            If ThisSite.ChatSearchSelectedChatUID.Length = 0 Then
 
                 If ListSearchedChats.Items.Count > 0 Then
 
@@ -2111,7 +2111,7 @@ Public Class SiteControl : Implements INotifyPropertyChanged
             MonthChats.Footer = ThisTotal.NoChatRequests.ToString
             MonthChats.SubFooter = DefaultTextStrings.PrevToDate & " " & ThisSite.TotalsLastMonthToCurrentDay.NoChatRequests.ToString
 
-            If ThisTotal.NoVisitorsToday > 0 And ThisSite.TotalsLastMonthToCurrentDay.NoChatRequests > 0 Then
+            If ThisTotal.NoChatRequests > 0 And ThisSite.TotalsLastMonthToCurrentDay.NoChatRequests > 0 Then
 
                 MonthChats.Percentage = CInt((ThisTotal.NoChatRequests / ThisSite.TotalsLastMonthToCurrentDay.NoChatRequests) * 100)
 
@@ -2127,7 +2127,16 @@ Public Class SiteControl : Implements INotifyPropertyChanged
 
             Else
 
-                MonthChats.Percentage = 0
+                If ThisTotal.NoChatRequests > 0 Then
+
+                    MonthChats.Percentage = 100
+
+                Else
+
+                    MonthChats.Percentage = 0
+
+                End If
+
                 MonthChats.IsDown = False
 
             End If
