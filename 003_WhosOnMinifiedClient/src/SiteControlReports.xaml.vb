@@ -81,7 +81,7 @@ Class SiteControlReports
             ' GetReportResults, or each assignment would trigger its own request through the
             ' change handlers.
             WhileFilling = True
-            If SelectedReport.HasForDate Then
+            If SelectedReport IsNot Nothing AndAlso SelectedReport.HasForDate Then
                 txtFromDate.SelectedDate = CurrentForDate
             Else
                 txtFromDate.SelectedDate = CurrentFromDate
@@ -140,6 +140,7 @@ Class SiteControlReports
             For Each rep In WhosOn.UserReports.List
                 If rep.HasAccessToSitekey(ThisSite.SiteKey) Then
                     Groups = Split(rep.GroupName, "\")
+                    uid = ""
                     For i = 0 To UBound(Groups)
                         If Groups(i).Length > 0 Then
                             If i = 0 Then
@@ -167,21 +168,26 @@ Class SiteControlReports
                             End If
                         End If
                     Next
-                    ' uid is not reset between segments, so Key ends up as the uid of the deepest
-                    ' non-empty group segment. The second loop hangs the report under that node.
+                    ' uid is reset for each report but not between segments, so Key ends up as the uid
+                    ' of the deepest non-empty group segment, or "" for a report with no group. The
+                    ' second loop hangs the report under that node, or at the root.
                     rep.Key = uid
                 End If
             Next
             For Each rep In WhosOn.UserReports.List
                 ParentTag = FindNode(TreeCharts.Items, rep.Key)
-                If ParentTag IsNot Nothing Then
+                If (ParentTag IsNot Nothing OrElse rep.Key.Length = 0) AndAlso rep.HasAccessToSitekey(ThisSite.SiteKey) Then
                     NewTree = New TreeViewItem
                     NewTree.Header = rep.Name
                     ' Report nodes are tagged with the numeric ID and group nodes with a "G"
                     ' prefix. TreeCharts_SelectedItemChanged relies on this to tell them apart.
                     NewTree.Tag = rep.ID.ToString
-                    ParentTag.Items.Add(NewTree)
-                    ParentTag.IsExpanded = True
+                    If ParentTag IsNot Nothing Then
+                        ParentTag.Items.Add(NewTree)
+                        ParentTag.IsExpanded = True
+                    Else
+                        TreeCharts.Items.Add(NewTree)
+                    End If
                     If rep Is SelectedReport Then
                         NewTree.IsSelected = True
                     End If
@@ -397,7 +403,7 @@ Class SiteControlReports
                     End If
                     If Not blnRefill Then
                         If SelectedResults.SiteKey <> ThisSite.SiteKey Or
-                            SelectedResults.FromDate <> CurrentFromDate Or SelectedResults.ToDate <> CurrentToDate _
+                            SelectedResults.FromDate <> If(SelectedReport.HasForDate, CurrentForDate, CurrentFromDate) Or SelectedResults.ToDate <> CurrentToDate _
                             Or Not SelectedResults.HasData Then
                             blnRequest = True
                         End If
@@ -702,23 +708,23 @@ Class SiteControlReports
                             Case "integer", "smallint", "int", "tinyint"
 
                                 Integervalue = SelectedResults.LineIntegerValue(j)
-                                FlexGridData(i - 1, j) = Integervalue
+                                FlexGridData(intRows - 1, j) = Integervalue
 
                                 TotalInteger(j) += Integervalue
 
                             Case "bigint"
 
                                 Longvalue = SelectedResults.LineLongValue(j)
-                                FlexGridData(i - 1, j) = Longvalue
+                                FlexGridData(intRows - 1, j) = Longvalue
                                 TotalLong(j) += Longvalue
 
                             Case "bit"
-                                FlexGridData(i - 1, j) = SelectedResults.LineBooleanValue(j)
+                                FlexGridData(intRows - 1, j) = SelectedResults.LineBooleanValue(j)
 
                             Case "smallmoney", "money", "decimal", "real", "numeric", "float"
 
                                 Doublevalue = SelectedResults.LineDoubleValue(j)
-                                FlexGridData(i - 1, j) = Doublevalue
+                                FlexGridData(intRows - 1, j) = Doublevalue
                                 TotalDouble(j) = TotalDouble(j) + Doublevalue
 
                             Case "smalldatetime", "datetime", "date"
@@ -733,11 +739,11 @@ Class SiteControlReports
                                     End If
                                 End If
 
-                                FlexGridData(i - 1, j) = DateValue
+                                FlexGridData(intRows - 1, j) = DateValue
 
                             Case Else
 
-                                FlexGridData(i - 1, j) = SelectedResults.LineStringValue(j)
+                                FlexGridData(intRows - 1, j) = SelectedResults.LineStringValue(j)
 
                         End Select
                     Next
@@ -929,6 +935,8 @@ Class SiteControlReports
                 ' Lowest and highest markers are only shown when there are more than two rows.
                 If Rows > 2 Then
                     'Mark lowest and highest values in report
+                    strMarker = ""
+                    blnBold = False
                     If Item.Label.Length > 0 Then
                         If Item Is MinItem Then
                             strMarker = strLowest
