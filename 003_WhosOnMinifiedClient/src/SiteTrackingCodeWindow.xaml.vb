@@ -32,6 +32,7 @@ Partial Public Class SiteTrackingCodeWindow
         End If
         TrackingCodeControl.ThisSite = ThisSite
         TrackingCodeControl.WhosOn = WhosOn
+        TrackingCodeControl.Refresh()
 
         ContentTracking.Content = TrackingCodeControl
         ' This refreshes only the window's bindings, such as Header; the control's bindings need
