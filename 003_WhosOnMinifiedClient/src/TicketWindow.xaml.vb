@@ -38,8 +38,8 @@ Public Class TicketWindow
 
     ''' <summary>
     ''' Which branch runs depends only on ThisChattingVisitor. When it is Nothing, ThisPreviousChat
-    ''' must already be set or the first read throws and is logged. Cancel only hides the window, so
-    ''' a visitor left from an earlier use sends the next Fill down the live-chat branch.
+    ''' must already be set or the first read throws and is logged. Save and cancel clear the stand-in
+    ''' visitor made here for an earlier chat, so the next Fill takes the earlier-chat branch again.
     ''' </summary>
     Public Sub Fill()
         Try
@@ -91,6 +91,9 @@ Public Class TicketWindow
             txtEmail.Text = ThisPreviousChat.ContactEmail
             txtTelephone.Text = ThisPreviousChat.ContactTelephone
             txtSubject.Text = ThisPreviousChat.TranscriptSubject
+            txtTopic.Text = ""
+            txtNotes.Text = ""
+            IsImportant = False
             cmboCountry.Text = ThisPreviousChat.CountryName
             ' The department combo is editable, so the text shows even if it matches no item.
             ' TakenByDept wins over Skills.
@@ -491,6 +494,7 @@ Public Class TicketWindow
             Else
                 If AskForConfirmation(TextString("lblCreateTicket", "Create Ticket", "", "", ""), TextString("lblCreateTicketSubmit", "Submit this ticket?", "", "", ""), True) = True Then
                     SendTicket()
+                    If Not CurrentChat Then ThisChattingVisitor = Nothing
                     Me.Hide()
                 End If
             End If
@@ -650,11 +654,12 @@ Public Class TicketWindow
     End Sub
 
     ''' <summary>
-    ''' Only hides the window. ThisChattingVisitor and ThisPreviousChat stay set, unlike the
-    ''' title-bar close button.
+    ''' Only hides the window. ThisPreviousChat and a live ThisChattingVisitor stay set, unlike the
+    ''' title-bar close button; a stand-in visitor made by Fill for an earlier chat is cleared.
     ''' </summary>
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs)
         On Error Resume Next
+        If Not CurrentChat Then ThisChattingVisitor = Nothing
         Me.Hide()
     End Sub
 
