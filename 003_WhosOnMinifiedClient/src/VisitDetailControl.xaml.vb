@@ -599,8 +599,8 @@ Public Class VisitDetailControl
     ''' <summary>
     ''' Adds one label/value row to gridVisitDetail. Nothing is added when Value is empty or only
     ''' whitespace. A Nothing Value throws on Trim, and the exception is swallowed, so again no row
-    ''' is added. A link shows the untrimmed Value, while plain text is trimmed. A non-empty URL
-    ''' must be absolute.
+    ''' is added. A link shows the untrimmed Value, while plain text is trimmed. A URL that is not
+    ''' absolute is shown as plain text instead of a link.
     ''' </summary>
     Private Sub AddVisitDetailLine(FieldName As String, Value As String, Optional URL As String = "")
 
@@ -629,9 +629,10 @@ Public Class VisitDetailControl
                 ValueBlock.SetValue(Grid.ColumnProperty, 1)
                 ValueBlock.SetValue(Grid.RowProperty, gridVisitDetail.RowDefinitions.Count - 1)
 
-                If URL.Length > 0 Then
+                Dim LinkUri As Uri = Nothing
+                If URL.Length > 0 AndAlso Uri.TryCreate(URL, UriKind.Absolute, LinkUri) Then
                     Dim Link As New Documents.Hyperlink
-                    Link.NavigateUri = New Uri(URL, UriKind.Absolute)
+                    Link.NavigateUri = LinkUri
                     Link.TargetName = "_blank"
                     Link.TextDecorations = Nothing
                     Link.Foreground = MyTheme.TextColorLighter
