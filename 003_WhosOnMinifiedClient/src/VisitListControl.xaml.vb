@@ -410,6 +410,7 @@ Public Class VisitListControl
 		On Error Resume Next
 
 		VisitDetailVisible = False
+		SelectedVisit = Nothing
 		' A Popup opens in its own window, so collapsing the detail view does not close the invite
 		' popup.
 		If VisitDetailView IsNot Nothing Then VisitDetailView.PopupInvite.IsOpen = False
