@@ -38,7 +38,7 @@ Public Class clsOperatorListView
     Private dteLastSeen As DateTime = Now
     Private blnFavorite As Boolean
     Private blnPhotoAssigned As Boolean
-    Private ReadOnly blnHasGotPhoto As Boolean
+    Private blnHasGotPhoto As Boolean
 
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -131,7 +131,6 @@ Public Class clsOperatorListView
         Set(value As Boolean)
             If value <> blnGettingImages Then
                 blnGettingImages = value
-                strEmail = ""
             End If
         End Set
     End Property
@@ -320,6 +319,7 @@ Public Class clsOperatorListView
         End Get
         Set(value As Boolean)
             If blnHasGotPhoto <> value Then
+                blnHasGotPhoto = value
                 RefreshPhoto()
             End If
         End Set
