@@ -144,7 +144,7 @@ Public Class clsTheme
     Private intChatSound As Integer
     Private blnTransparent As Boolean = False
     ''' <summary>
-    ''' 1.0 is fully opaque. Only SetPurpleTheme changes it.
+    ''' 1.0 is fully opaque. Only SetPurpleTheme sets it below 1.0.
     ''' </summary>
     Private dblOpacity As Double = 1.0
     Public SelectedTheme As ThemeStyle
@@ -760,6 +760,7 @@ Public Class clsTheme
     Public Sub SetPurpleTheme()
         On Error Resume Next
         SelectedTheme = ThemeStyle.Purple
+        CustomThemeXML = ""
         blnTransparent = True
         dblOpacity = 0.9
 
@@ -837,12 +838,13 @@ Public Class clsTheme
     End Sub
 
     ''' <summary>
-    ''' Same layout as SetPurpleTheme with green colours. Transparency and opacity are not changed
-    ''' here.
+    ''' Same layout as SetPurpleTheme with green colours. Transparency and opacity are not set here;
+    ''' SetThemeResources makes the window opaque again.
     ''' </summary>
     Public Sub SetGreenTheme()
         On Error Resume Next
         SelectedTheme = ThemeStyle.Green
+        CustomThemeXML = ""
 
         Dim GreenDark As New SolidColorBrush(Color.FromArgb(255, 33, 115, 70))
         Dim GreenMedium As New SolidColorBrush(Color.FromArgb(255, 14, 92, 47))
@@ -915,7 +917,11 @@ Public Class clsTheme
     ''' radius are written directly and take no override.
     ''' </summary>
     Public Sub SetThemeResources()
-        Application.Current.Resources("MainWindowBackground") = ChatBackground.Color
+        If SelectedTheme <> ThemeStyle.Purple Then
+            blnTransparent = False
+            dblOpacity = 1.0
+        End If
+        Application.Current.Resources("MainWindowBackground") = ChatBackgroundBrush.Color
         Application.Current.Resources("Opacity") = dblOpacity
         Application.Current.Resources("Transparent") = blnTransparent
         Application.Current.Resources("ThemeChatFontSize") = ChatFontSize
@@ -1325,7 +1331,7 @@ Public Class clsTheme
 
     Public ReadOnly Property ToolbarBackGround As SolidColorBrush
         Get
-            ToolbarBackGround = Resource("ThemeToolbarBackground")
+            ToolbarBackGround = Resource("ThemeToolbarBackGround")
         End Get
     End Property
 
@@ -1662,13 +1668,12 @@ Public Class clsTheme
                     ' ****** The Operator is NOT talking to this visitor / visitor profile  ***********************
                     If ThisChattingVisitor.Chat.IsFinishedByVisitor Then Return ChattingVisitorBorderClosed
                     If ThisChattingVisitor.Site IsNot Nothing Then
-                        ' The warning threshold is tested first. With a warning of 60 and an error
-                        ' of 120, both 90 and 130 seconds give RedBrush. The 30 colour appears
-                        ' only when the warning check does not fire. This And evaluates both
-                        ' sides.
-                        If ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAWarning And ThisChattingVisitor.Site.ChatSLAWarning > 0 Then
+                        ' The error threshold is tested first. With a warning of 60 and an error
+                        ' of 120, 90 seconds gives the 30 colour and 130 seconds gives RedBrush.
+                        ' This And evaluates both sides.
+                        If ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAError And ThisChattingVisitor.Site.ChatSLAError > 0 Then
                             Return RedBrush
-                        ElseIf ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAError And ThisChattingVisitor.Site.ChatSLAError > 0 Then
+                        ElseIf ThisChattingVisitor.WaitedForSeconds > ThisChattingVisitor.Site.ChatSLAWarning And ThisChattingVisitor.Site.ChatSLAWarning > 0 Then
                             Return ChattingVisitorBorderNotChatting30
                         Else
                             Return ChattingVisitorBorderNotChatting
