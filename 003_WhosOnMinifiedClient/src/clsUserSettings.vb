@@ -197,7 +197,7 @@ Public Class clsUserSettings
                 AutoAwayOnStart = .AutoAwayOnStart
                 AutoLogout = .AutoLogout
                 AutoLogoutMins = .AutoLogoutMins
-                LogoutOnLock = LogoutOnLock
+                LogoutOnLock = .LogoutOnLock
                 SpellCheckEnabled = .SpellCheckEnabled
                 CannedResponsesVisible = .CannedResponsesVisible
                 MyLanguage = .MyLanguage
