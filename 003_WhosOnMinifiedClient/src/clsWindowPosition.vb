@@ -292,7 +292,7 @@ Public Class clsWindowPosition
             Left = WorkingAreaRight - Width
         End If
 
-        Top = MousePosition.Y + 1
+        Top = MousePosition.Y * ScaleFactorY + 1
         State = WindowState.Normal
     End Sub
 
