@@ -20,7 +20,7 @@ Public Class colPreviousChatsListView : Inherits ObjectModel.ObservableCollectio
     Public ForDepartment As String = ""
     Public ForVisitorName As String = ""
     Public ForRating As String = ""
-    Public ForSentiment As String
+    Public ForSentiment As String = ""
     ' ------------------ multiple check but default
     Public ForTags As New List(Of String)
     ' ------------------------------------------------
