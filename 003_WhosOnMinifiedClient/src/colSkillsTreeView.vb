@@ -130,7 +130,7 @@ Public Class colSkillsTreeView
                             T.Name = Sk.NameAndCounts
                             T.Desc = Sk.NameAndCountsDetailed
                             T.IsVisible = Sk.Contains(SearchText)
-                            T.Parent = Parent
+                            T.Parent = Node
                             Node.Children.Add(T)
                             Sk.NodeAdded = True
                         End If
