@@ -141,11 +141,11 @@ Public Class RemoteSessionWindow
             vFileName = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData & "\" & vFileName
             If My.Computer.FileSystem.FileExists(vFileName) Then My.Computer.FileSystem.DeleteFile(vFileName)
             Using WebClient As New WebClient()
-            Dim cachepolicy As New RequestCachePolicy(RequestCacheLevel.Default)
-            WebClient.UseDefaultCredentials = True
-            WebClient.Encoding = Encoding.UTF8
-            WebClient.CachePolicy = cachepolicy
-            WebClient.DownloadFile(MasterURL, vFileName)
+                Dim cachepolicy As New RequestCachePolicy(RequestCacheLevel.Default)
+                WebClient.UseDefaultCredentials = True
+                WebClient.Encoding = Encoding.UTF8
+                WebClient.CachePolicy = cachepolicy
+                WebClient.DownloadFile(MasterURL, vFileName)
             End Using
             If My.Computer.FileSystem.FileExists(vFileName) Then
                 Try
