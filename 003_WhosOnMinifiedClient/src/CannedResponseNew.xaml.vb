@@ -19,27 +19,19 @@ Public Class CannedResponseNew
     ''' call replaces the previous editor.
     ''' </summary>
     Public Sub Update(ThisLine As WhosOnClientCore.clsChatLine)
-        Try
-            CannedEditor = New CannedResponsesEditControl
-            CannedEdit.Content = CannedEditor
-            ' This back-reference lets the editor call Saved.
-            CannedEditor.CannedNewWindow = Me
-            CannedEditor.WhosOn = ThisChattingVisitor.MyServer
-            CannedEditor.AddNewFromChat(ThisChattingVisitor, ThisLine)
-        Catch
-            Throw
-        End Try
+        CannedEditor = New CannedResponsesEditControl
+        CannedEdit.Content = CannedEditor
+        ' This back-reference lets the editor call Saved.
+        CannedEditor.CannedNewWindow = Me
+        CannedEditor.WhosOn = ThisChattingVisitor.MyServer
+        CannedEditor.AddNewFromChat(ThisChattingVisitor, ThisLine)
     End Sub
     Public Sub UpdateWithText(SelectedResponse As WhosOnClientCore.clsCannedResponse, Subject As String, Content As String)
-        Try
-            CannedEditor = New CannedResponsesEditControl
-            CannedEdit.Content = CannedEditor
-            CannedEditor.CannedNewWindow = Me
-            CannedEditor.WhosOn = ThisChattingVisitor.MyServer
-            CannedEditor.AddNewFromChatWithText(SelectedResponse, Subject, Content)
-        Catch ex As Exception
-            Throw
-        End Try
+        CannedEditor = New CannedResponsesEditControl
+        CannedEdit.Content = CannedEditor
+        CannedEditor.CannedNewWindow = Me
+        CannedEditor.WhosOn = ThisChattingVisitor.MyServer
+        CannedEditor.AddNewFromChatWithText(SelectedResponse, Subject, Content)
     End Sub
     Public Sub Saved()
         Try

@@ -484,7 +484,6 @@ Partial Public Class ChatUserControl
                 FirePropertyChanged("EmailVisibility")
             End If
             PopupEmail.IsOpen = False
-            blnTranscriptSending = False
             FocusTimer.Start()
         Catch ex As Exception
             AskForConfirmation("Error", "Could not send email: " & Err.Description, False, MessageBoxImage.None)

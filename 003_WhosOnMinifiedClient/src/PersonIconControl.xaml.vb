@@ -81,11 +81,9 @@ Public Class PersonIconControl
                 ' always goes on to the download attempt.
                 blnIconExists = My.Computer.FileSystem.FileExists(GravitarFileName)
 
+                Me.Refresh()
                 If Not blnIconExists Then
-                    Me.Refresh()
                     GetGravitar()
-                Else
-                    Me.Refresh()
                 End If
 
             End If

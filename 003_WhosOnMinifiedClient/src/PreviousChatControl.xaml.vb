@@ -1443,10 +1443,8 @@ Public Class PreviousChatControl
             ScrollViewerLines.ScrollToEnd()
             PopupEmail.IsOpen = False
             ThisPreviousChat.MissedChatHandled = True
-            blnTranscriptSending = False
         Catch ex As Exception
             SystemError("PreviousChatControl.SendEmail")
-            blnTranscriptSending = False
         Finally
             blnTranscriptSending = False
             FirePropertyChanged("TranscriptSendingVisibility")
