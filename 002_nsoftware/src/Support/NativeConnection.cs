@@ -20,7 +20,7 @@ namespace WebSocketClient {
   }
 
   /// <summary>
-  /// The stream type an upload must be; nothing here makes one, the wrapper only casts to it.
+  /// The stream type the engine (out of the build) sends from and hands received data to.
   /// </summary>
   internal abstract class UploadSource : System.IO.Stream {
   }
@@ -64,7 +64,7 @@ namespace WebSocketClient {
     }
     internal void SetDataToSend(byte[] data) { throw NotConnected(); }
     internal void SetDataToSendPart(byte[] data, int offset, int length) { throw NotConnected(); }
-    internal void SetUploadStream(UploadSource stream) { throw NotConnected(); }
+    internal void SetUploadStream(System.IO.Stream stream) { throw NotConnected(); }
 
     private static NativeException NotConnected() {
       return new NativeException(-1, "Not connected.");

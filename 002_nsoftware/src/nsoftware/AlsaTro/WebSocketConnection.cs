@@ -371,9 +371,7 @@ public class WebSocketConnection: ICloneable, System.IDisposable, IDescriptivePr
   public System.IO.Stream UploadStream {
     set {
       try {
-        // The cast requires the Stream to be an UploadSource; any other Stream throws
-        // InvalidCastException, and that exception is not wrapped.
-        obj.SetUploadStream((UploadSource)value);
+        obj.SetUploadStream(value);
       }catch (NativeException e) {
         throw new AlsaTroException(e);
       }
