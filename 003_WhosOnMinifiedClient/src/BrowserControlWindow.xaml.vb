@@ -138,7 +138,7 @@ Public Class BrowserControlWindow
 
 
                 'https://stackoverflow.com/questions/65159196/webview2-user-agent-control
-                Browser.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.setUserAgentOverride", "{userAgent:'Mozilla/5.0 (Windows NT 10.0; WOW64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/49.0.2623.28 Safari/537.36 WhosOn'}")
+                Browser.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.setUserAgentOverride", "{""userAgent"":""Mozilla/5.0 (Windows NT 10.0; WOW64) AppleWebKit/537.36 (KHTML, like Gecko) Chrome/49.0.2623.28 Safari/537.36 WhosOn""}")
             End If
 
 
