@@ -52,6 +52,7 @@ Public Class VideoChat
         Try
             If ThisChattingVisitor.Site.VideoChatSessionServer.Length > 0 Then
                 SetUrl(ThisChattingVisitor.VideoChatURL)
+                blnSessionStarted = True
                 Return True
             Else
                 SetUrl("about:blank")
