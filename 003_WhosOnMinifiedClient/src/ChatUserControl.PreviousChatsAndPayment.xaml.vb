@@ -169,23 +169,27 @@ Partial Public Class ChatUserControl
                         Try
 
                             ' The extension the user typed decides the format, not the filter
-                            ' index. "html", or any extension other than pdf, htm or txt,
-                            ' matches no case and writes nothing.
+                            ' index. Any extension other than pdf, htm, html or txt is reported
+                            ' as a failed save.
                             Select Case extension
 
                                 Case "pdf"
 
                                     HTMLToPDF.CreatePDFFromHTML(ThisChattingVisitor.Chat.ChatHTML(True, "", "", False, ""), filename, "", "", "A4")
 
-                                Case "htm"
+                                Case "htm", "html"
 
-                                    ' Encoding.ASCII writes each non-ASCII character as '?'.
-                                    ' The text case below uses UTF-8.
+                                    ' ChatHTML writes each non-ASCII character as a numeric
+                                    ' entity, so ASCII loses none. The text case below uses UTF-8.
                                     My.Computer.FileSystem.WriteAllText(filename, ThisChattingVisitor.Chat.ChatHTML(True, "", "", False, ""), False, Encoding.ASCII)
 
                                 Case "txt"
 
                                     My.Computer.FileSystem.WriteAllText(filename, ThisChattingVisitor.Chat.ToText, False, Encoding.UTF8)
+
+                                Case Else
+
+                                    Throw New NotSupportedException(extension)
 
 
                             End Select

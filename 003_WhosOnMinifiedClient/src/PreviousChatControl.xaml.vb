@@ -1494,7 +1494,7 @@ Public Class PreviousChatControl
                         Select Case Ext
                             Case "pdf"
                                 HTMLToPDF.CreatePDFFromHTML(ThisPreviousChat.ChatHTML(True), Filename)
-                            Case "htm"
+                            Case "htm", "html"
                                 My.Computer.FileSystem.WriteAllText(Filename, ThisPreviousChat.ChatHTML(True), False, System.Text.Encoding.ASCII)
                             Case "xlsx"
                                 ' A failed Excel export stops here, so no "Saved To" line is added
@@ -1502,6 +1502,8 @@ Public Class PreviousChatControl
                                 If Not ExportToExcel(Filename) Then Exit Sub
                             Case "txt"
                                 My.Computer.FileSystem.WriteAllText(Filename, ThisPreviousChat.ToText, False, System.Text.Encoding.UTF8)
+                            Case Else
+                                Throw New NotSupportedException(Ext)
                         End Select
 
                         Dim ThisChatLine As New clsChatLine(ThisChattingVisitor.CurrentTime)
