@@ -142,9 +142,10 @@ Partial Public Class OptionsControl
                 .SelectedIndex = 0
             Else
                 For i As Integer = 1 To .Items.Count - 1
-                    ' Mid(text, 2, 2) takes the two characters after "(", matching the code that
-                    ' the save writes. The loop starts at 1 to skip "Use System".
-                    If Mid(.Items(i).ToString, 2, 2) = My.Settings.MyLanguage Then
+                    ' Mid takes as many characters after "(" as the saved code has, so "zh-CHT"
+                    ' selects Chinese (Traditional) and a plain "zh" from the system language
+                    ' the first Chinese entry. The loop starts at 1 to skip "Use System".
+                    If Mid(.Items(i).ToString, 2, My.Settings.MyLanguage.Length) = My.Settings.MyLanguage Then
                         .SelectedIndex = i
                         Exit For
                     End If
@@ -685,9 +686,10 @@ Partial Public Class OptionsControl
                 Exit Sub
             End If
             If cmboLanguageTranslate.SelectedIndex > 0 Then
-                ' Items are plain strings, so SelectedValue is the item text. Characters 2 and 3
-                ' are the code in brackets, for example "(de) German" gives "de".
-                My.Settings.MyLanguage = Mid(cmboLanguageTranslate.SelectedValue.ToString, 2, 2)
+                ' Items are plain strings, so SelectedValue is the item text. The code is what
+                ' stands in brackets, for example "(de) German" gives "de" and
+                ' "(zh-CHT) Chinese (Traditional)" gives "zh-CHT".
+                My.Settings.MyLanguage = Mid(cmboLanguageTranslate.SelectedValue.ToString, 2, InStr(cmboLanguageTranslate.SelectedValue.ToString, ")") - 2)
             Else
                 My.Settings.MyLanguage = ""
             End If
